@@ -1,0 +1,184 @@
+Imports System.IO
+Imports System.ServiceProcess
+Imports Microsoft.Web.Administration
+Imports Microsoft.Web.Deployment
+Imports System.Threading.Tasks
+
+''' <summary>
+''' Upgrades the bundled web application through Web Deploy and turns on the IIS management service.
+''' </summary>
+Class FcpAspUpgradeCommand
+    Implements IMigrationCommand
+
+    Friend DiContainer As Microsoft.Practices.Unity.IUnityContainer = UnityHelper.GetPropertInjectionContainer(Of FcpAspUpgradeCommand)(Me)
+
+    Const WebDeployMsiName86 As String = "WebDeploy_x86_ja-JP.msi"
+    Const WebDeployMsiName64 As String = "WebDeploy_amd64_ja-JP.msi"
+    Const PackageFileName As String = "fcportable_asp*.zip"
+    Const FcpAspApplicationName As String = "fcportable_asp_v2"
+    Const MsDeployRegistryKeyName As String = "Software\Microsoft\IIS Extensions\MSDeploy"
+
+
+    ''' <summary>
+    ''' 実行完了時にコマンドが設定する、結果に関するメッセージ。
+    ''' </summary>
+    Property ResultMessage As String Implements IMigrationCommand.ResultMessage
+    ''' <summary>
+    ''' 実行完了後、OS の再起動が必要な場合は true を設定する。
+    ''' </summary>
+    Property NeedToRestartOs As Boolean Implements IMigrationCommand.NeedToRestartOs
+
+    ''' <summary>
+    ''' データアクセスのためのサービス。
+    ''' </summary>
+    <Microsoft.Practices.Unity.Dependency()>
+    Protected Property DataAccessService As DataAccessService
+    ''' <summary>
+    ''' ファイル操作のためのサービス。
+    ''' </summary>
+    <Microsoft.Practices.Unity.Dependency()>
+    Protected Property FileService As FileService
+    ''' <summary>
+    ''' 子プロセスを操作するためのサービス。
+    ''' </summary>
+    <Microsoft.Practices.Unity.Dependency()>
+    Protected Property ProcessService As ProcessService
+    ''' <summary>
+    ''' 環境操作のためのサービス。
+    ''' </summary>
+    <Microsoft.Practices.Unity.Dependency()>
+    Protected Property EnvironmentService As EnvironmentService
+    ''' <summary>
+    ''' IIS 管理操作のためのサービス。
+    ''' </summary>
+    <Microsoft.Practices.Unity.Dependency()>
+    Protected Property IisService As IisService
+    ''' <summary>
+    ''' レジストリ操作のためのサービス。
+    ''' </summary>
+    <Microsoft.Practices.Unity.Dependency()>
+    Protected Property RegistryService As RegistryService
+
+    ''' <summary>
+    ''' コマンドが実行可能化を検査する。
+    ''' </summary>
+    ''' <param name="parameter">コマンドの実行に必要な情報を含んだインスタンス。</param>
+    ''' <returns>実行可能か否かの情報。</returns>
+    Public Async Function CanExecuteAsync(parameter As CommandParameter) As Task(Of CommandExecutability) Implements IMigrationCommand.CanExecuteAsync
+
+
+        Return New CommandExecutability With {
+            .Div = ExecutabilityDiv.Can
+        }
+    End Function
+
+    ''' <summary>
+    ''' コマンドを実行する。
+    ''' </summary>
+    ''' <param name="parameter">コマンドの実行に必要な情報を含んだインスタンス。</param>
+    ''' <param name="progress">進捗状況を通知するインスタンス。</param>
+    Public Async Function ExecuteAsync(parameter As CommandParameter, progress As IProgress(Of ProgressReport)) As Task Implements IMigrationCommand.ExecuteAsync
+
+
+    End Function
+
+    ''' <summary>
+    ''' WebDeploy を導入する。
+    ''' </summary>
+    ''' <returns>新たにインストールを行った場合は true。</returns>
+    Friend Async Function InstallWebDeployAsync() As Task(Of Boolean)
+
+
+        Return False
+
+    End Function
+
+    ''' <summary>
+    ''' IIS の管理サービスを有効にする。
+    ''' </summary>
+    Friend Sub EnableIisManagementService()
+        Dim dismFilePath = Path.Combine(
+            EnvironmentService.GetNativeSystemDirectory(), "Dism.exe")
+        ' /Online targets the running OS, and /All also enables the parent features that
+        ' IIS-ManagementService depends on.
+        Dim arguments = "/Online /Enable-Feature /All /FeatureName:IIS-ManagementService"
+
+        Dim result = ProcessService.Execute(dismFilePath, arguments)
+        ' Any non-zero exit code fails the step, and the DISM output goes into the message.
+        If result.ExitCode <> 0 Then
+            Throw New Exception("IIS 管理サービスを有効にできませんでした。" & vbCrLf & result.OutputData)
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' WebDeploy のサービスを取得する。
+    ''' </summary>
+    Friend Function GetWebDeployServiceController() As ServiceController
+
+        ' Returns Nothing when MsDepSvc is not installed. Service names are matched without regard
+        ' to case.
+        Return ServiceController.GetServices().FirstOrDefault(
+            Function(s) s.ServiceName.Equals("MsDepSvc", StringComparison.OrdinalIgnoreCase))
+
+    End Function
+
+    ''' <summary>
+    ''' クライアント用プログラムを更新する。
+    ''' </summary>
+    Friend Function SyncFiles() As Task
+
+        Dim packagePath = FileService.GetBundleResourcePath(PackageFileName)
+        Dim sourceOptions = New DeploymentBaseOptions()
+        AddHandler sourceOptions.Trace, AddressOf Trace
+        Dim destinationOptions = New DeploymentBaseOptions With {
+            .ComputerName = "localhost",
+            .IncludeAcls = False
+        }
+        AddHandler destinationOptions.Trace, AddressOf Trace
+        ' These are regular expressions on paths, so App_Data contents and any packages.config are
+        ' left out of the sync.
+        sourceOptions.SkipDirectory("\\App_Data")
+        sourceOptions.SkipFile(".*packages\.config$")
+
+        ' These extensions are off on both sides, so the sync does not follow links to the app
+        ' pool, content or certificates.
+        For Each options In New DeploymentBaseOptions() {sourceOptions, destinationOptions}
+            For Each extension In options.LinkExtensions.Where(
+                Function(e) e.Name = "AppPoolExtension" OrElse e.Name = "ContentExtension" OrElse e.Name = "CertificateExtension")
+                extension.Enabled = False
+            Next
+        Next
+
+        Using deploymentObject = DeploymentManager.CreateObject(DeploymentWellKnownProvider.Package, packagePath, sourceOptions)
+            ' Files on the server that the package lacks are kept.
+            Dim syncOptions = New DeploymentSyncOptions With {
+                .DoNotDelete = True
+            }
+            ' Deploys into the application IisService finds for fcportable_asp_v2, not the name
+            ' stored in the package.
+            deploymentObject.SyncParameters("IIS Web Application Name").Value = IisService.FindApplication(FcpAspApplicationName)
+            ' Auto with an empty path takes the destination from the package parameters.
+            Dim changeSummary = deploymentObject.SyncTo(DeploymentWellKnownProvider.Auto, "", destinationOptions, syncOptions)
+        End Using
+
+        ' The work above is synchronous, so the returned task is already complete.
+        Return Task.FromResult(0)
+
+    End Function
+
+    Protected Overridable Function CreateBinaryMigration(
+        serverInstanceName As String, databaseName As String) As ZalteRo.BinaryMigration
+
+        Return New ZalteRo.BinaryMigration(serverInstanceName, databaseName)
+    End Function
+
+    ''' <summary>
+    ''' Traces from both source and destination go to the console and to the log.
+    ''' </summary>
+    Protected Overridable Sub Trace(sender As Object, e As DeploymentTraceEventArgs)
+        Console.WriteLine(e.Message)
+        LoggerHelper.Instance.WriteInfo(e.Message)
+    End Sub
+
+End Class
