@@ -1,7 +1,8 @@
 ' Stand-in for the framework's System.Management queries (WMI), which Mono does not implement.
 ' A WQL query "SELECT * FROM FileStreamSettings [WHERE InstanceName='<name>']" lists the SQL
 ' Server instances of the stand-ins' settings file (sections MSSQL$<INSTANCE>, or MSSQLSERVER
-' for the default instance) with the FILESTREAM setting recorded there.
+' for the default instance), and the asked-for instance when a running SQL Server stand-in serves
+' it, with the FILESTREAM setting recorded there.
 Imports System.Collections
 Imports System.Collections.Generic
 Imports System.ComponentModel
@@ -42,8 +43,14 @@ Namespace System.Management
             If Not match.Success OrElse Not String.Equals(match.Groups(1).Value, "FileStreamSettings", StringComparison.OrdinalIgnoreCase) Then
                 Throw New NotSupportedException("The WMI stand-in serves only SELECT * FROM FileStreamSettings, not " & _query.QueryString & ".")
             End If
+            Dim sections = StandInSettings.ReadSections()
+            Dim wanted = If(match.Groups(2).Success, Regex.Replace(match.Groups(3).Value, "\\(.)", "$1"), Nothing)
+            If wanted IsNot Nothing AndAlso String.Equals(match.Groups(2).Value, "InstanceName", StringComparison.OrdinalIgnoreCase) AndAlso
+                Not sections.ContainsKey("MSSQL$" & wanted) AndAlso StandInSettings.BrowserPort(wanted) > 0 Then
+                sections.Add("MSSQL$" & wanted, New Dictionary(Of String, String)())
+            End If
             Dim found = New List(Of ManagementObject)()
-            For Each section In StandInSettings.ReadSections()
+            For Each section In sections
                 Dim instanceName As String
                 If section.Key.StartsWith("MSSQL$", StringComparison.OrdinalIgnoreCase) Then
                     instanceName = section.Key.Substring(6)
@@ -53,10 +60,7 @@ Namespace System.Management
                     Continue For
                 End If
                 Dim item = ManagementObject.FileStreamSettings(section.Key, instanceName, section.Value)
-                If match.Groups(2).Success Then
-                    Dim wanted = Regex.Replace(match.Groups(3).Value, "\\(.)", "$1")
-                    If Not String.Equals(Convert.ToString(item.GetPropertyValue(match.Groups(2).Value)), wanted, StringComparison.OrdinalIgnoreCase) Then Continue For
-                End If
+                If wanted IsNot Nothing AndAlso Not String.Equals(Convert.ToString(item.GetPropertyValue(match.Groups(2).Value)), wanted, StringComparison.OrdinalIgnoreCase) Then Continue For
                 found.Add(item)
             Next
             Return New ManagementObjectCollection(found)

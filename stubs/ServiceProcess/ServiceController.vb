@@ -1,9 +1,11 @@
 ' Stand-in for the framework's System.ServiceProcess.ServiceController (the Windows service
 ' manager), which Mono does not implement. The services are the sections of the stand-ins'
-' settings file (StandInSettings.vb): one with an address (a SQL Server stand-in instance,
-' MSSQL$<INSTANCE>) is Running while something answers on that TCP address and Stopped
-' otherwise, and Start() runs its start command; any other one (e.g. MsDepSvc) keeps its state
-' under "status" in the file, and Start() writes Running there.
+' settings file (StandInSettings.vb): one with an address is Running while something answers on
+' that TCP address and Stopped otherwise, and Start() runs its start command. MSSQL$<INSTANCE>
+' without an address is found through SQL Browser (UDP 1434 on 127.0.0.1), which the SQL Server
+' stand-in serving that instance answers, so a running stand-in's instance is Running even when
+' the file does not name it. Any other service (e.g. MsDepSvc) keeps its state under "status" in
+' the file, and Start() writes Running there.
 Imports System.ComponentModel
 Imports System.Diagnostics
 Imports System.Linq
@@ -35,9 +37,9 @@ Namespace System.ServiceProcess
         Public ReadOnly Property Status As ServiceControllerStatus
             Get
                 Dim settings = Find()
-                Dim address As String = Nothing
-                If settings.TryGetValue("address", address) Then
-                    Return If(Answers(address), ServiceControllerStatus.Running, ServiceControllerStatus.Stopped)
+                Dim address = TcpAddress(settings)
+                If address IsNot Nothing Then
+                    Return If(address.Length > 0 AndAlso Answers(address), ServiceControllerStatus.Running, ServiceControllerStatus.Stopped)
                 End If
                 Dim state As String = Nothing
                 If Not settings.TryGetValue("status", state) Then Return ServiceControllerStatus.Stopped
@@ -45,15 +47,14 @@ Namespace System.ServiceProcess
             End Get
         End Property
 
-        ''' <summary>Runs the start command and waits until the address answers.</summary>
+        ''' <summary>Runs the start command and waits until the service answers.</summary>
         Public Sub Start()
             Dim settings = Find()
-            Dim address As String = Nothing
-            If Not settings.TryGetValue("address", address) Then
+            If TcpAddress(settings) Is Nothing Then
                 SetValue(_name, "status", ServiceControllerStatus.Running.ToString())
                 Return
             End If
-            If Answers(address) Then Return
+            If Status = ServiceControllerStatus.Running Then Return
             Dim command As String = Nothing
             If Not settings.TryGetValue("start", command) OrElse command.Length = 0 Then
                 Throw New InvalidOperationException("Cannot start service " & _name & ": the settings file " & SettingsPath() & " gives no start command.")
@@ -66,9 +67,9 @@ Namespace System.ServiceProcess
                 shell.WaitForExit()
             End Using
             Dim deadline = Environment.TickCount + StartTimeoutMilliseconds
-            Do Until Answers(address)
+            Do Until Status = ServiceControllerStatus.Running
                 If Environment.TickCount - deadline > 0 Then
-                    Throw New InvalidOperationException("Cannot start service " & _name & ": nothing answers on " & address & ".")
+                    Throw New InvalidOperationException("Cannot start service " & _name & ": it does not answer after its start command.")
                 End If
                 Thread.Sleep(200)
             Loop
@@ -76,10 +77,26 @@ Namespace System.ServiceProcess
 
         Private Function Find() As Dictionary(Of String, String)
             Dim settings As Dictionary(Of String, String) = Nothing
-            If _name Is Nothing OrElse Not ReadSections().TryGetValue(_name, settings) Then
-                Throw New InvalidOperationException("Service " & _name & " was not found on computer '.'.")
-            End If
-            Return settings
+            If _name IsNot Nothing AndAlso ReadSections().TryGetValue(_name, settings) Then Return settings
+            ' An instance that a running SQL Server stand-in serves counts as installed.
+            If IsSqlInstance() AndAlso BrowserPort(_name.Substring(6)) > 0 Then Return New Dictionary(Of String, String)()
+            Throw New InvalidOperationException("Service " & _name & " was not found on computer '.'.")
+        End Function
+
+        ''' <summary>
+        ''' The TCP address the service answers on: the settings' address, else for MSSQL$INSTANCE
+        ''' the port SQL Browser gives ("" when none does); Nothing for a service with a kept state.
+        ''' </summary>
+        Private Function TcpAddress(settings As Dictionary(Of String, String)) As String
+            Dim address As String = Nothing
+            If settings.TryGetValue("address", address) Then Return address
+            If Not IsSqlInstance() Then Return Nothing
+            Dim port = BrowserPort(_name.Substring(6))
+            Return If(port > 0, "127.0.0.1:" & port, "")
+        End Function
+
+        Private Function IsSqlInstance() As Boolean
+            Return _name IsNot Nothing AndAlso _name.Length > 6 AndAlso _name.StartsWith("MSSQL$", StringComparison.OrdinalIgnoreCase)
         End Function
 
         ''' <summary>True when a TCP connection to host:port (or host,port) is accepted.</summary>

@@ -9,8 +9,11 @@
 '   filestream_share_name = SQLFS_VELTATIXV6
 '   [MsDepSvc]
 '   status = Stopped                   (a service without address keeps its state here)
+' MSSQL$<INSTANCE> without an address answers on the port SQL Browser gives for it (BrowserPort).
 Imports System.Collections.Generic
 Imports System.IO
+Imports System.Net
+Imports System.Net.Sockets
 Imports System.Text
 
 Namespace StandIns
@@ -71,6 +74,30 @@ Namespace StandIns
                 WriteLines(lines)
             End SyncLock
         End Sub
+
+        ''' <summary>The TCP port SQL Browser on 127.0.0.1 gives for the instance, 0 when none answers.</summary>
+        Friend Function BrowserPort(instance As String) As Integer
+            Try
+                Using udp = New UdpClient()
+                    udp.Client.ReceiveTimeout = 1000
+                    Dim request = New List(Of Byte) From {4}
+                    request.AddRange(Encoding.ASCII.GetBytes(instance))
+                    request.Add(0)
+                    udp.Send(request.ToArray(), request.Count, New IPEndPoint(IPAddress.Loopback, 1434))
+                    Dim from As IPEndPoint = Nothing
+                    Dim reply = udp.Receive(from)
+                    If reply.Length < 3 OrElse reply(0) <> 5 Then Return 0
+                    ' ServerName;..;InstanceName;..;IsClustered;..;Version;..;tcp;PORT;;
+                    Dim fields = Encoding.ASCII.GetString(reply, 3, reply.Length - 3).Split(";"c)
+                    For i = 0 To fields.Length - 2 Step 2
+                        If fields(i) = "InstanceName" AndAlso Not String.Equals(fields(i + 1), instance, StringComparison.OrdinalIgnoreCase) Then Return 0
+                        If fields(i) = "tcp" Then Return Integer.Parse(fields(i + 1))
+                    Next
+                End Using
+            Catch ex As SocketException
+            End Try
+            Return 0
+        End Function
 
         Private Function ReadLines() As List(Of String)
             Dim file = SettingsPath()
