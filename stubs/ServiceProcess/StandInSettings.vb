@@ -83,7 +83,9 @@ Namespace StandIns
                     Dim request = New List(Of Byte) From {4}
                     request.AddRange(Encoding.ASCII.GetBytes(instance))
                     request.Add(0)
-                    udp.Send(request.ToArray(), request.Count, New IPEndPoint(IPAddress.Loopback, 1434))
+                    ' Connected, so a closed port fails at once instead of after the timeout.
+                    udp.Connect(IPAddress.Loopback, 1434)
+                    udp.Send(request.ToArray(), request.Count)
                     Dim from As IPEndPoint = Nothing
                     Dim reply = udp.Receive(from)
                     If reply.Length < 3 OrElse reply(0) <> 5 Then Return 0
