@@ -1,0 +1,1 @@
+<%@ Application Language="C#" Inherits="fcportable_asp.Global_asax" %>
