@@ -4,7 +4,10 @@ Imports Newtonsoft.Json.Linq
 ''' <summary>
 ''' JSON の変換（読込結果のエンコードとリクエスト本文のデコード）
 ''' </summary>
-''' <remarks>Newtonsoft.Json を下に使う。オブジェクトは Hashtable、配列は ArrayList に戻す。</remarks>
+''' <remarks>
+''' Newtonsoft.Json を下に使う。デコードはオブジェクトを Hashtable、配列を ArrayList、
+''' null を Nothing、そのほかの値を文字列に戻す（呼び出し側は値を文字列として扱う）。
+''' </remarks>
 Public Module JSON
 
     ''' <summary>
@@ -38,8 +41,10 @@ Public Module JSON
                     list.Add(ToObject(item))
                 Next
                 Return list
+            Case JTokenType.Null, JTokenType.Undefined
+                Return Nothing
             Case Else
-                Return CType(token, JValue).Value
+                Return Convert.ToString(CType(token, JValue).Value, Globalization.CultureInfo.InvariantCulture)
         End Select
     End Function
 
