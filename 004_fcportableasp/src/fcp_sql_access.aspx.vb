@@ -45,15 +45,15 @@ Public Class fcp_sql_access
 
     ''' <summary>
     ''' POST送信と、GET送信を読み込む。
-    ''' また　Httpヘッダーに入っていないキーは、返信されない。
+    ''' また　Httpヘッダーに入っていないキーは、空文字を返す。
     ''' </summary>
     ''' <param name="query"></param>
     ''' <returns></returns>
     Private Function RequestStringByContentType(query As String) As String
         If Request.ContentType = "text/json" Then
-            Return Request.QueryString(query)
+            Return If(Request.QueryString(query), "")
         Else
-            Return Request.Form(query)
+            Return If(Request.Form(query), "")
         End If
     End Function
 
