@@ -41,6 +41,8 @@ Friend Class Executor
         If Conn IsNot Nothing Then Conn.Dispose()
         Conn = Srv.Connect(name, Me)
         Database = name
+        Run("ATTACH DATABASE ':memory:' AS [sys]")
+        Run("ATTACH DATABASE ':memory:' AS [INFORMATION_SCHEMA]")
         attached.Clear() : textColumns = Nothing : savepoints.Clear()
     End Sub
 
@@ -72,7 +74,11 @@ Friend Class Executor
     End Sub
 
     ''' <summary>Runs a batch; False after an error (the ERROR token is written).</summary>
+    Public CurrentParams As Dictionary(Of String, Object)
+    Private Shared ReadOnly Trace As Boolean = Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_TRACE") = "1"
+
     Function Execute(text As String, params As Dictionary(Of String, Object), w As TokenWriter, done As Integer) As Boolean
+        CurrentParams = params
         Dim stmts = TSql.Split(TSql.Tokenize(text))
         Dim i = 0
         Try
@@ -252,6 +258,7 @@ Friend Class Executor
     Private Sub Sqlite(st As List(Of Token), params As Dictionary(Of String, Object), w As TokenWriter, done As Integer)
         catalogs.Clear()
         Dim sql = TSql.Rewrite(st, Me)
+        If Trace Then Console.Error.WriteLine("[{0}] {1}", Database, sql)
         If catalogs.Count > 0 Then Catalog.Fill(Me, catalogs)
         Dim head = If(st(0).Kind = "W"c, st(0).Text.ToUpperInvariant(), "")
         If fmtOnly AndAlso head <> "SELECT" Then Return
@@ -291,6 +298,21 @@ Friend Class Executor
         tableInfo(key) = dt
         Return dt
     End Function
+
+    ''' <summary>Writes a result set built here (procedures, RESTORE ... ONLY) with declared column types.</summary>
+    Friend Sub WriteRows(w As TokenWriter, done As Integer, names As String(), decls As String(), rows As List(Of Object()))
+        Dim cols As New List(Of Column)
+        For i = 0 To names.Length - 1
+            Dim c As New Column With {.Name = names(i)}
+            TypeMap.Apply(c, decls(i), rows, i)
+            cols.Add(c)
+        Next
+        w.ColMetadata(cols)
+        For Each r In rows
+            w.Row(cols, r)
+        Next
+        w.Done(done, 1 Or If(noCount, 0, &H10), &HC1, rows.Count)
+    End Sub
 
     Private Sub WriteResult(r As SqliteDataReader, w As TokenWriter, done As Integer)
         Dim schema = r.GetSchemaTable()

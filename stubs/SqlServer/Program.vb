@@ -27,7 +27,7 @@ Module Program
         Next
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
         Directory.CreateDirectory(data)
-        Dim srv As New Server(Path.GetFullPath(data), user, password)
+        Dim srv As New Server(Path.GetFullPath(data), user, password, instances.FirstOrDefault())
         srv.FindDatabase("master")
         Dim listener As New TcpListener(IPAddress.Loopback, port)
         listener.Start()

@@ -13,8 +13,10 @@ Friend Class Server
     Private Const Loose As CompareOptions = CompareOptions.IgnoreCase Or CompareOptions.IgnoreKanaType Or CompareOptions.IgnoreWidth
     Public Shared ReadOnly Version As String = "15.0.2000.5"
 
-    Sub New(dir As String, acceptedUser As String, acceptedPassword As String)
-        DataDir = dir : user = acceptedUser : password = acceptedPassword
+    Public ReadOnly Instance As String
+
+    Sub New(dir As String, acceptedUser As String, acceptedPassword As String, instanceName As String)
+        DataDir = dir : user = acceptedUser : password = acceptedPassword : Instance = instanceName
     End Sub
 
     ''' <summary>Any login when none is configured, else that user (any case) with that password.</summary>
@@ -51,8 +53,17 @@ Friend Class Server
         Dim c As New SqliteConnection("Data Source=" & FilePath(db) & ";Pooling=False;Default Timeout=30")
         c.Open()
         c.CreateCollation("SQLSERVER", Function(a As String, b As String) Ja.Compare(a, b, Loose))
+        c.CreateCollation("SQLDATE", AddressOf CompareDates)
         Functions.Register(c, Me, ex)
         Return c
+    End Function
+
+    ''' <summary>datetime columns compare as dates, whatever text form they were written in.</summary>
+    Private Shared Function CompareDates(a As String, b As String) As Integer
+        If a = b Then Return 0
+        Dim x, y As Date
+        If TypeMap.TryParseDate(a, x) AndAlso TypeMap.TryParseDate(b, y) Then Return x.CompareTo(y)
+        Return String.CompareOrdinal(a, b)
     End Function
 
     ''' <summary>The number and text SQL Server would give for this failure.</summary>
@@ -114,10 +125,32 @@ Friend Module Functions
         c.CreateFunction("db_id", Function() CLng(srv.Databases().IndexOf(ex.Database) + 1))
         c.CreateFunction("db_id", Function(n As String) If(srv.FindDatabase(n) Is Nothing, CType(Nothing, Long?), srv.Databases().IndexOf(srv.FindDatabase(n)) + 1))
         c.CreateFunction("object_id", Function(n As String) Catalog.ObjectId(ex, n))
+        c.CreateFunction("object_id", Function(n As String, type As String) Catalog.ObjectId(ex, n))
+        c.CreateFunction("col_length", Function(t As String, n As String) ColLength(ex, t, n))
         c.CreateFunction("serverproperty", Function(n As String) Catalog.ServerProperty(ex, n))
         c.CreateFunction("convert_", Function(t As String, v As Object) ConvertTo(t, v, 0))
         c.CreateFunction("convert_", Function(t As String, v As Object, style As Long) ConvertTo(t, v, style))
     End Sub
+
+    Private Function ColLength(ex As Executor, table As String, column As String) As Long?
+        Using cmd = ex.Conn.CreateCommand()
+            cmd.CommandText = "SELECT type FROM pragma_table_info(@t, 'main') WHERE name = @c COLLATE NOCASE"
+            cmd.Parameters.AddWithValue("@t", table.Replace("[", "").Replace("]", "").Replace("dbo.", ""))
+            cmd.Parameters.AddWithValue("@c", column)
+            Dim decl = TryCast(cmd.ExecuteScalar(), String)
+            If decl Is Nothing Then Return Nothing
+            Dim c As New Column()
+            TypeMap.Apply(c, decl, New List(Of Object()), 0)
+            Select Case c.Kind
+                Case "int" : Return 4
+                Case "bit" : Return 1
+                Case "guid" : Return 16
+                Case "decimal" : Return 17
+                Case "nvarchar", "varbinary" : Return c.MaxLength
+                Case Else : Return 8
+            End Select
+        End Using
+    End Function
 
     Private Function DateAdd(part As String, n As Long, d As Date) As Date
         Select Case part.ToLowerInvariant()
@@ -166,7 +199,7 @@ Friend Module Functions
                 Dim s = Str(v)
                 If TypeOf v Is Byte() Then s = Text.Encoding.Unicode.GetString(CType(v, Byte()))
                 Dim d As Date
-                If style <> 0 AndAlso TypeOf v Is String AndAlso Date.TryParseExact(CStr(v).Trim(), {"yyyy-MM-dd HH:mm:ss.FFFFFFF", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd"}, Inv, DateTimeStyles.None, d) Then
+                If style <> 0 AndAlso TypeOf v Is String AndAlso TypeMap.TryParseDate(CStr(v), d) Then
                     Select Case style
                         Case 112 : s = d.ToString("yyyyMMdd", Inv)
                         Case 111 : s = d.ToString("yyyy/MM/dd", Inv)

@@ -36,6 +36,8 @@ Friend Class Session
         Catch ex As IOException
         Catch ex As SocketException
         Catch ex As ObjectDisposedException
+        Catch ex As Exception
+            Console.Error.WriteLine("SQL Server stand-in: connection ended by " & ex.ToString())
         Finally
             If db IsNot Nothing Then db.Dispose()
             tcp.Close()

@@ -196,6 +196,8 @@ Friend Module TSql
         "STATISTICS_NORECOMPUTE", "IGNORE_DUP_KEY", "ALLOW_ROW_LOCKS", "ALLOW_PAGE_LOCKS", "FILLFACTOR", "DATA_COMPRESSION", "OPTIMIZE_FOR_SEQUENTIAL_KEY"}
     Private ReadOnly StringTypes As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
         "nvarchar", "varchar", "nchar", "char", "ntext", "text", "sysname"}
+    Private ReadOnly DateTypes As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
+        "datetime", "datetime2", "smalldatetime", "date"}
 
     ''' <summary>Rewrites one statement into SQLite's dialect.</summary>
     Function Rewrite(src As List(Of Token), ctx As Executor) As String
@@ -224,6 +226,7 @@ Friend Module TSql
             i += 1
         End While
 
+        SelectAliases(t)
         Dim limits As New Dictionary(Of Integer, List(Of Token))
         Dim depth = 0
         i = 0
@@ -300,7 +303,7 @@ Friend Module TSql
                 t(i + 2) = New Token("S"c, t(i + 2).Text.ToLowerInvariant())
             ElseIf k.IsWord("TRUNCATE") AndAlso i + 1 < t.Count AndAlso t(i + 1).IsWord("TABLE") Then
                 k.Text = "DELETE" : t(i + 1).Text = "FROM"
-            ElseIf k.IsWord("COLLATE") AndAlso i + 1 < t.Count Then
+            ElseIf k.IsWord("COLLATE") AndAlso i + 1 < t.Count AndAlso Not t(i + 1).IsWord("SQLDATE", "SQLSERVER", "BINARY", "NOCASE") Then
                 t(i + 1) = New Token("W"c, If(t(i + 1).Text.ToUpperInvariant().Contains("_CS"), "BINARY", "SQLSERVER"))
             ElseIf k.Is_("+") AndAlso i > 0 AndAlso i + 1 < t.Count AndAlso (t(i - 1).Kind = "S"c OrElse t(i + 1).Kind = "S"c OrElse ctx.IsText(t(i - 1)) OrElse ctx.IsText(t(i + 1))) Then
                 MarkConcat(t, i)
@@ -311,6 +314,52 @@ Friend Module TSql
         End While
         If limits.ContainsKey(0) Then t.AddRange(limits(0))
         Return Join(t)
+    End Function
+
+    ''' <summary>Select-list items "alias = expression" become "expression AS alias".</summary>
+    Private Sub SelectAliases(t As List(Of Token))
+        For s = t.Count - 1 To 0 Step -1
+            If Not t(s).IsWord("SELECT") Then Continue For
+            Dim starts As New List(Of Integer) From {s + 1}
+            Dim j = s + 1
+            While j < t.Count
+                If t(j).Is_("(") Then j = Closing(t, j) + 1 : Continue While
+                If t(j).Is_(")") OrElse t(j).IsWord("FROM", "WHERE", "INTO", "UNION", "ORDER", "GROUP", "HAVING", "EXCEPT", "INTERSECT") Then Exit While
+                If t(j).Is_(",") Then starts.Add(j + 1)
+                j += 1
+            End While
+            starts.Add(j + 1)
+            For n = starts.Count - 2 To 0 Step -1
+                Dim a = starts(n), e = starts(n + 1) - 1
+                While a < e AndAlso t(a).IsWord("DISTINCT", "ALL", "TOP")
+                    If t(a).IsWord("TOP") Then a = If(t(a + 1).Is_("("), Closing(t, a + 1), a + 1)
+                    a += 1
+                End While
+                If a + 2 < e AndAlso t(a).IsName AndAlso t(a + 1).Is_("=") Then
+                    Dim name = t(a)
+                    t.RemoveRange(a, 2)
+                    t.InsertRange(e - 2, {New Token("W"c, "AS"), name})
+                ElseIf e > a AndAlso Not t(a).Kind = "V"c AndAlso Not IsPlainColumn(t, a, e) AndAlso Not HasAlias(t, a, e) Then
+                    ' SQL Server names an expression column ""
+                    t.InsertRange(e, {New Token("W"c, "AS"), New Token("Q"c, "")})
+                End If
+            Next
+        Next
+    End Sub
+
+    Private Function IsPlainColumn(t As List(Of Token), a As Integer, e As Integer) As Boolean
+        For j = a To e - 1
+            Dim even = (j - a) Mod 2 = 0
+            If even AndAlso Not (t(j).IsName OrElse t(j).Is_("*")) Then Return False
+            If Not even AndAlso Not t(j).Is_(".") Then Return False
+        Next
+        Return (e - a) Mod 2 = 1
+    End Function
+
+    Private Function HasAlias(t As List(Of Token), a As Integer, e As Integer) As Boolean
+        If e - a < 2 OrElse Not t(e - 1).IsName OrElse t(e - 1).IsWord("END", "NULL") Then Return False
+        Dim p = t(e - 2)
+        Return p.IsWord("AS") OrElse p.Is_(")") OrElse p.Kind = "S"c OrElse p.Kind = "N"c OrElse (p.IsName AndAlso Not p.IsWord("ELSE", "THEN", "DISTINCT", "SELECT"))
     End Function
 
     ''' <summary>Turns '+' into '||' along one expression once one of its operands is text.</summary>
@@ -371,11 +420,11 @@ Friend Module TSql
                 Return typeAt + 3
             End If
             Return i - 1
-        ElseIf k.Kind = "W"c AndAlso StringTypes.Contains(k.Text) AndAlso i > 0 AndAlso t(i - 1).IsName AndAlso i > 1 AndAlso (t(i - 2).Is_(",") OrElse t(i - 2).Is_("(") OrElse t(i - 2).IsWord("ADD", "COLUMN")) Then
+        ElseIf k.Kind = "W"c AndAlso (StringTypes.Contains(k.Text) OrElse DateTypes.Contains(k.Text)) AndAlso i > 0 AndAlso t(i - 1).IsName AndAlso i > 1 AndAlso (t(i - 2).Is_(",") OrElse t(i - 2).Is_("(") OrElse t(i - 2).IsWord("ADD", "COLUMN")) Then
             Dim e = i
             If i + 1 < t.Count AndAlso t(i + 1).Is_("(") Then e = Closing(t, i + 1)
             If e + 1 >= t.Count OrElse Not t(e + 1).IsWord("COLLATE") Then
-                t.InsertRange(e + 1, {New Token("W"c, "COLLATE"), New Token("W"c, "SQLSERVER")})
+                t.InsertRange(e + 1, {New Token("W"c, "COLLATE"), New Token("W"c, If(DateTypes.Contains(k.Text), "SQLDATE", "SQLSERVER"))})
             End If
         End If
         Return i

@@ -16,6 +16,10 @@ Friend Module TypeMap
         Return Date.ParseExact(s.Trim(), DateFormats, Inv, DateTimeStyles.AllowWhiteSpaces)
     End Function
 
+    Function TryParseDate(s As String, ByRef d As Date) As Boolean
+        Return Date.TryParseExact(s.Trim(), DateFormats, Inv, DateTimeStyles.AllowWhiteSpaces, d)
+    End Function
+
     ''' <summary>The stand-in's type kind for a declared type such as "nvarchar(50)" or "decimal(18,2)".</summary>
     Function Kind(decl As String) As String
         Dim name = BaseName(decl)
@@ -114,6 +118,7 @@ Friend Module TypeMap
                 End If
                 Return CDbl(v) <> 0
             Case "datetime"
+                If TypeOf v Is Date Then Return v
                 If TypeOf v Is String Then Return ParseDate(CStr(v))
                 If TypeOf v Is Byte() Then Throw New InvalidCastException()
                 Return New Date(1900, 1, 1).AddDays(CDbl(v))
