@@ -257,6 +257,7 @@ Friend Class Executor
 
     Private Sub Sqlite(st As List(Of Token), params As Dictionary(Of String, Object), w As TokenWriter, done As Integer)
         catalogs.Clear()
+        hiddenCount = If(browse, AddHiddenKeys(st), 0)
         Dim sql = TSql.Rewrite(st, Me)
         If Trace Then Console.Error.WriteLine("[{0}] {1}", Database, sql)
         If catalogs.Count > 0 Then Catalog.Fill(Me, catalogs)
@@ -281,6 +282,45 @@ Friend Class Executor
             End Using
         End Using
     End Sub
+
+    Private hiddenCount As Integer
+
+    ''' <summary>Browse mode (KeyInfo): a single-table SELECT gets the primary key columns it leaves out, sent hidden.</summary>
+    Private Function AddHiddenKeys(st As List(Of Token)) As Integer
+        If Not st(0).IsWord("SELECT") OrElse st.Any(Function(t) t.IsWord("DISTINCT", "GROUP", "UNION", "JOIN", "INTO")) Then Return 0
+        Dim d = 0, from = -1
+        For i = 0 To st.Count - 1
+            If st(i).Is_("(") Then d += 1
+            If st(i).Is_(")") Then d -= 1
+            If d = 0 AndAlso st(i).IsWord("FROM") Then from = i : Exit For
+        Next
+        If from < 0 OrElse from + 1 >= st.Count OrElse Not st(from + 1).IsName Then Return 0
+        Dim at = from + 1
+        While at + 2 < st.Count AndAlso st(at + 1).Is_(".") : at += 2 : End While
+        Dim table = st(at).Text, tableAlias = table
+        Dim nxt = at + 1
+        If nxt < st.Count AndAlso st(nxt).IsWord("AS") Then nxt += 1
+        If nxt < st.Count AndAlso st(nxt).IsName AndAlso Not st(nxt).IsWord("WHERE", "ORDER", "WITH", "OPTION", "FOR", "HAVING") Then tableAlias = st(nxt).Text : nxt += 1
+        If nxt < st.Count AndAlso st(nxt).Is_(",") Then Return 0
+        Dim listed = st.GetRange(1, from - 1)
+        If listed.Any(Function(t) t.Is_("*")) Then Return 0
+        Dim keys As New List(Of String)
+        Using cmd = Conn.CreateCommand()
+            cmd.CommandText = "SELECT name FROM pragma_table_info(@t, 'main') WHERE pk > 0 ORDER BY pk"
+            cmd.Parameters.AddWithValue("@t", table)
+            Using r = cmd.ExecuteReader()
+                While r.Read()
+                    Dim k = r.GetString(0)
+                    If Not listed.Any(Function(t) t.IsName AndAlso String.Equals(t.Text, k, StringComparison.OrdinalIgnoreCase)) Then keys.Add(k)
+                End While
+            End Using
+        End Using
+        For Each k In keys
+            st.InsertRange(from, {New Token("P"c, ","), New Token("Q"c, tableAlias), New Token("P"c, "."), New Token("Q"c, k)})
+            from += 4
+        Next
+        Return keys.Count
+    End Function
 
     Private Function Info(catalogName As String, table As String) As DataTable
         Dim key = catalogName & "." & table
@@ -345,6 +385,7 @@ Friend Class Executor
                 If cat = "main" OrElse attached.ContainsKey(cat) Then c.BaseTable = table : c.BaseColumn = colName
             End If
             TypeMap.Apply(c, decl, rows, i)
+            c.Hidden = i >= r.FieldCount - hiddenCount
             Dim ord = i
             c.Nullable = Not notNull OrElse rows.Any(Function(v) IsDBNull(v(ord)))
             cols.Add(c)

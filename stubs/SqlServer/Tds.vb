@@ -15,6 +15,7 @@ Friend Class Column
     Public BaseColumn As String
     Public IsKey As Boolean
     Public IsIdentity As Boolean
+    Public Hidden As Boolean
 End Class
 
 ''' <summary>Reads and writes whole TDS messages over one socket.</summary>
@@ -151,7 +152,7 @@ Friend Class TokenWriter
         B(&H81) : U16(cols.Count)
         For Each c In cols
             I32(0)
-            Dim flags = If(c.Nullable, 1, 0) Or If(c.BaseTable IsNot Nothing, 8, 0) Or If(c.IsIdentity, &H10, 0) Or If(c.IsKey, &H4000, 0)
+            Dim flags = If(c.Nullable, 1, 0) Or If(c.BaseTable IsNot Nothing, 8, 0) Or If(c.IsIdentity, &H10, 0) Or If(c.IsKey, &H4000, 0) Or If(c.Hidden, &H2000, 0)
             U16(flags)
             Select Case c.Kind
                 Case "int" : If c.Nullable Then B(&H26) : B(4) Else B(&H38)
@@ -188,7 +189,7 @@ Friend Class TokenWriter
                             Else
                                 Dim different = Not String.Equals(c.BaseColumn, c.Name, StringComparison.Ordinal)
                                 t.B(tables.IndexOf(c.BaseTable) + 1)
-                                t.B(If(c.IsKey, 8, 0) Or If(different, &H20, 0))
+                                t.B(If(c.IsKey, 8, 0) Or If(c.Hidden, &H10, 0) Or If(different, &H20, 0))
                                 If different Then t.BVarChar(c.BaseColumn)
                             End If
                         Next
