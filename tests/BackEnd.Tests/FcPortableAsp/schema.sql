@@ -1,0 +1,27 @@
+-- fcportableasp tests: the tables the page reads and writes, with a few rows.
+CREATE TABLE K_管理情報 (利用者_基本_更新日 datetime NULL);
+INSERT INTO K_管理情報 VALUES ('2020-01-01 00:00:00');
+CREATE TABLE M_登録情報_職員 (更新キー uniqueidentifier NULL, 職員コード nvarchar(10), 職員名称_姓F nvarchar(20), 職員名称_名F nvarchar(20), パスワード変更日 nvarchar(20) NULL, 有効フラグ nvarchar(1), 権限_居宅介護支援版 nvarchar(1) NULL, 権限_訪問介護 nvarchar(1) NULL, 権限_訪問入浴 nvarchar(1) NULL, 権限_訪問看護 nvarchar(1) NULL, 権限_訪問リハ nvarchar(1) NULL, 権限_通所介護 nvarchar(1) NULL, 権限_通所リハ nvarchar(1) NULL, 権限_福祉用具 nvarchar(1) NULL, 権限_夜間訪問 nvarchar(1) NULL, 権限_認知通所 nvarchar(1) NULL, 権限_小規模多 nvarchar(1) NULL, 権限_療養指導 nvarchar(1) NULL, 権限_認知GH nvarchar(1) NULL, 権限_特定施設 nvarchar(1) NULL, 権限_短期生活 nvarchar(1) NULL, 権限_短期老健 nvarchar(1) NULL, 権限_保健施設 nvarchar(1) NULL, 権限_福祉施設 nvarchar(1) NULL, 権限_小規模特養 nvarchar(1) NULL, レコード削除情報 nvarchar(50) NULL, レコード更新情報 datetime NULL, レコード作成情報 datetime NULL, 更新ユーザー情報 nvarchar(20) NULL);
+INSERT INTO M_登録情報_職員 (職員コード, 職員名称_姓F, 職員名称_名F, パスワード変更日, 有効フラグ, 権限_小規模特養) VALUES (N'S01', N'ヤマダ', N'ハナコ', N'20261201', N'1', N'1');
+INSERT INTO M_登録情報_職員 (職員コード, 職員名称_姓F, 職員名称_名F, 有効フラグ, 権限_通所介護) VALUES (N'S02', N'アオキ', N'タロウ', N'1', N'1');
+INSERT INTO M_登録情報_職員 (職員コード, 職員名称_姓F, 職員名称_名F, 有効フラグ, レコード削除情報) VALUES (N'S03', N'イトウ', N'ジロウ', N'1', N'削除 2026-01-01');
+CREATE TABLE M_登録情報_部屋 (コード nvarchar(8), 棟名 nvarchar(20), 部屋名称 nvarchar(20), 表示用通番 int NULL, 備考 nvarchar(50) NULL, レコード削除情報 nvarchar(50) NULL);
+INSERT INTO M_登録情報_部屋 (コード, 棟名, 部屋名称, 表示用通番, 備考) VALUES (N'R0000101', N'本館', N'さくら101', 1, N'さくらユニット');
+INSERT INTO M_登録情報_部屋 (コード, 棟名, 部屋名称, 表示用通番, 備考) VALUES (N'R0000102', N'本館', N'さくら102', 2, N'さくらユニット');
+CREATE TABLE M_利用者_個人 (PK_利用者 nvarchar(10), 氏名 nvarchar(20), 写真データKey nvarchar(50) NULL, 有効フラグ nvarchar(1), サービス計画書_支援経過_最終更新日 datetime NULL, サービス計画書_支援経過_回数 int NULL, レコード削除情報 nvarchar(50) NULL, レコード更新情報 datetime NULL, レコード作成情報 datetime NULL, 更新ユーザー情報 nvarchar(20) NULL);
+INSERT INTO M_利用者_個人 (PK_利用者, 氏名, 写真データKey, 有効フラグ) VALUES (N'U001', N'佐藤 一郎', N'写真U001', N'1');
+INSERT INTO M_利用者_個人 (PK_利用者, 氏名, 有効フラグ) VALUES (N'U002', N'鈴木 花子', N'1');
+CREATE TABLE T_施設利用管理_部屋予約 (更新キー uniqueidentifier, FK_利用者 nvarchar(10), FK_部屋コード nvarchar(12), 開始日 datetime, 終了日 datetime, 予約確定フラグ int, レコード削除情報 nvarchar(50) NULL);
+INSERT INTO T_施設利用管理_部屋予約 VALUES ('11111111-1111-1111-1111-111111111111', N'U001', N'R0000101-1', '2026-11-01 00:00:00', '2027-03-31 00:00:00', 1, NULL);
+INSERT INTO T_施設利用管理_部屋予約 VALUES ('22222222-2222-2222-2222-222222222222', N'U002', N'R0000102-1', '2026-01-01 00:00:00', '2026-06-30 00:00:00', 1, NULL);
+CREATE TABLE T_バイナリ (更新キー uniqueidentifier, キー nvarchar(50), データ varbinary(max) NULL, レコード削除情報 nvarchar(50) NULL, レコード更新情報 datetime NULL, レコード作成情報 datetime NULL, 更新ユーザー情報 nvarchar(20) NULL);
+INSERT INTO T_バイナリ (更新キー, キー, データ) VALUES ('33333333-3333-3333-3333-333333333333', N'写真U001', 0x00FF10);
+CREATE TABLE T_日常業務_食事摂取記録 (更新キー uniqueidentifier, FK_利用者 nvarchar(10), 対象年月日 datetime, 食事摂取_区分 nvarchar(20), 主食 nvarchar(10) NULL, レコード削除情報 nvarchar(50) NULL, レコード更新情報 datetime NULL, レコード作成情報 datetime NULL, 更新ユーザー情報 nvarchar(20) NULL);
+INSERT INTO T_日常業務_食事摂取記録 (更新キー, FK_利用者, 対象年月日, 食事摂取_区分, 主食) VALUES ('44444444-4444-4444-4444-444444444444', N'U001', '2026-12-14 00:00:00', N'朝食', N'5');
+CREATE TABLE T_日常業務_バイタル (更新キー uniqueidentifier, FK_利用者 nvarchar(10) NOT NULL, 記録日時 datetime, 体温 nvarchar(10) NULL, レコード削除情報 nvarchar(50) NULL, レコード更新情報 datetime NULL, レコード作成情報 datetime NULL, 更新ユーザー情報 nvarchar(20) NULL);
+CREATE TABLE M_履歴 (更新キー uniqueidentifier, 項目名 nvarchar(20), 登録Seq番号 int, 値 nvarchar(100), レコード削除情報 nvarchar(50) NULL, レコード更新情報 datetime NULL, レコード作成情報 datetime NULL, 更新ユーザー情報 nvarchar(20) NULL);
+INSERT INTO M_履歴 (項目名, 登録Seq番号, 値) VALUES (N'申し送り', 7, N'食後に服薬');
+CREATE TABLE T_日常業務_機能訓練記録01_基本 (更新キー uniqueidentifier, PK_機能訓練記録 int, FK_利用者 nvarchar(10), 記録日時 datetime NULL, 内容 nvarchar(100) NULL, レコード削除情報 nvarchar(50) NULL, レコード更新情報 datetime NULL, レコード作成情報 datetime NULL, 更新ユーザー情報 nvarchar(20) NULL);
+INSERT INTO T_日常業務_機能訓練記録01_基本 (PK_機能訓練記録, FK_利用者, 内容) VALUES (41, N'U002', N'歩行訓練');
+CREATE TABLE T_経過記録 (更新キー uniqueidentifier, FK_利用者 nvarchar(10), 年月日 datetime, 時刻 nvarchar(5) NULL, 内容 nvarchar(200) NULL, 写真バイナリキー nvarchar(50) NULL, レコード削除情報 nvarchar(50) NULL, レコード更新情報 datetime NULL, レコード作成情報 datetime NULL, 更新ユーザー情報 nvarchar(20) NULL);
+INSERT INTO T_経過記録 (FK_利用者, 年月日, 時刻, 内容) VALUES (N'U001', '2026-12-10 00:00:00', N'09:00', N'入浴を拒否');
