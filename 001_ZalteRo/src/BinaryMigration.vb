@@ -18,9 +18,9 @@ Public Class BinaryMigration
 
 	Private migrationTargetFile_ As String
 
-	Public Sub New(databaseName As String, connectionString As String)
+	Public Sub New(serverInstanceName As String, databaseName As String)
 		databaseName_ = databaseName
-		connectionString_ = connectionString
+		connectionString_ = DaoFactory.CreateConnectionString(serverInstanceName)
 
 		BinaryTableDao = DaoFactory.CreateBinaryTableDao(connectionString_)
 		LoggerHelper = New LoggerHelper()
