@@ -36,7 +36,7 @@ Public Class BinaryMigration
 	''' </summary>
 	''' <returns></returns>
 	Public Function IsHealthy() As Boolean
-		' Returns True when no marker exists; once one exists, GetDoneFlag returns False.
+		' Returns True when no marker exists; once one exists, GetDoneFlag tells whether it is set.
 		If Not File.Exists(migrationTargetFile_) Then
 			Return True
 		End If
@@ -115,7 +115,7 @@ Public Class BinaryMigration
 	End Sub
 
 	Private Function GetDoneFlag() As Boolean
-		Return Not File.Exists(migrationTargetFile_)
+		Return File.Exists(migrationTargetFile_)
 	End Function
 
 	#End Region
