@@ -25,9 +25,8 @@ Friend Class BackupRestoreDao
 
 	Public Async Function BackupDatabaseAsync(databaseName As String, backupFilePath As String) As Task
 		Using connection = DaoFactory.Open(connectionString_, databaseName),
-			command As New SqlCommand("BACKUP DATABASE @databaseName TO DISK = @path WITH INIT", connection)
+			command As New SqlCommand(String.Format("BACKUP DATABASE [{0}] TO DISK = @path WITH INIT", databaseName.Replace("]", "]]")), connection)
 			command.CommandTimeout = 0
-			command.Parameters.AddWithValue("@databaseName", databaseName)
 			command.Parameters.AddWithValue("@path", backupFilePath)
 			Await command.ExecuteNonQueryAsync().ConfigureAwait(False)
 		End Using

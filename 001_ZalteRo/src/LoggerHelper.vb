@@ -1,7 +1,10 @@
 ''' <summary>
-''' Writes to the application log (My.Application.Log), flushing each entry.
+''' Writes to the application log (My.Application.Log, taken once: My.Application is one per
+''' thread, and two logs cannot share the log file), flushing each entry.
 ''' </summary>
 Public Class LoggerHelper
+	Private Shared ReadOnly log As Logging.Log = My.Application.Log
+
 	Public Shared ReadOnly Property Instance As New LoggerHelper()
 
 	Public Sub WriteInfo(message As String)
@@ -17,9 +20,9 @@ Public Class LoggerHelper
 	End Sub
 
 	Private Sub Write(message As String, eventType As TraceEventType)
-		SyncLock Instance
-			My.Application.Log.WriteEntry(String.Format("{0:yyyy/MM/dd HH:mm:ss} {1}", DateTime.Now, message), eventType)
-			My.Application.Log.DefaultFileLogWriter.Flush()
+		SyncLock log
+			log.WriteEntry(String.Format("{0:yyyy/MM/dd HH:mm:ss} {1}", DateTime.Now, message), eventType)
+			log.DefaultFileLogWriter.Flush()
 		End SyncLock
 	End Sub
 End Class
