@@ -25,6 +25,7 @@ Public Class cAdo
     Private mRow As Integer
     Private mNewRow As DataRow
     Private mTableName As String = ""
+    Private mKeys As DataColumn()
 
     Public Sub New(isUpdate As Boolean)
         Me.IsUpdate = isUpdate
@@ -89,6 +90,14 @@ Public Class cAdo
         If "" <> Trim(where) Then sql &= " Where " & where
         Fill(sql, True)
         mTableName = table
+        ' The key is kept for Update; the local copy takes rows whose defaults the server fills.
+        mKeys = mTable.PrimaryKey
+        mTable.PrimaryKey = Nothing
+        mTable.Constraints.Clear()
+        For Each c As DataColumn In mTable.Columns
+            c.AllowDBNull = True
+            c.ReadOnly = False
+        Next
     End Sub
 
     Public ReadOnly Property EOF() As Boolean
@@ -186,7 +195,7 @@ Public Class cAdo
                 Next
                 If sets.Count = 0 Then row.AcceptChanges() : Exit Sub
                 ' The row is found by its key columns, or by all its original values when the table has none.
-                Dim keys As DataColumn() = If(mTable.PrimaryKey.Length > 0, mTable.PrimaryKey, mTable.Columns.Cast(Of DataColumn)().Where(Function(c) c.DataType IsNot GetType(Byte())).ToArray())
+                Dim keys As DataColumn() = If(mKeys.Length > 0, mKeys, mTable.Columns.Cast(Of DataColumn)().Where(Function(c) c.DataType IsNot GetType(Byte())).ToArray())
                 Dim conds As New List(Of String)
                 For Each c As DataColumn In keys
                     Dim o As Object = row(c, DataRowVersion.Original)

@@ -1,0 +1,48 @@
+Imports System.Globalization
+Imports System.IO
+Imports BrameTra
+Imports Xunit
+
+Namespace BrameTraTests
+''' <summary>
+''' Sets BrameTra up as the desktop program runs it: Japanese culture, messages to the log instead
+''' of message boxes, the shipped ini files beside the library, and VeltaTix.Ini [MSEE] pointing at
+''' the SQL Server stand-in, whose database holds the shipped schema (Data/K_管理情報.sql).
+''' </summary>
+Public Class BrameTraFixture
+    Inherits SqlServerFixture
+
+    Public Const Db As String = "VELTATIX"
+    Public ReadOnly Log As New List(Of String)
+
+    Public Sub New()
+        CultureInfo.DefaultThreadCurrentCulture = New CultureInfo("ja-JP")
+        Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.DefaultThreadCurrentCulture
+        aシステム関係_DATA._アウトプット_出力形式 = aシステム関係_DATA._アウトプット_出力形式_enum.evLog
+        AddHandler aシステム関係_DATA._evLog, Sub(msg, ex) Log.Add(msg)
+        ' The library looks for its files beside itself, which is a shadow copy under the test runner.
+        Dim exeDir As String = fc.aシステム関係.実行時のEXEパス()
+        For Each f In {"VeltaTix.Ini", "Message.Ini", "Color.Ini", Path.Combine("Data", "K_管理情報.sql")}
+            Dim target = Path.Combine(exeDir, f)
+            Directory.CreateDirectory(Path.GetDirectoryName(target))
+            If Not String.Equals(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, f), target) Then File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, f), target, True)
+        Next
+        PropIni.SetString("MSEE", "instance", Instances(0))
+        PropIni.SetString("MSEE", "uid", UserId)
+        PropIni.SetString("MSEE", "pwd", Password)
+        Dim schema = File.ReadAllText(Path.Combine(exeDir, "Data", "K_管理情報.sql"))
+        Dim first = True
+        For Each batch In System.Text.RegularExpressions.Regex.Split(schema, "^GO\s*$", System.Text.RegularExpressions.RegexOptions.Multiline)
+            If batch.Trim() = "" Then Continue For
+            Execute(Db, batch, first)
+            first = False
+        Next
+        fc._AdoObj_ReNew()
+    End Sub
+End Class
+
+<CollectionDefinition("BrameTra")>
+Public Class BrameTraCollection
+    Implements ICollectionFixture(Of BrameTraFixture)
+End Class
+End Namespace
