@@ -19,6 +19,7 @@ Public Class cAdo
     Public ReadOnly Property DataSource As String = ""
     Public ReadOnly Property DBName As String = ""
 
+    Private mConnectionString As String
     Private mCn As SqlConnection
     Private mTran As SqlTransaction
     Private mTable As DataTable
@@ -45,7 +46,8 @@ Public Class cAdo
             b.Password = fc.IniFc.GetString("MSEE", "pwd")
         End If
         If 0 < PropIni.IniLoginTimeOut Then b.ConnectTimeout = PropIni.IniLoginTimeOut
-        mCn = New SqlConnection(b.ConnectionString)
+        mConnectionString = b.ConnectionString
+        mCn = New SqlConnection(mConnectionString)
         Try
             mCn.Open()
             PropRes.IsSQL_Server_ログイン成功 = True
@@ -57,7 +59,9 @@ Public Class cAdo
     End Sub
 
     Private Function NewCommand(sql As String) As SqlCommand
-        If mCn Is Nothing Then Throw New InvalidOperationException("OpenAdo has not been called.")
+        If mConnectionString Is Nothing Then Throw New InvalidOperationException("OpenAdo has not been called.")
+        ' After CloseAll the next command connects again.
+        If mCn Is Nothing Then mCn = New SqlConnection(mConnectionString)
         If mCn.State <> ConnectionState.Open Then mCn.Open()
         Return New SqlCommand(sql, mCn, mTran)
     End Function
@@ -123,7 +127,7 @@ Public Class cAdo
 
     Private Function CurrentRow() As DataRow
         If mNewRow IsNot Nothing Then Return mNewRow
-        If EOF Then Throw New InvalidOperationException("EOF: no current record.")
+        If EOF() Then Throw New InvalidOperationException("EOF: no current record.")
         Return mTable.Rows(mRow)
     End Function
 
@@ -247,7 +251,7 @@ Public Class cAdo
 
     Public Sub BeginTransaction()
         If mTran IsNot Nothing Then Exit Sub
-        If mCn.State <> ConnectionState.Open Then mCn.Open()
+        NewCommand("").Dispose()
         mTran = mCn.BeginTransaction()
         Isロック中 = True
     End Sub
@@ -268,7 +272,7 @@ Public Class cAdo
     Public Sub Close()
     End Sub
 
-    ''' <summary>Rolls back an open transaction, drops the rows and disconnects.</summary>
+    ''' <summary>Rolls back an open transaction, drops the rows and disconnects (a later command connects again).</summary>
     Public Sub CloseAll()
         If mTran IsNot Nothing Then RollbackTransaction()
         mTable = Nothing

@@ -901,7 +901,7 @@ J1:
             Do Until 西暦YM_Int(iTgtDate) > 西暦YM_Int(最終日付) ' 最終月より比較する日付が後であればループから脱出
                 cd = New cComboData(和暦YM(iTgtDate), 西暦YMD(iTgtDate))
                 If iniComboData IsNot Nothing Then
-                    If d日付関係.西暦YM_Int(iTgtDate) = ToInt(iniComboData.内部キー, False) Then
+                    If d日付関係.西暦YM_Int(iTgtDate) = 西暦YM_Int(ToDate(iniComboData.内部キー)) Then
                         デフォルト = cd
                     End If
                 ElseIf 西暦YM_Int(iTgtDate) = 西暦YM_Int(デフォルト日付) Then

@@ -584,11 +584,11 @@ Public Module fc
         For i As Integer = 0 To Math.Min(9, trace.FrameCount - 1)
             Dim frame As Diagnostics.StackFrame = trace.GetFrame(i)
             Dim method = frame.GetMethod
-            ' Adding 12 skips "VeltaTixV5" and the following dot. Example:
+            ' Adding 11 skips "VeltaTixV5" and the following dot. Example:
             ' "VeltaTixV5.Menu.Form1" gives "Menu.Form1".
             If 0 < InStr(method.DeclaringType.FullName, "VeltaTixV5") Then
                 'namespace名がなげぇ
-                ret &= Mid(method.DeclaringType.FullName, InStr(method.DeclaringType.FullName, "VeltaTixV5") + 12)
+                ret &= Mid(method.DeclaringType.FullName, InStr(method.DeclaringType.FullName, "VeltaTixV5") + 11)
             Else
                 ret &= method.DeclaringType.FullName
             End If
