@@ -1,4 +1,5 @@
-'My.Settings of ZalteRo: the SQL login its connections use (empty: Windows authentication).
+'My.Settings of ZalteRo: the SQL login its connections use (empty: Windows authentication). The
+'program's .exe.config sets them under applicationSettings/ZalteRo.My.MySettings.
 Namespace My
 
     Partial Friend NotInheritable Class MySettings
@@ -12,26 +13,20 @@ Namespace My
             End Get
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("")>
-        Public Property SqlUserId() As String
+        Public ReadOnly Property SqlUserId() As String
             Get
                 Return CType(Me("SqlUserId"), String)
             End Get
-            Set(value As String)
-                Me("SqlUserId") = value
-            End Set
         End Property
 
-        <Global.System.Configuration.UserScopedSettingAttribute(),
+        <Global.System.Configuration.ApplicationScopedSettingAttribute(),
          Global.System.Configuration.DefaultSettingValueAttribute("")>
-        Public Property SqlPassword() As String
+        Public ReadOnly Property SqlPassword() As String
             Get
                 Return CType(Me("SqlPassword"), String)
             End Get
-            Set(value As String)
-                Me("SqlPassword") = value
-            End Set
         End Property
     End Class
 

@@ -14,8 +14,8 @@ Public Class ZalteRoBackupTests
 
     Public Sub New(fixture As SqlServerFixture)
         sql = fixture
-        ZalteRo.My.MySettings.Default.SqlUserId = sql.UserId
-        ZalteRo.My.MySettings.Default.SqlPassword = sql.Password
+        ZalteRo.My.MySettings.Default("SqlUserId") = sql.UserId
+        ZalteRo.My.MySettings.Default("SqlPassword") = sql.Password
         Directory.CreateDirectory(dir)
     End Sub
 

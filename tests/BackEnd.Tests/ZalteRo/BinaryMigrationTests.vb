@@ -10,8 +10,8 @@ Public Class ZalteRoBinaryMigrationTests
 
     Public Sub New(fixture As SqlServerFixture)
         sql = fixture
-        ZalteRo.My.MySettings.Default.SqlUserId = sql.UserId
-        ZalteRo.My.MySettings.Default.SqlPassword = sql.Password
+        ZalteRo.My.MySettings.Default("SqlUserId") = sql.UserId
+        ZalteRo.My.MySettings.Default("SqlPassword") = sql.Password
     End Sub
 
     ''' <summary>A database with K_管理情報 and, when asked, T_バイナリ holding two rows; no marker file.</summary>
