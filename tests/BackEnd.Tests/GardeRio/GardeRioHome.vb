@@ -71,11 +71,16 @@ Namespace GardeRioTests
                 "done 2>/dev/null" & vbLf &
                 "wait $pid; echo $? > rc" & vbLf)
             Env("CLICK") = click
-            Using p As Process = Start("xvfb-run", "-a sh drive.sh mono GardeRio.exe " & args, False)
-                If Not p.WaitForExit(120000) Then p.Kill()
-            End Using
             Dim rc As String = Path.Combine(Dir, "rc")
-            Return If(File.Exists(rc), CInt(File.ReadAllText(rc).Trim()), -1)
+            File.Delete(rc)
+            ' A second try when no display could be had (xvfb-run -a races with another xvfb-run).
+            For attempt As Integer = 1 To 2
+                Using p As Process = Start("xvfb-run", "-a sh drive.sh mono GardeRio.exe " & args, False)
+                    If Not p.WaitForExit(120000) Then p.Kill()
+                End Using
+                If File.Exists(rc) Then Return CInt(File.ReadAllText(rc).Trim())
+            Next
+            Return -1
         End Function
 
         Private Function Start(file As String, args As String, redirect As Boolean) As Process
