@@ -29,10 +29,14 @@ Namespace GardeRioTests
                 Assert.Contains(" /INSTANCEDIR=" & GardeRioHome.InstanceDir & " ", log(2))
                 Assert.Equal("VELTATIX ", log(3))
                 Assert.True(Directory.Exists(Path.Combine(GardeRioHome.InstanceDir, "MSSQL14.FCTEST")))
-                ' The .NET stand-in wrote Release 379893: the next start skips it; the setup is unpacked now.
-                Assert.Equal(0, home.Run("/edition=server /auto_start /skip_fc_install /db_instance_name=Second"))
+                ' The .NET stand-in wrote Release 379893, and the setup is unpacked now: only setup runs,
+                ' for the settings' instance.
+                Assert.Equal(0, home.Run("/edition=server /auto_start /skip_fc_install"))
                 Assert.Equal(5, home.Log.Length)
-                Assert.StartsWith("SETUP ", home.Log(4))
+                Assert.Contains(" /INSTANCENAME=VeltaTixV6 ", home.Log(4))
+                ' Its data folder (MSSQL14.VELTATIXV6) is there now: the database install is skipped.
+                Assert.Equal(0, home.Run("/edition=server /auto_start /skip_fc_install"))
+                Assert.Equal(5, home.Log.Length)
             End Using
         End Sub
 
