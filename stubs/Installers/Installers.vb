@@ -36,12 +36,12 @@ Module Installers
 
         Select Case role
             Case "SETUP"
-                If exitCode = 0 AndAlso String.Equals(Switch(args, "ACTION"), "Install", StringComparison.OrdinalIgnoreCase) Then
+                If exitCode = 0 AndAlso String.Equals(SwitchValue(args, "ACTION"), "Install", StringComparison.OrdinalIgnoreCase) Then
                     Dim major As String = FileVersionInfo.GetVersionInfo(self).FileMajorPart.ToString()
-                    Directory.CreateDirectory(Path.Combine(Switch(args, "INSTANCEDIR"), "MSSQL" & major & "." & Switch(args, "INSTANCENAME").ToUpperInvariant()))
+                    Directory.CreateDirectory(Path.Combine(SwitchValue(args, "INSTANCEDIR"), "MSSQL" & major & "." & SwitchValue(args, "INSTANCENAME").ToUpperInvariant()))
                 End If
             Case "EXTRACT"
-                Dim folder As String = Switch(args, "x", ":"c)
+                Dim folder As String = SwitchValue(args, "x", ":"c)
                 If exitCode = 0 AndAlso folder IsNot Nothing Then
                     Directory.CreateDirectory(folder)
                     File.Copy(self, Path.Combine(folder, "setup.exe"), True)
@@ -62,13 +62,13 @@ Module Installers
                 End Using
             Case "MSIEXEC"
                 ' ERROR_INSTALL_PACKAGE_OPEN_FAILED
-                If exitCode = 0 AndAlso Not File.Exists(If(Switch(args, "i", Nothing, True), "")) Then exitCode = 1619
+                If exitCode = 0 AndAlso Not File.Exists(If(SwitchValue(args, "i", separate:=True), "")) Then exitCode = 1619
         End Select
         Return exitCode
     End Function
 
     ''' <summary>The value of /name=value (or /name:value), or of "/name value" when separate.</summary>
-    Private Function Switch(args As String(), name As String, Optional sep As Char = "="c, Optional separate As Boolean = False) As String
+    Private Function SwitchValue(args As String(), name As String, Optional sep As Char = "="c, Optional separate As Boolean = False) As String
         For i As Integer = 0 To args.Length - 1
             If separate Then
                 If args(i).Equals("/" & name, StringComparison.OrdinalIgnoreCase) AndAlso i + 1 < args.Length Then Return args(i + 1)
