@@ -53,6 +53,11 @@ Friend Class Executor
         noCount = False : browse = False : fmtOnly = False
     End Sub
 
+    Sub Interrupt()
+        Dim c = Conn
+        If c IsNot Nothing Then SQLitePCL.raw.sqlite3_interrupt(c.Handle)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Conn IsNot Nothing Then
             If TranCount > 0 Then
@@ -75,7 +80,7 @@ Friend Class Executor
 
     ''' <summary>Runs a batch; False after an error (the ERROR token is written).</summary>
     Public CurrentParams As Dictionary(Of String, Object)
-    Private Shared ReadOnly Trace As Boolean = Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_TRACE") = "1"
+    Friend Shared ReadOnly Trace As Boolean = Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_TRACE") = "1"
 
     Function Execute(text As String, params As Dictionary(Of String, Object), w As TokenWriter, done As Integer) As Boolean
         CurrentParams = params
@@ -85,6 +90,9 @@ Friend Class Executor
             While i < stmts.Count
                 Unit(stmts, i, params, w, done, True)
             End While
+        Catch ex As SqliteException When ex.SqliteErrorCode = 9
+            If done = &HFD Then w.Done(&HFD, 3, 0, 0)
+            Return False ' interrupted by an attention, which the session acknowledges
         Catch ex As Exception
             Dim e = Srv.Describe(ex)
             w.Message(True, e.Number, 16, e.Message, Srv.Name)
@@ -259,7 +267,7 @@ Friend Class Executor
         catalogs.Clear()
         hiddenCount = If(browse, AddHiddenKeys(st), 0)
         Dim sql = TSql.Rewrite(st, Me)
-        If Trace Then Console.Error.WriteLine("[{0}] {1}", Database, sql)
+        If Trace Then Console.Error.WriteLine("{2} [{0}] {1}", Database, sql, Date.Now.ToString("HH:mm:ss.fff"))
         If catalogs.Count > 0 Then Catalog.Fill(Me, catalogs)
         Dim head = If(st(0).Kind = "W"c, st(0).Text.ToUpperInvariant(), "")
         If fmtOnly AndAlso head <> "SELECT" Then Return

@@ -13,17 +13,49 @@ Friend Class Session
         srv = server : tcp = client
     End Sub
 
-    Sub Run()
+    Private ReadOnly inbox As New Collections.Concurrent.BlockingCollection(Of Tuple(Of Byte, Byte, Byte()))
+    Private ReadOnly gate As New Object
+    Private executing, attention As Boolean
+
+    ''' <summary>Reads messages on its own thread, so an attention can interrupt the running statement.</summary>
+    Private Sub Receive()
         Try
-            io = New TdsStream(tcp.GetStream())
             Do
                 Dim type As Byte
                 Dim data = io.ReadMessage(type)
                 If data Is Nothing Then Exit Do
-                If (io.LastStatus And &H18) <> 0 AndAlso db IsNot Nothing Then db.Reset()
+                If type = 6 Then
+                    If Executor.Trace Then Console.Error.WriteLine("attention " & Date.Now.ToString("HH:mm:ss.fff") & " executing=" & executing)
+                    SyncLock gate
+                        If executing Then
+                            attention = True
+                            If db IsNot Nothing Then db.Interrupt()
+                            Continue Do
+                        End If
+                    End SyncLock
+                End If
+                inbox.Add(Tuple.Create(type, io.LastStatus, data))
+            Loop
+        Catch ex As Exception When TypeOf ex Is IOException OrElse TypeOf ex Is ObjectDisposedException
+        Finally
+            inbox.CompleteAdding()
+        End Try
+    End Sub
+
+    Sub Run()
+        Try
+            io = New TdsStream(tcp.GetStream())
+            Dim reader As New Threading.Thread(AddressOf Receive) With {.IsBackground = True}
+            reader.Start()
+            For Each m In inbox.GetConsumingEnumerable()
+                Dim type = m.Item1, data = m.Item3
+                If (m.Item2 And &H18) <> 0 AndAlso db IsNot Nothing Then db.Reset()
                 Dim w As New TokenWriter()
+                SyncLock gate
+                    executing = True
+                End SyncLock
                 Select Case type
-                    Case &H12 : io.WriteMessage(4, PreloginReply()) : Continue Do
+                    Case &H12 : w.Raw(PreloginReply())
                     Case &H10 : Login(data, w)
                     Case 1 : db.Execute(Encoding.Unicode.GetString(data, HeadersLength(data), data.Length - HeadersLength(data)), Nothing, w, &HFD) : w.EndBatch()
                     Case 3 : Rpc(data, w)
@@ -32,7 +64,16 @@ Friend Class Session
                     Case Else : w.Message(True, 4002, 16, "Unsupported TDS message type " & type, srv.Name) : w.Done(&HFD, 2, 0, 0)
                 End Select
                 io.WriteMessage(4, w.Ms.ToArray())
-            Loop
+                Dim ack As Boolean
+                SyncLock gate
+                    executing = False : ack = attention : attention = False
+                End SyncLock
+                If ack Then
+                    Dim a As New TokenWriter()
+                    a.Done(&HFD, &H20, 0, 0)
+                    io.WriteMessage(4, a.Ms.ToArray())
+                End If
+            Next
         Catch ex As IOException
         Catch ex As SocketException
         Catch ex As ObjectDisposedException

@@ -153,6 +153,7 @@ Friend Module TSql
         Dim t = tokens(i)
         If t.Kind <> "W"c OrElse Not Starters.Contains(t.Text) Then Return False
         Dim first = cur(0).Text.ToUpperInvariant()
+        If first = "WITH" AndAlso Not t.IsWord("SET", "USE", "BEGIN", "COMMIT", "ROLLBACK", "IF", "ELSE", "END") Then Return False
         Dim prev = tokens(i - 1)
         Dim nextT = If(i + 1 < tokens.Count, tokens(i + 1), Nothing)
         Select Case t.Text.ToUpperInvariant()
