@@ -29,6 +29,13 @@ Friend Module Catalog
         Dim second = If(st.Count > 1, st(1).Text.ToUpperInvariant(), "")
         Select Case head
             Case "CREATE", "DROP", "ALTER"
+                If head = "ALTER" AndAlso second = "TABLE" Then Return AlterTable(ex, st, w, done)
+                If head = "DROP" AndAlso second = "INDEX" Then
+                    Dim onAt = st.FindIndex(Function(t) t.IsWord("ON"))
+                    ex.Run("DROP INDEX IF EXISTS [" & If(onAt > 0, st(onAt - 1), st.Last()).Text & "]")
+                    w.Done(done, 1, 0, 0)
+                    Return True
+                End If
                 If second <> "DATABASE" Then Return False
                 If head = "CREATE" Then CreateDatabase(ex, st)
                 If head = "DROP" Then DropDatabase(ex, st)
@@ -221,6 +228,81 @@ Friend Module Catalog
         End Using
     End Sub
 
+    ''' <summary>
+    ''' ALTER TABLE: several ADD columns run one by one; ADD CONSTRAINT PRIMARY KEY/UNIQUE becomes a unique
+    ''' index; ALTER COLUMN rebuilds the table with the new column definition; DROP CONSTRAINT drops such an index.
+    ''' </summary>
+    Private Function AlterTable(ex As Executor, st As List(Of Token), w As TokenWriter, done As Integer) As Boolean
+        Dim at = 3
+        While at < st.Count AndAlso st(at).Is_(".") : at += 2 : End While
+        If at >= st.Count Then Return False
+        Dim table = st(at - 1).Text
+        Dim action = st(at).Text.ToUpperInvariant()
+        Dim rest = st.GetRange(at + 1, st.Count - at - 1)
+        Dim prefix = "ALTER TABLE [" & table & "] "
+        If action = "ADD" AndAlso rest.Count > 0 AndAlso rest(0).IsWord("CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK", "DEFAULT") Then
+            Dim name = If(rest(0).IsWord("CONSTRAINT"), rest(1).Text, "UQ_" & table)
+            Dim k = rest.FindIndex(Function(t) t.IsWord("PRIMARY", "UNIQUE"))
+            If k >= 0 Then
+                Dim open = rest.FindIndex(k, Function(t) t.Is_("("))
+                Dim cols = rest.GetRange(open + 1, TSql.Closing(rest, open) - open - 1).Where(Function(t) t.IsName AndAlso Not t.IsWord("ASC", "DESC"))
+                ex.Run(String.Format("CREATE UNIQUE INDEX [{0}] ON [{1}] ({2})", name, table, String.Join(", ", cols.Select(Function(c) "[" & c.Text & "]"))))
+            End If
+        ElseIf action = "ADD" Then
+            Dim parts As New List(Of List(Of Token)) From {New List(Of Token)}
+            Dim d = 0
+            For Each t In rest
+                If t.Is_("(") Then d += 1
+                If t.Is_(")") Then d -= 1
+                If d = 0 AndAlso t.Is_(",") Then parts.Add(New List(Of Token)) Else parts.Last().Add(t)
+            Next
+            For Each p In parts
+                ex.Run(TSql.Rewrite(TSql.Tokenize(prefix & "ADD " & TSql.Join(p)), ex))
+            Next
+        ElseIf action = "ALTER" AndAlso rest.Count > 2 AndAlso rest(0).IsWord("COLUMN") Then
+            Rebuild(ex, table, rest(1).Text, rest.GetRange(1, rest.Count - 1))
+        ElseIf action = "DROP" AndAlso rest.Count > 1 AndAlso rest(0).IsWord("CONSTRAINT") Then
+            ex.Run("DROP INDEX IF EXISTS [" & rest(1).Text & "]")
+        Else
+            Return False
+        End If
+        w.Done(done, 1, 0, 0)
+        Return True
+    End Function
+
+    ''' <summary>Recreates a table with one column definition replaced, keeping its rows and indexes.</summary>
+    Private Sub Rebuild(ex As Executor, table As String, column As String, definition As List(Of Token))
+        Dim rows = Query(ex.Conn, "SELECT sql FROM main.sqlite_master WHERE type = 'table' AND name = @p0 COLLATE NOCASE", table)
+        If rows.Count = 0 Then Throw New SqlError(4902, String.Format("Cannot find the object ""{0}"" because it does not exist or you do not have permissions.", table))
+        table = CStr(Query(ex.Conn, "SELECT name FROM main.sqlite_master WHERE type = 'table' AND name = @p0 COLLATE NOCASE", table)(0)(0))
+        Dim t = TSql.Tokenize(CStr(rows(0)(0)))
+        Dim newDef = TSql.Tokenize(TSql.Rewrite(TSql.Tokenize("CREATE TABLE x (" & TSql.Join(definition) & ")"), ex))
+        newDef = newDef.GetRange(4, newDef.Count - 5)
+        Dim open = t.FindIndex(Function(x) x.Is_("("))
+        Dim d = 0, start = open + 1
+        For j = open To t.Count - 1
+            If t(j).Is_("(") Then d += 1
+            If t(j).Is_(")") Then d -= 1
+            If (d = 1 AndAlso t(j).Is_(",")) OrElse d = 0 Then
+                If t(start).IsName AndAlso String.Equals(t(start).Text, column, StringComparison.OrdinalIgnoreCase) Then
+                    t.RemoveRange(start, j - start)
+                    t.InsertRange(start, newDef)
+                    Exit For
+                End If
+                start = j + 1
+            End If
+        Next
+        t(open - 1) = New Token("Q"c, "__rebuild")
+        Dim indexes = Query(ex.Conn, "SELECT sql FROM main.sqlite_master WHERE type = 'index' AND tbl_name = @p0 AND sql IS NOT NULL", table)
+        ex.Run(TSql.Join(t))
+        ex.Run("INSERT INTO [__rebuild] SELECT * FROM [" & table & "]")
+        ex.Run("DROP TABLE [" & table & "]")
+        ex.Run("ALTER TABLE [__rebuild] RENAME TO [" & table & "]")
+        For Each r In indexes
+            ex.Run(CStr(r(0)))
+        Next
+    End Sub
+
     ''' <summary>The DISK = '...' path of a BACKUP or RESTORE statement.</summary>
     Private Function DiskPath(st As List(Of Token)) As String
         For i = 0 To st.Count - 3
@@ -262,10 +344,11 @@ Friend Module Catalog
             Throw New SqlError(3201, String.Format("Cannot open backup device '{0}'. Operating system error 2(The system cannot find the file specified.).", path))
         End If
         Dim head(15) As Byte
+        Dim n As Integer
         Using fs = File.OpenRead(path)
-            fs.Read(head, 0, 16)
+            n = fs.ReadAtLeast(head, 16, False)
         End Using
-        If Text.Encoding.ASCII.GetString(head) <> "SQLite format 3" & ChrW(0) Then
+        If n < 16 OrElse Text.Encoding.ASCII.GetString(head) <> "SQLite format 3" & ChrW(0) Then
             Throw New SqlError(3241, String.Format("The media family on device '{0}' is incorrectly formed. SQL Server cannot process this media family.", path))
         End If
         Dim c As New SqliteConnection("Data Source=" & path & ";Mode=ReadOnly;Pooling=False")
@@ -361,15 +444,23 @@ Friend Module Catalog
     Private Sub Exec(ex As Executor, st As List(Of Token), params As Dictionary(Of String, Object), w As TokenWriter, done As Integer)
         Dim i = 1
         Dim proc = ""
+        If i < st.Count AndAlso st(i).Is_("(") Then
+            ' EXEC ('...' + '...'): the string is run as a batch
+            ex.RunBatch(String.Concat(st.Skip(2).Where(Function(t) t.Kind = "S"c).Select(Function(t) t.Text)), params, w, done)
+            Return
+        End If
+        If i + 1 < st.Count AndAlso st(i).Kind = "V"c AndAlso st(i + 1).Is_("=") Then i += 2 ' EXEC @ret = proc
         While i < st.Count AndAlso (st(i).IsName OrElse st(i).Is_("."))
             If st(i).IsName Then proc = st(i).Text
             i += 1
         End While
         Dim args As New List(Of Object)
+        Dim named As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         Dim cur As New List(Of Token)
         For Each t In st.Skip(i).Concat({New Token("P"c, ",")})
             If t.Is_(",") Then
                 If cur.Count > 0 Then args.Add(ArgValue(cur.Last(), params))
+                If cur.Count > 2 AndAlso cur(0).Kind = "V"c AndAlso cur(1).Is_("=") Then named(cur(0).Text) = args.Last()
                 cur.Clear()
             Else
                 cur.Add(t)
@@ -401,6 +492,9 @@ Friend Module Catalog
                              {New Object() {ex.Database, (kb / 1024.0).ToString("0.00", Inv) & " MB", "0.00 MB"}}.ToList())
                 ex.WriteRows(w, done, {"reserved", "data", "index_size", "unused"}, {"varchar(18)", "varchar(18)", "varchar(18)", "varchar(18)"},
                              {New Object() {kb & " KB", kb & " KB", "0 KB", "0 KB"}}.ToList())
+            Case "sp_executesql"
+                ex.RunBatch(CStr(args(0)), named, w, done)
+                Return
             Case "sp_rename"
                 Dim from = CStr(args(0)).Replace("[", "").Replace("]", "")
                 Dim dot = from.LastIndexOf("."c)

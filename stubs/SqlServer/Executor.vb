@@ -84,12 +84,8 @@ Friend Class Executor
 
     Function Execute(text As String, params As Dictionary(Of String, Object), w As TokenWriter, done As Integer) As Boolean
         CurrentParams = params
-        Dim stmts = TSql.Split(TSql.Tokenize(text))
-        Dim i = 0
         Try
-            While i < stmts.Count
-                Unit(stmts, i, params, w, done, True)
-            End While
+            RunBatch(text, params, w, done)
         Catch ex As SqliteException When ex.SqliteErrorCode = 9
             If done = &HFD Then w.Done(&HFD, 3, 0, 0)
             Return False ' interrupted by an attention, which the session acknowledges
@@ -101,6 +97,15 @@ Friend Class Executor
         End Try
         Return True
     End Function
+
+    ''' <summary>Runs a batch; errors are thrown (EXEC('...') and sp_executesql run through here too).</summary>
+    Friend Sub RunBatch(text As String, params As Dictionary(Of String, Object), w As TokenWriter, done As Integer)
+        Dim stmts = TSql.Split(TSql.Tokenize(text))
+        Dim i = 0
+        While i < stmts.Count
+            Unit(stmts, i, params, w, done, True)
+        End While
+    End Sub
 
     Private Shared Function IsBlock(st As List(Of Token)) As Boolean
         Return st(0).IsWord("BEGIN") AndAlso (st.Count = 1 OrElse Not st(1).IsWord("TRAN", "TRANSACTION", "DISTRIBUTED"))

@@ -203,7 +203,19 @@ Friend Module TSql
     ''' <summary>Rewrites one statement into SQLite's dialect.</summary>
     Function Rewrite(src As List(Of Token), ctx As Executor) As String
         Dim t As New List(Of Token)(src)
-        Dim isDdl = t.Count > 1 AndAlso (t(0).IsWord("CREATE") OrElse t(0).IsWord("ALTER")) AndAlso t(1).IsWord("TABLE")
+        Dim isDdl = t.Count > 1 AndAlso (t(0).IsWord("CREATE") OrElse t(0).IsWord("ALTER")) AndAlso
+            t.Take(4).Any(Function(x) x.IsWord("TABLE", "INDEX"))
+        ' #temp tables: quoted names, created TEMP; SELECT ... INTO #t FROM -> CREATE TEMP TABLE #t AS SELECT ...
+        For j = 0 To t.Count - 1
+            If t(j).Kind = "W"c AndAlso t(j).Text.StartsWith("#") Then t(j) = New Token("Q"c, t(j).Text)
+        Next
+        If isDdl AndAlso t(0).IsWord("CREATE") AndAlso t(1).IsWord("TABLE") AndAlso t(2).Kind = "Q"c AndAlso t(2).Text.StartsWith("#") Then t.Insert(1, New Token("W"c, "TEMP"))
+        Dim into = t.FindIndex(Function(x) x.IsWord("INTO"))
+        If t(0).IsWord("SELECT") AndAlso into > 0 AndAlso into + 1 < t.Count Then
+            Dim target = t(into + 1)
+            t.RemoveRange(into, 2)
+            t.InsertRange(0, {New Token("W"c, "CREATE"), New Token("W"c, If(target.Text.StartsWith("#"), "TEMP", "")), New Token("W"c, "TABLE"), target, New Token("W"c, "AS")})
+        End If
         ' names: db.dbo.x, db..x, dbo.x
         Dim i = 0
         While i < t.Count
@@ -340,7 +352,7 @@ Friend Module TSql
                     Dim name = t(a)
                     t.RemoveRange(a, 2)
                     t.InsertRange(e - 2, {New Token("W"c, "AS"), name})
-                ElseIf e > a AndAlso Not t(a).Kind = "V"c AndAlso Not IsPlainColumn(t, a, e) AndAlso Not HasAlias(t, a, e) Then
+                ElseIf e > a AndAlso Not (t(a).Kind = "V"c AndAlso a + 1 < e AndAlso t(a + 1).Is_("=")) AndAlso Not IsPlainColumn(t, a, e) AndAlso Not HasAlias(t, a, e) Then
                     ' SQL Server names an expression column ""
                     t.InsertRange(e, {New Token("W"c, "AS"), New Token("Q"c, "")})
                 End If
@@ -388,6 +400,8 @@ Friend Module TSql
         Dim k = t(i)
         If k.IsWord("max") AndAlso i > 0 AndAlso t(i - 1).Is_("(") Then
             t(i) = New Token("N"c, "2147483647")
+        ElseIf k.IsWord("INCLUDE") AndAlso i + 1 < t.Count AndAlso t(i + 1).Is_("(") Then
+            t.RemoveRange(i, Closing(t, i + 1) - i + 1) : Return i - 1
         ElseIf k.IsWord("CLUSTERED", "NONCLUSTERED") Then
             t.RemoveAt(i) : Return i - 1
         ElseIf k.IsWord("ON", "TEXTIMAGE_ON", "FILESTREAM_ON") AndAlso i > 0 AndAlso (t(i - 1).Is_(")") OrElse k.Text.ToUpperInvariant() <> "ON") AndAlso i + 1 < t.Count AndAlso t(i + 1).IsName AndAlso Not t(i + 1).IsWord("DELETE", "UPDATE") Then

@@ -8,6 +8,8 @@ Friend Module TypeMap
         "yyyy/MM/dd HH:mm:ss.FFFFFFF", "yyyy/MM/dd HH:mm:ss", "yyyy/MM/dd HH:mm", "yyyy/MM/dd", "yyyy/M/d H:mm:ss", "yyyy/M/d",
         "yyyyMMdd", "yyyyMMdd HH:mm:ss", "yyyy-MM-ddTHH:mm:ss.FFFFFFF", "yyyy-MM-ddTHH:mm:ss"}
 
+    Private ReadOnly OwnDate As New Text.RegularExpressions.Regex("^\d{4}-\d{2}-\d{2} \d{2}:\d{2}:\d{2}\.\d{3}$")
+
     Function FormatDate(d As Date) As String
         Return d.ToString("yyyy-MM-dd HH:mm:ss.fff", Inv)
     End Function
@@ -99,6 +101,8 @@ Friend Module TypeMap
             If kinds(0) Is GetType(Byte()) Then Return "varbinary"
         End If
         If kinds.All(Function(k) k Is GetType(Long) OrElse k Is GetType(Double)) Then Return "float"
+        ' GETDATE(), DATEADD() and the like give the stand-in's own date text
+        If rows.All(Function(r) IsDBNull(r(i)) OrElse (TypeOf r(i) Is String AndAlso OwnDate.IsMatch(CStr(r(i))))) Then Return "datetime"
         Return "nvarchar"
     End Function
 
