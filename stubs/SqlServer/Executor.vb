@@ -84,6 +84,7 @@ Friend Class Executor
 
     Function Execute(text As String, params As Dictionary(Of String, Object), w As TokenWriter, done As Integer) As Boolean
         CurrentParams = params
+        tableInfo.Clear() : textColumns = Nothing ' other connections may have changed the schema
         Try
             RunBatch(text, params, w, done)
         Catch ex As SqliteException When ex.SqliteErrorCode = 9

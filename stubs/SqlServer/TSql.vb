@@ -219,6 +219,10 @@ Friend Module TSql
         ' names: db.dbo.x, db..x, dbo.x
         Dim i = 0
         While i < t.Count
+            If t(i).IsName AndAlso i + 3 < t.Count AndAlso t(i + 1).Is_(".") AndAlso t(i + 2).IsWord("sys", "INFORMATION_SCHEMA") AndAlso t(i + 3).Is_(".") Then
+                t.RemoveRange(i, 2) ' db.sys.view: the catalog views describe the current database (server views: all)
+                Continue While
+            End If
             If t(i).IsName AndAlso i + 2 < t.Count AndAlso t(i + 1).Is_(".") Then
                 If t(i + 2).Is_(".") OrElse (t(i + 2).IsWord("dbo") AndAlso i + 3 < t.Count AndAlso t(i + 3).Is_(".")) Then
                     Dim dbName = t(i).Text
