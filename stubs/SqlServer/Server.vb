@@ -81,7 +81,9 @@ Friend Class Server
                 Return New SqlError(515, String.Format("Cannot insert the value NULL into column '{0}', table '{1}'; column does not allow nulls.", p.Last(), p.First()))
             End If
             If m.StartsWith("table ") AndAlso m.EndsWith("already exists") Then Return New SqlError(2714, "There is already an object named " & m.Substring(6, m.Length - 21).Trim() & " in the database.")
-            If m.Contains("syntax error") Then Return New SqlError(102, "Incorrect syntax: " & m)
+            Dim near = Text.RegularExpressions.Regex.Match(m, "near ""(.*)"": syntax error")
+            If near.Success Then Return New SqlError(102, String.Format("Incorrect syntax near '{0}'.", near.Groups(1).Value))
+            If m.Contains("syntax error") OrElse m.Contains("incomplete input") Then Return New SqlError(102, "Incorrect syntax: " & m)
             Return New SqlError(50000, m)
         End If
         Return New SqlError(50000, m)
