@@ -97,6 +97,12 @@ Friend Module Catalog
         Return rows
     End Function
 
+    ''' <summary>A database name as written, or the value of the @parameter that holds it.</summary>
+    Private Function NameOf_(ex As Executor, t As Token) As String
+        If t.Kind = "V"c AndAlso ex.CurrentParams IsNot Nothing AndAlso ex.CurrentParams.ContainsKey(t.Text) Then Return CStr(ex.CurrentParams(t.Text))
+        Return t.Text
+    End Function
+
     Private Function Existing(ex As Executor, name As String) As String
         Dim canonical = ex.Srv.FindDatabase(name)
         If canonical Is Nothing Then Throw New SqlError(911, String.Format("Database '{0}' does not exist. Make sure that the name is entered correctly.", name))
@@ -145,7 +151,7 @@ Friend Module Catalog
     End Function
 
     Private Sub CreateDatabase(ex As Executor, st As List(Of Token))
-        Dim name = st(2).Text
+        Dim name = NameOf_(ex, st(2))
         If ex.Srv.FindDatabase(name) IsNot Nothing Then Throw New SqlError(1801, String.Format("Database '{0}' already exists. Choose a different database name.", name))
         Dim specs = FileSpecs(st, 3, 0, "PRIMARY")
         Using c = Open(ex.Srv, name)
@@ -173,8 +179,8 @@ Friend Module Catalog
     Private Sub DropDatabase(ex As Executor, st As List(Of Token))
         Dim i = 2
         If st.Count > 3 AndAlso st(2).IsWord("IF") AndAlso st(3).IsWord("EXISTS") Then i = 4
-        For Each t In st.Skip(i).Where(Function(x) x.IsName)
-            Dim canonical = ex.Srv.FindDatabase(t.Text)
+        For Each t In st.Skip(i).Where(Function(x) x.IsName OrElse x.Kind = "V"c)
+            Dim canonical = ex.Srv.FindDatabase(NameOf_(ex, t))
             If canonical Is Nothing Then
                 If i = 4 Then Continue For
                 Throw New SqlError(3701, String.Format("Cannot drop the database '{0}', because it does not exist or you do not have permission.", t.Text))
@@ -186,7 +192,7 @@ Friend Module Catalog
 
     ''' <summary>ADD FILEGROUP [CONTAINS FILESTREAM], ADD [LOG] FILE ... [TO FILEGROUP], REMOVE FILE, MODIFY NAME/FILE; SET and COLLATE change nothing here.</summary>
     Private Sub AlterDatabase(ex As Executor, st As List(Of Token))
-        Dim name = If(st(2).IsWord("CURRENT"), ex.Database, Existing(ex, st(2).Text))
+        Dim name = If(st(2).IsWord("CURRENT"), ex.Database, Existing(ex, NameOf_(ex, st(2))))
         If st.Count < 4 Then Return
         Using c = Open(ex.Srv, name)
             Files(c, ex.Srv, name)
@@ -323,7 +329,7 @@ Friend Module Catalog
     End Function
 
     Private Sub BackupDatabase(ex As Executor, st As List(Of Token))
-        Dim name = Existing(ex, st(2).Text)
+        Dim name = Existing(ex, NameOf_(ex, st(2)))
         Dim target = DiskPath(st, ex.CurrentParams)
         Dim dir = Path.GetDirectoryName(Path.GetFullPath(target))
         If Not Directory.Exists(dir) Then
@@ -389,7 +395,7 @@ Friend Module Catalog
                 Case Else
                     Return False
             End Select
-            Dim name = st(2).Text
+            Dim name = NameOf_(ex, st(2))
             Dim existingName = ex.Srv.FindDatabase(name)
             If existingName IsNot Nothing Then
                 name = existingName
@@ -654,8 +660,14 @@ Friend Module Catalog
     Function ObjectId(ex As Executor, name As String) As Long?
         If name Is Nothing Then Return Nothing
         Dim n = name.Replace("[", "").Replace("]", "")
+        Dim schema = If(n.StartsWith("#"), If(n.StartsWith("##"), "tempdb", "temp"), "main")
+        If n.StartsWith("tempdb.", StringComparison.OrdinalIgnoreCase) Then
+            n = n.Substring(n.LastIndexOf("."c) + 1)
+            schema = If(n.StartsWith("##"), "tempdb", "temp")
+        End If
         If n.StartsWith("dbo.", StringComparison.OrdinalIgnoreCase) Then n = n.Substring(4)
-        Dim found = Query(ex.Conn, "SELECT name FROM main.sqlite_master WHERE type IN ('table','view') AND name = @p0 COLLATE NOCASE", n)
+        If schema = "tempdb" AndAlso ex.Database = "tempdb" Then schema = "main"
+        Dim found = Query(ex.Conn, "SELECT name FROM [" & schema & "].sqlite_master WHERE type IN ('table','view') AND name = @p0 COLLATE NOCASE", n)
         If found.Count = 0 Then Return Nothing
         Return IdOf(CStr(found(0)(0)))
     End Function

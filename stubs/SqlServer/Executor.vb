@@ -43,7 +43,15 @@ Friend Class Executor
         Database = name
         Run("ATTACH DATABASE ':memory:' AS [sys]")
         Run("ATTACH DATABASE ':memory:' AS [INFORMATION_SCHEMA]")
-        attached.Clear() : textColumns = Nothing : savepoints.Clear()
+        attached.Clear()
+        If name <> "tempdb" Then
+            Using cmd = Conn.CreateCommand()
+                cmd.CommandText = "ATTACH DATABASE @f AS [tempdb]"
+                cmd.Parameters.AddWithValue("@f", Srv.FilePath(Srv.FindDatabase("tempdb")))
+                cmd.ExecuteNonQuery()
+            End Using
+            attached("tempdb") = "tempdb"
+        End If : textColumns = Nothing : savepoints.Clear()
     End Sub
 
     ''' <summary>Pooled connection reuse: roll back, go back to the login database, default options.</summary>
@@ -58,14 +66,22 @@ Friend Class Executor
         If c IsNot Nothing Then SQLitePCL.raw.sqlite3_interrupt(c.Handle)
     End Sub
 
+    Private ReadOnly globals As New HashSet(Of String)
+
+    ''' <summary>A ##table this session created: SQL Server drops it when the session ends.</summary>
+    Sub CreatedGlobal(name As String)
+        globals.Add(name)
+    End Sub
+
     Public Sub Dispose() Implements IDisposable.Dispose
         If Conn IsNot Nothing Then
-            If TranCount > 0 Then
-                Try
-                    Run("ROLLBACK")
-                Catch ex As SqliteException
-                End Try
-            End If
+            Try
+                If TranCount > 0 Then Run("ROLLBACK")
+                For Each g In globals
+                    Run("DROP TABLE IF EXISTS " & If(Database = "tempdb", "", "[tempdb].") & "[" & g & "]")
+                Next
+            Catch ex As SqliteException
+            End Try
             Conn.Dispose()
             Conn = Nothing
         End If

@@ -35,18 +35,19 @@ Friend Class Server
             Dim n = Path.GetFileNameWithoutExtension(f)
             If String.Equals(n, db, StringComparison.OrdinalIgnoreCase) Then Return n
         Next
-        If String.Equals(db, "master", StringComparison.OrdinalIgnoreCase) Then
-            Using c As New SqliteConnection("Data Source=" & FilePath("master") & ";Pooling=False")
+        If String.Equals(db, "master", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(db, "tempdb", StringComparison.OrdinalIgnoreCase) Then
+            db = db.ToLowerInvariant()
+            Using c As New SqliteConnection("Data Source=" & FilePath(db) & ";Pooling=False")
                 c.Open()
             End Using
-            Return "master"
+            Return db
         End If
         Return Nothing
     End Function
 
     Function Databases() As List(Of String)
         Return Directory.GetFiles(DataDir, "*.mdf").Select(Function(f) Path.GetFileNameWithoutExtension(f)).
-            OrderBy(Function(n) If(n = "master", 0, 1)).ThenBy(Function(n) n, StringComparer.OrdinalIgnoreCase).ToList()
+            OrderBy(Function(n) If(n = "master", 0, If(n = "tempdb", 1, 2))).ThenBy(Function(n) n, StringComparer.OrdinalIgnoreCase).ToList()
     End Function
 
     Function Connect(db As String, ex As Executor) As SqliteConnection
@@ -80,7 +81,7 @@ Friend Class Server
                 Dim p = m.Substring(28).Split("."c)
                 Return New SqlError(515, String.Format("Cannot insert the value NULL into column '{0}', table '{1}'; column does not allow nulls.", p.Last(), p.First()))
             End If
-            If m.StartsWith("table ") AndAlso m.EndsWith("already exists") Then Return New SqlError(2714, "There is already an object named " & m.Substring(6, m.Length - 21).Trim() & " in the database.")
+            If m.StartsWith("table ") AndAlso m.EndsWith("already exists") Then Return New SqlError(2714, "There is already an object named '" & m.Substring(6, m.Length - 21).Trim().Trim(ChrW(34), "["c, "]"c) & "' in the database.")
             Dim near = Text.RegularExpressions.Regex.Match(m, "near ""(.*)"": syntax error")
             If near.Success Then Return New SqlError(102, String.Format("Incorrect syntax near '{0}'.", near.Groups(1).Value))
             If m.Contains("syntax error") OrElse m.Contains("incomplete input") Then Return New SqlError(102, "Incorrect syntax: " & m)

@@ -206,10 +206,17 @@ Friend Module TSql
         Dim isDdl = t.Count > 1 AndAlso (t(0).IsWord("CREATE") OrElse t(0).IsWord("ALTER")) AndAlso
             t.Take(4).Any(Function(x) x.IsWord("TABLE", "INDEX"))
         ' #temp tables: quoted names, created TEMP; SELECT ... INTO #t FROM -> CREATE TEMP TABLE #t AS SELECT ...
-        For j = 0 To t.Count - 1
-            If t(j).Kind = "W"c AndAlso t(j).Text.StartsWith("#") Then t(j) = New Token("Q"c, t(j).Text)
+        ' ##global temp tables live in the shared tempdb file that every connection attaches
+        For j = t.Count - 1 To 0 Step -1
+            If t(j).IsName AndAlso t(j).Text.StartsWith("#") Then
+                t(j) = New Token("Q"c, t(j).Text)
+                If t(j).Text.StartsWith("##") AndAlso (j = 0 OrElse Not t(j - 1).Is_(".")) AndAlso ctx.Database <> "tempdb" Then
+                    t.InsertRange(j, {New Token("Q"c, "tempdb"), New Token("P"c, ".")})
+                End If
+            End If
         Next
         If isDdl AndAlso t(0).IsWord("CREATE") AndAlso t(1).IsWord("TABLE") AndAlso t(2).Kind = "Q"c AndAlso t(2).Text.StartsWith("#") Then t.Insert(1, New Token("W"c, "TEMP"))
+        If isDdl AndAlso t(0).IsWord("CREATE") AndAlso t(1).IsWord("TABLE") AndAlso t.Count > 4 AndAlso t(2).Text = "tempdb" AndAlso t(3).Is_(".") Then ctx.CreatedGlobal(t(4).Text)
         Dim into = t.FindIndex(Function(x) x.IsWord("INTO"))
         If t(0).IsWord("SELECT") AndAlso into > 0 AndAlso into + 1 < t.Count Then
             Dim target = t(into + 1)
