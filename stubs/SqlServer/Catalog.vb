@@ -64,9 +64,7 @@ Friend Module Catalog
     End Function
 
     Private Function Open(srv As Server, db As String) As SqliteConnection
-        Dim c As New SqliteConnection("Data Source=" & srv.FilePath(db) & ";Pooling=False;Default Timeout=30")
-        c.Open()
-        Return c
+        Return Server.OpenFile(srv.FilePath(db))
     End Function
 
     Private Sub Exec(c As SqliteConnection, sql As String, ParamArray values As Object())
@@ -186,7 +184,7 @@ Friend Module Catalog
                 Throw New SqlError(3701, String.Format("Cannot drop the database '{0}', because it does not exist or you do not have permission.", t.Text))
             End If
             If String.Equals(canonical, ex.Database, StringComparison.OrdinalIgnoreCase) Then Throw New SqlError(3702, String.Format("Cannot drop database ""{0}"" because it is currently in use.", canonical))
-            File.Delete(ex.Srv.FilePath(canonical))
+            Server.DeleteFile(ex.Srv.FilePath(canonical))
         Next
     End Sub
 
@@ -228,7 +226,9 @@ Friend Module Catalog
                 Dim newName = st(6).Text
                 If ex.Srv.FindDatabase(newName) IsNot Nothing Then Throw New SqlError(1801, String.Format("Database '{0}' already exists. Choose a different database name.", newName))
                 c.Close()
-                File.Move(ex.Srv.FilePath(name), ex.Srv.FilePath(newName))
+                For Each suffix In {"", "-wal", "-shm"}
+                    If File.Exists(ex.Srv.FilePath(name) & suffix) Then File.Move(ex.Srv.FilePath(name) & suffix, ex.Srv.FilePath(newName) & suffix)
+                Next
                 If String.Equals(ex.Database, name, StringComparison.OrdinalIgnoreCase) Then ex.Database = newName
             End If
         End Using
@@ -335,12 +335,16 @@ Friend Module Catalog
         If Not Directory.Exists(dir) Then
             Throw New SqlError(3201, String.Format("Cannot open backup device '{0}'. Operating system error 3(The system cannot find the path specified.).", target))
         End If
-        If File.Exists(target) Then File.Delete(target)
+        If File.Exists(target) Then Server.DeleteFile(target)
         Using c = Open(ex.Srv, name)
             Files(c, ex.Srv, name)
             Using dest As New SqliteConnection("Data Source=" & target & ";Pooling=False")
                 dest.Open()
                 c.BackupDatabase(dest)
+                Using cmd = dest.CreateCommand()
+                    cmd.CommandText = "PRAGMA journal_mode=DELETE" ' the backup is one self-contained file
+                    cmd.ExecuteScalar()
+                End Using
             End Using
         End Using
     End Sub

@@ -29,7 +29,7 @@ Module Program
         Directory.CreateDirectory(data)
         Dim srv As New Server(Path.GetFullPath(data), user, password, instances.FirstOrDefault())
         srv.FindDatabase("master")
-        IO.File.Delete(srv.FilePath("tempdb")) ' tempdb starts empty, as SQL Server recreates it at start
+        Server.DeleteFile(srv.FilePath("tempdb")) ' tempdb starts empty, as SQL Server recreates it at start
         Dim listener As New TcpListener(IPAddress.Loopback, port)
         listener.Start()
         port = CType(listener.LocalEndpoint, IPEndPoint).Port

@@ -31,14 +31,13 @@ Friend Class Server
 
     ''' <summary>The database's name as created, or Nothing; master always exists.</summary>
     Function FindDatabase(db As String) As String
-        For Each f In Directory.GetFiles(DataDir, "*.mdf")
+        For Each f In Directory.GetFiles(DataDir, "*.mdf").Where(Function(f) f.EndsWith(".mdf"))
             Dim n = Path.GetFileNameWithoutExtension(f)
             If String.Equals(n, db, StringComparison.OrdinalIgnoreCase) Then Return n
         Next
         If String.Equals(db, "master", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(db, "tempdb", StringComparison.OrdinalIgnoreCase) Then
             db = db.ToLowerInvariant()
-            Using c As New SqliteConnection("Data Source=" & FilePath(db) & ";Pooling=False")
-                c.Open()
+            Using c = OpenFile(FilePath(db))
             End Using
             Return db
         End If
@@ -46,13 +45,33 @@ Friend Class Server
     End Function
 
     Function Databases() As List(Of String)
-        Return Directory.GetFiles(DataDir, "*.mdf").Select(Function(f) Path.GetFileNameWithoutExtension(f)).
+        Return Directory.GetFiles(DataDir, "*.mdf").Where(Function(f) f.EndsWith(".mdf")).Select(Function(f) Path.GetFileNameWithoutExtension(f)).
             OrderBy(Function(n) If(n = "master", 0, If(n = "tempdb", 1, 2))).ThenBy(Function(n) n, StringComparer.OrdinalIgnoreCase).ToList()
     End Function
 
-    Function Connect(db As String, ex As Executor) As SqliteConnection
-        Dim c As New SqliteConnection("Data Source=" & FilePath(db) & ";Pooling=False;Default Timeout=30")
+    ''' <summary>Opens (or creates) a database file in WAL mode, so readers and one writer do not block each other.</summary>
+    Shared Function OpenFile(path As String) As SqliteConnection
+        Dim c As New SqliteConnection("Data Source=" & path & ";Pooling=False;Default Timeout=30")
         c.Open()
+        Using cmd = c.CreateCommand()
+            cmd.CommandText = "PRAGMA journal_mode"
+            If Not String.Equals(CStr(cmd.ExecuteScalar()), "wal", StringComparison.OrdinalIgnoreCase) Then
+                cmd.CommandText = "PRAGMA journal_mode=WAL"
+                cmd.ExecuteScalar()
+            End If
+        End Using
+        Return c
+    End Function
+
+    ''' <summary>Deletes a database file with its WAL files.</summary>
+    Shared Sub DeleteFile(path As String)
+        For Each f In {path, path & "-wal", path & "-shm"}
+            File.Delete(f)
+        Next
+    End Sub
+
+    Function Connect(db As String, ex As Executor) As SqliteConnection
+        Dim c = OpenFile(FilePath(db))
         c.CreateCollation("SQLSERVER", Function(a As String, b As String) Ja.Compare(a, b, Loose))
         c.CreateCollation("SQLDATE", AddressOf CompareDates)
         Functions.Register(c, Me, ex)
