@@ -31,7 +31,7 @@ Friend Class Server
 
     ''' <summary>The database's name as created, or Nothing; master always exists.</summary>
     Function FindDatabase(db As String) As String
-        For Each f In Directory.GetFiles(DataDir, "*.mdf").Where(Function(f) f.EndsWith(".mdf"))
+        For Each f In Directory.GetFiles(DataDir, "*.mdf").Where(Function(x) x.EndsWith(".mdf"))
             Dim n = Path.GetFileNameWithoutExtension(f)
             If String.Equals(n, db, StringComparison.OrdinalIgnoreCase) Then Return n
         Next
