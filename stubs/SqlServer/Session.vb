@@ -58,7 +58,13 @@ Friend Class Session
                     Case &H12 : w.Raw(PreloginReply())
                     Case &H10 : Login(data, w)
                     Case 1 : db.Execute(Encoding.Unicode.GetString(data, HeadersLength(data), data.Length - HeadersLength(data)), Nothing, w, &HFD) : w.EndBatch()
-                    Case 3 : Rpc(data, w)
+                    Case 3
+                        Try
+                            Rpc(data, w)
+                        Catch ex As Exception When TypeOf ex Is NotSupportedException OrElse TypeOf ex Is ArgumentException OrElse TypeOf ex Is OverflowException
+                            w.Message(True, 8016, 16, "The incoming tabular data stream (TDS) remote procedure call (RPC) protocol stream is incorrect. " & ex.Message, srv.Name)
+                            w.Done(&HFE, 2, 0, 0)
+                        End Try
                     Case 14 : TransactionRequest(data, w)
                     Case 6 : w.Done(&HFD, &H20, 0, 0)
                     Case Else : w.Message(True, 4002, 16, "Unsupported TDS message type " & type, srv.Name) : w.Done(&HFD, 2, 0, 0)
@@ -249,7 +255,7 @@ Friend Class TdsReader
         Dim t = B()
         Select Case t
             Case &H30 : Return B()
-            Case &H34 : Return CShort(U16())
+            Case &H34 : Pos += 2 : Return BitConverter.ToInt16(d, Pos - 2)
             Case &H38 : Return I32()
             Case &H7F : Pos += 8 : Return BitConverter.ToInt64(d, Pos - 8)
             Case &H32 : Return B() <> 0
@@ -265,7 +271,7 @@ Friend Class TdsReader
                     Case &H26
                         Select Case n
                             Case 1 : Return B()
-                            Case 2 : Return CShort(U16())
+                            Case 2 : Pos += 2 : Return BitConverter.ToInt16(d, Pos - 2)
                             Case 4 : Return I32()
                             Case Else : Pos += 8 : Return BitConverter.ToInt64(d, Pos - 8)
                         End Select

@@ -157,6 +157,9 @@ Friend Class TokenWriter
             Select Case c.Kind
                 Case "int" : If c.Nullable Then B(&H26) : B(4) Else B(&H38)
                 Case "bigint" : If c.Nullable Then B(&H26) : B(8) Else B(&H7F)
+                Case "smallint" : If c.Nullable Then B(&H26) : B(2) Else B(&H34)
+                Case "tinyint" : If c.Nullable Then B(&H26) : B(1) Else B(&H30)
+                Case "real" : If c.Nullable Then B(&H6D) : B(4) Else B(&H3B)
                 Case "bit" : If c.Nullable Then B(&H68) : B(1) Else B(&H32)
                 Case "float" : If c.Nullable Then B(&H6D) : B(8) Else B(&H3E)
                 Case "datetime" : If c.Nullable Then B(&H6F) : B(8) Else B(&H3D)
@@ -206,8 +209,8 @@ Friend Class TokenWriter
     Private Sub Value(c As Column, v As Object)
         Dim isNull = v Is Nothing OrElse TypeOf v Is DBNull
         Select Case c.Kind
-            Case "int", "bigint", "bit", "float", "datetime"
-                Dim size = If(c.Kind = "int", 4, If(c.Kind = "bit", 1, 8))
+            Case "int", "bigint", "bit", "float", "datetime", "smallint", "tinyint", "real"
+                Dim size = If(c.Kind = "int" OrElse c.Kind = "real", 4, If(c.Kind = "bit" OrElse c.Kind = "tinyint", 1, If(c.Kind = "smallint", 2, 8)))
                 If c.Nullable Then
                     If isNull Then B(0) : Return
                     B(size)
@@ -215,6 +218,9 @@ Friend Class TokenWriter
                 Select Case c.Kind
                     Case "int" : I32(CInt(v))
                     Case "bigint" : I64(CLng(v))
+                    Case "smallint" : U16(CShort(v))
+                    Case "tinyint" : B(CByte(v))
+                    Case "real" : Raw(BitConverter.GetBytes(CSng(v)))
                     Case "bit" : B(If(CBool(v), 1, 0))
                     Case "float" : Raw(BitConverter.GetBytes(CDbl(v)))
                     Case Else

@@ -27,9 +27,11 @@ Friend Module TypeMap
         Dim name = BaseName(decl)
         Select Case name
             Case "bigint" : Return "bigint"
-            Case "int", "integer", "smallint", "tinyint" : Return "int"
+            Case "int", "integer" : Return "int"
+            Case "smallint", "tinyint" : Return name
+            Case "real" : Return "real"
             Case "bit", "boolean" : Return "bit"
-            Case "float", "real", "double" : Return "float"
+            Case "float", "double" : Return "float"
             Case "datetime", "datetime2", "smalldatetime", "date", "datetimeoffset" : Return "datetime"
             Case "decimal", "numeric", "money", "smallmoney" : Return "decimal"
             Case "uniqueidentifier" : Return "guid"
@@ -111,6 +113,9 @@ Friend Module TypeMap
         Select Case c.Kind
             Case "int" : Return If(TypeOf v Is String, Integer.Parse(CStr(v), Inv), CInt(v))
             Case "bigint" : Return If(TypeOf v Is String, Long.Parse(CStr(v), Inv), CLng(v))
+            Case "smallint" : Return If(TypeOf v Is String, Short.Parse(CStr(v), Inv), CShort(v))
+            Case "tinyint" : Return If(TypeOf v Is String, Byte.Parse(CStr(v), Inv), CByte(v))
+            Case "real" : Return If(TypeOf v Is String, Single.Parse(CStr(v), Inv), CSng(v))
             Case "float" : Return If(TypeOf v Is String, Double.Parse(CStr(v), Inv), CDbl(v))
             Case "decimal" : Return If(TypeOf v Is String, Decimal.Parse(CStr(v), NumberStyles.Float, Inv), CDec(v))
             Case "bit"
