@@ -96,6 +96,8 @@ Friend Class Executor
 
     ''' <summary>Runs a batch; False after an error (the ERROR token is written).</summary>
     Public CurrentParams As Dictionary(Of String, Object)
+    ''' <summary>Types of the outer SELECT's CAST/CONVERT items, by column.</summary>
+    Public TypeHints As List(Of String)
     Friend Shared ReadOnly Trace As Boolean = Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_TRACE") = "1"
 
     Function Execute(text As String, params As Dictionary(Of String, Object), w As TokenWriter, done As Integer) As Boolean
@@ -414,6 +416,7 @@ Friend Class Executor
                 Next
                 If cat = "main" OrElse attached.ContainsKey(cat) Then c.BaseTable = table : c.BaseColumn = colName
             End If
+            If decl Is Nothing AndAlso TypeHints IsNot Nothing AndAlso i < TypeHints.Count Then decl = TypeHints(i)
             TypeMap.Apply(c, decl, rows, i)
             c.Hidden = i >= r.FieldCount - hiddenCount
             Dim ord = i

@@ -162,7 +162,8 @@ Friend Module TSql
                 Return first <> "UPDATE" AndAlso first <> "ALTER" AndAlso first <> "CREATE" AndAlso Not prev.IsWord("DELETE", "UPDATE")
             Case "SELECT"
                 If prev.IsWord("UNION", "ALL", "EXCEPT", "INTERSECT", "AS", "DISTINCT") OrElse prev.Is_("(") Then Return False
-                Return first <> "INSERT" AndAlso first <> "CREATE" AndAlso first <> "ALTER" AndAlso first <> "DECLARE"
+                If first = "INSERT" Then Return cur.Any(Function(x) x.IsWord("VALUES"))
+                Return first <> "CREATE" AndAlso first <> "ALTER" AndAlso first <> "DECLARE"
             Case "INSERT", "UPDATE", "DELETE"
                 Return Not prev.IsWord("ON", "FOR", "AFTER", "OF", "INSTEAD", "GRANT") AndAlso Not prev.Is_(",") AndAlso first <> "CREATE"
             Case "DROP", "ALTER", "CREATE", "SAVE"
@@ -250,7 +251,9 @@ Friend Module TSql
             i += 1
         End While
 
-        SelectAliases(t)
+        If t.Count > 1 AndAlso t(0).IsWord("INSERT") AndAlso Not t(1).IsWord("INTO") Then t.Insert(1, New Token("W"c, "INTO"))
+        If t.Count > 1 AndAlso t(0).IsWord("DELETE") AndAlso Not t(1).IsWord("FROM") AndAlso Not t.Skip(2).Any(Function(x) x.IsWord("FROM")) Then t.Insert(1, New Token("W"c, "FROM"))
+        SelectAliases(t, ctx)
         Dim limits As New Dictionary(Of Integer, List(Of Token))
         Dim depth = 0
         i = 0
@@ -276,6 +279,18 @@ Friend Module TSql
             ElseIf k.IsWord("WITH") AndAlso i + 2 < t.Count AndAlso t(i + 1).Is_("(") AndAlso t(i + 2).Kind = "W"c AndAlso Hints.Contains(t(i + 2).Text) Then
                 t.RemoveRange(i, Closing(t, i + 1) - i + 1)
                 Continue While
+            ElseIf k.IsWord("OFFSET") AndAlso i + 2 < t.Count AndAlso t(i + 2).IsWord("ROWS", "ROW") Then
+                ' OFFSET n ROWS [FETCH NEXT m ROWS ONLY] -> LIMIT m OFFSET n
+                Dim n = t(i + 1)
+                Dim count As Token = New Token("N"c, "-1")
+                Dim e = i + 3
+                If e + 2 < t.Count AndAlso t(e).IsWord("FETCH") Then
+                    count = t(e + 2)
+                    e += 5
+                End If
+                t.RemoveRange(i, e - i)
+                t.InsertRange(i, {New Token("W"c, "LIMIT"), count, New Token("W"c, "OFFSET"), n})
+                i += 3
             ElseIf k.IsWord("ISNULL") Then
                 k.Text = "IFNULL"
             ElseIf k.IsWord("SCOPE_IDENTITY", "IDENT_CURRENT") AndAlso i + 1 < t.Count AndAlso t(i + 1).Is_("(") Then
@@ -341,9 +356,11 @@ Friend Module TSql
     End Function
 
     ''' <summary>Select-list items "alias = expression" become "expression AS alias".</summary>
-    Private Sub SelectAliases(t As List(Of Token))
+    Private Sub SelectAliases(t As List(Of Token), ctx As Executor)
+        ctx.TypeHints = Nothing
         For s = t.Count - 1 To 0 Step -1
             If Not t(s).IsWord("SELECT") Then Continue For
+            Dim outer = t.Take(s).Count(Function(x) x.Is_("(")) = t.Take(s).Count(Function(x) x.Is_(")"))
             Dim starts As New List(Of Integer) From {s + 1}
             Dim j = s + 1
             While j < t.Count
@@ -353,12 +370,14 @@ Friend Module TSql
                 j += 1
             End While
             starts.Add(j + 1)
+            Dim hints(starts.Count - 2) As String
             For n = starts.Count - 2 To 0 Step -1
                 Dim a = starts(n), e = starts(n + 1) - 1
                 While a < e AndAlso t(a).IsWord("DISTINCT", "ALL", "TOP")
                     If t(a).IsWord("TOP") Then a = If(t(a + 1).Is_("("), Closing(t, a + 1), a + 1)
                     a += 1
                 End While
+                If outer Then hints(n) = CastType(t, a, e)
                 If a + 2 < e AndAlso t(a).IsName AndAlso t(a + 1).Is_("=") Then
                     Dim name = t(a)
                     t.RemoveRange(a, 2)
@@ -368,8 +387,25 @@ Friend Module TSql
                     t.InsertRange(e, {New Token("W"c, "AS"), New Token("Q"c, "")})
                 End If
             Next
+            If outer Then ctx.TypeHints = If(t.GetRange(s, Math.Min(j, t.Count) - s).Any(Function(x) x.Is_("*")), Nothing, hints.ToList())
         Next
     End Sub
+
+    ''' <summary>The type of an item that is a whole CAST(x AS type) or CONVERT(type, x), else Nothing.</summary>
+    Private Function CastType(t As List(Of Token), a As Integer, e As Integer) As String
+        If a + 2 < e AndAlso t(a).IsName AndAlso t(a + 1).Is_("=") Then a += 2
+        If a + 1 >= e OrElse Not t(a).IsWord("CAST", "CONVERT") OrElse Not t(a + 1).Is_("(") Then Return Nothing
+        Dim close = Closing(t, a + 1)
+        If close <> e - 1 AndAlso Not (close + 1 < e AndAlso (t(close + 1).IsWord("AS") OrElse close + 2 = e)) Then Return Nothing
+        Dim d = 0
+        For j = a + 2 To close - 1
+            If t(j).Is_("(") Then d += 1
+            If t(j).Is_(")") Then d -= 1
+            If d = 0 AndAlso t(a).IsWord("CAST") AndAlso t(j).IsWord("AS") Then Return Join(t.GetRange(j + 1, close - j - 1)).Replace(" ", "")
+            If d = 0 AndAlso t(a).IsWord("CONVERT") AndAlso t(j).Is_(",") Then Return Join(t.GetRange(a + 2, j - a - 2)).Replace(" ", "")
+        Next
+        Return Nothing
+    End Function
 
     Private Function IsPlainColumn(t As List(Of Token), a As Integer, e As Integer) As Boolean
         For j = a To e - 1
