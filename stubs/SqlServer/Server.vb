@@ -72,7 +72,7 @@ Friend Class Server
 
     Function Connect(db As String, ex As Executor) As SqliteConnection
         Dim c = OpenFile(FilePath(db))
-        c.CreateCollation("SQLSERVER", Function(a As String, b As String) Ja.Compare(a, b, Loose))
+        c.CreateCollation("SQLSERVER", Function(a As String, b As String) Ja.Compare(a.TrimEnd(" "c), b.TrimEnd(" "c), Loose))
         c.CreateCollation("SQLDATE", AddressOf CompareDates)
         Functions.Register(c, Me, ex)
         Return c
