@@ -54,10 +54,23 @@ Friend Class Executor
         End If : textColumns = Nothing : savepoints.Clear()
     End Sub
 
-    ''' <summary>Pooled connection reuse: roll back, go back to the login database, default options.</summary>
+    ''' <summary>Pooled connection reuse: roll back, drop #temp tables, go back to the login database, default options.</summary>
     Sub Reset()
-        If TranCount > 0 Then Run("ROLLBACK") : TranCount = 0
-        If Not String.Equals(Database, loginDb, StringComparison.OrdinalIgnoreCase) Then Open(loginDb)
+        If TranCount > 0 Then EndTransaction("ROLLBACK") : TranCount = 0
+        If Not String.Equals(Database, loginDb, StringComparison.OrdinalIgnoreCase) Then
+            Open(loginDb)
+        Else
+            Dim temps As New List(Of String)
+            Using cmd = Conn.CreateCommand()
+                cmd.CommandText = "SELECT name FROM temp.sqlite_master WHERE type = 'table'"
+                Using r = cmd.ExecuteReader()
+                    While r.Read() : temps.Add(r.GetString(0)) : End While
+                End Using
+            End Using
+            For Each t In temps
+                Run("DROP TABLE temp.[" & t & "]")
+            Next
+        End If
         noCount = False : browse = False : fmtOnly = False
     End Sub
 
@@ -76,7 +89,7 @@ Friend Class Executor
     Public Sub Dispose() Implements IDisposable.Dispose
         If Conn IsNot Nothing Then
             Try
-                If TranCount > 0 Then Run("ROLLBACK")
+                If TranCount > 0 Then EndTransaction("ROLLBACK")
                 For Each g In globals
                     Run("DROP TABLE IF EXISTS " & If(Database = "tempdb", "", "[tempdb].") & "[" & g & "]")
                 Next
@@ -205,6 +218,11 @@ Friend Class Executor
         End Select
     End Sub
 
+    ''' <summary>COMMIT or ROLLBACK, unless SQLite has already ended the transaction (an error, or USE in between).</summary>
+    Private Sub EndTransaction(sql As String)
+        If SQLitePCL.raw.sqlite3_get_autocommit(Conn.Handle) = 0 Then Run(sql)
+    End Sub
+
     Friend Sub Begin(w As TokenWriter)
         If TranCount = 0 Then
             Run("BEGIN")
@@ -218,7 +236,7 @@ Friend Class Executor
         If TranCount = 0 Then Throw New SqlError(3902, "The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.")
         TranCount = If(all, 0, TranCount - 1)
         If TranCount = 0 Then
-            Run("COMMIT")
+            EndTransaction("COMMIT")
             savepoints.Clear()
             w.EnvBytes(9, New Byte() {}, BitConverter.GetBytes(tranId))
         End If
@@ -230,7 +248,7 @@ Friend Class Executor
             Run("ROLLBACK TO [" & name & "]")
             Return
         End If
-        Run("ROLLBACK")
+        EndTransaction("ROLLBACK")
         TranCount = 0
         savepoints.Clear()
         w.EnvBytes(10, New Byte() {}, BitConverter.GetBytes(tranId))

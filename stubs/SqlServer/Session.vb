@@ -65,7 +65,14 @@ Friend Class Session
                             w.Message(True, 8016, 16, "The incoming tabular data stream (TDS) remote procedure call (RPC) protocol stream is incorrect. " & ex.Message, srv.Name)
                             w.Done(&HFE, 2, 0, 0)
                         End Try
-                    Case 14 : TransactionRequest(data, w)
+                    Case 14
+                        Try
+                            TransactionRequest(data, w)
+                        Catch ex As Exception When TypeOf ex Is SqlError OrElse TypeOf ex Is Microsoft.Data.Sqlite.SqliteException
+                            Dim e = srv.Describe(ex)
+                            w.Message(True, e.Number, 16, e.Message, srv.Name)
+                            w.Done(&HFD, 2, 0, 0)
+                        End Try
                     Case 6 : w.Done(&HFD, &H20, 0, 0)
                     Case Else : w.Message(True, 4002, 16, "Unsupported TDS message type " & type, srv.Name) : w.Done(&HFD, 2, 0, 0)
                 End Select
