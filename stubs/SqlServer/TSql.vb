@@ -344,7 +344,7 @@ Friend Module TSql
                 k.Text = "DELETE" : t(i + 1).Text = "FROM"
             ElseIf k.IsWord("COLLATE") AndAlso i + 1 < t.Count AndAlso Not t(i + 1).IsWord("SQLDATE", "SQLSERVER", "BINARY", "NOCASE") Then
                 t(i + 1) = New Token("W"c, If(t(i + 1).Text.ToUpperInvariant().Contains("_CS"), "BINARY", "SQLSERVER"))
-            ElseIf k.Is_("+") AndAlso i > 0 AndAlso i + 1 < t.Count AndAlso (t(i - 1).Kind = "S"c OrElse t(i + 1).Kind = "S"c OrElse ctx.IsText(t(i - 1)) OrElse ctx.IsText(t(i + 1))) Then
+            ElseIf k.Is_("+") AndAlso i > 0 AndAlso i + 1 < t.Count AndAlso (TextOperand(t, i - 1, -1, ctx) OrElse TextOperand(t, i + 1, 1, ctx)) Then
                 MarkConcat(t, i)
             ElseIf isDdl Then
                 i = RewriteDdl(t, i)
@@ -420,6 +420,35 @@ Friend Module TSql
         If e - a < 2 OrElse Not t(e - 1).IsName OrElse t(e - 1).IsWord("END", "NULL") Then Return False
         Dim p = t(e - 2)
         Return p.IsWord("AS") OrElse p.Is_(")") OrElse p.Kind = "S"c OrElse p.Kind = "N"c OrElse (p.IsName AndAlso Not p.IsWord("ELSE", "THEN", "DISTINCT", "SELECT"))
+    End Function
+
+    Private ReadOnly TextFunctions As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
+        "UPPER", "LOWER", "LTRIM", "RTRIM", "TRIM", "LEFT", "RIGHT", "SUBSTRING", "REPLACE", "REPLICATE", "SPACE", "STR",
+        "DB_NAME", "NCHAR", "CHAR", "CONCAT", "STUFF", "FORMAT"}
+
+    ''' <summary>True when the operand next to a '+' is text: a string, a text column or a text function's result.</summary>
+    Private Function TextOperand(t As List(Of Token), at As Integer, sgn As Integer, ctx As Executor) As Boolean
+        Dim k = t(at)
+        If k.Kind = "S"c OrElse ctx.IsText(k) Then Return True
+        Dim fn = -1
+        If sgn > 0 AndAlso k.Kind = "W"c AndAlso at + 1 < t.Count AndAlso t(at + 1).Is_("(") Then fn = at
+        If sgn < 0 AndAlso k.Is_(")") Then
+            Dim d = 0
+            For j = at To 1 Step -1
+                If t(j).Is_(")") Then d += 1
+                If t(j).Is_("(") Then d -= 1
+                If d = 0 Then fn = j - 1 : Exit For
+            Next
+        End If
+        If fn < 0 OrElse t(fn).Kind <> "W"c Then Return False
+        If TextFunctions.Contains(t(fn).Text) Then Return True
+        ' CONVERT(varchar, ...) / CAST(x AS nvarchar(..)), before or after their rewrite
+        Dim typeTok = If(t(fn).IsWord("CONVERT", "convert_") AndAlso fn + 2 < t.Count, t(fn + 2), Nothing)
+        If t(fn).IsWord("CAST") Then
+            Dim close = Closing(t, fn + 1)
+            typeTok = t.GetRange(fn + 1, close - fn).LastOrDefault(Function(x) x.IsName)
+        End If
+        Return typeTok IsNot Nothing AndAlso TypeMap.Kind(typeTok.Text) = "nvarchar" AndAlso Not typeTok.IsWord("AS")
     End Function
 
     ''' <summary>Turns '+' into '||' along one expression once one of its operands is text.</summary>
