@@ -168,7 +168,9 @@ Friend Module TSql
                 Return Not prev.IsWord("ON", "FOR", "AFTER", "OF", "INSTEAD", "GRANT") AndAlso Not prev.Is_(",") AndAlso first <> "CREATE"
             Case "DROP", "ALTER", "CREATE", "SAVE"
                 Return first <> "ALTER" AndAlso first <> "CREATE" AndAlso first <> "GRANT"
-            Case "BEGIN", "COMMIT", "ROLLBACK", "IF", "ELSE", "END"
+            Case "IF"
+                Return Not prev.IsWord("TABLE", "DATABASE", "INDEX", "VIEW", "PROCEDURE", "PROC", "FUNCTION", "TRIGGER", "SCHEMA", "COLUMN", "CONSTRAINT")
+            Case "BEGIN", "COMMIT", "ROLLBACK", "ELSE", "END"
                 Return True
             Case Else
                 Return first <> "CREATE" AndAlso first <> "ALTER"
