@@ -249,7 +249,11 @@ Friend Module Catalog
         If action = "ADD" AndAlso rest.Count > 0 AndAlso rest(0).IsWord("CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK", "DEFAULT") Then
             Dim name = If(rest(0).IsWord("CONSTRAINT"), rest(1).Text, "UQ_" & table)
             Dim k = rest.FindIndex(Function(t) t.IsWord("PRIMARY", "UNIQUE"))
-            If k >= 0 Then
+            Dim dflt = rest.FindIndex(Function(t) t.IsWord("DEFAULT"))
+            Dim forAt = rest.FindIndex(Function(t) t.IsWord("FOR"))
+            If dflt >= 0 AndAlso forAt > dflt AndAlso forAt + 1 < rest.Count Then
+                Rebuild(ex, table, rest(forAt + 1).Text, Nothing, rest.GetRange(dflt + 1, forAt - dflt - 1))
+            ElseIf k >= 0 Then
                 Dim open = rest.FindIndex(k, Function(t) t.Is_("("))
                 Dim cols = rest.GetRange(open + 1, TSql.Closing(rest, open) - open - 1).Where(Function(t) t.IsName AndAlso Not t.IsWord("ASC", "DESC"))
                 ex.Run(String.Format("CREATE UNIQUE INDEX [{0}] ON [{1}] ({2})", name, table, String.Join(", ", cols.Select(Function(c) "[" & c.Text & "]"))))
@@ -277,13 +281,16 @@ Friend Module Catalog
     End Function
 
     ''' <summary>Recreates a table with one column definition replaced, keeping its rows and indexes.</summary>
-    Private Sub Rebuild(ex As Executor, table As String, column As String, definition As List(Of Token))
+    Private Sub Rebuild(ex As Executor, table As String, column As String, definition As List(Of Token), Optional defaultExpr As List(Of Token) = Nothing)
         Dim rows = Query(ex.Conn, "SELECT sql FROM main.sqlite_master WHERE type = 'table' AND name = @p0 COLLATE NOCASE", table)
         If rows.Count = 0 Then Throw New SqlError(4902, String.Format("Cannot find the object ""{0}"" because it does not exist or you do not have permissions.", table))
         table = CStr(Query(ex.Conn, "SELECT name FROM main.sqlite_master WHERE type = 'table' AND name = @p0 COLLATE NOCASE", table)(0)(0))
         Dim t = TSql.Tokenize(CStr(rows(0)(0)))
-        Dim newDef = TSql.Tokenize(TSql.Rewrite(TSql.Tokenize("CREATE TABLE x (" & TSql.Join(definition) & ")"), ex))
-        newDef = newDef.GetRange(4, newDef.Count - 5)
+        Dim newDef As List(Of Token) = Nothing
+        If definition IsNot Nothing Then
+            newDef = TSql.Tokenize(TSql.Rewrite(TSql.Tokenize("CREATE TABLE x (" & TSql.Join(definition) & ")"), ex))
+            newDef = newDef.GetRange(4, newDef.Count - 5)
+        End If
         Dim open = t.FindIndex(Function(x) x.Is_("("))
         Dim d = 0, start = open + 1
         For j = open To t.Count - 1
@@ -291,6 +298,13 @@ Friend Module Catalog
             If t(j).Is_(")") Then d -= 1
             If (d = 1 AndAlso t(j).Is_(",")) OrElse d = 0 Then
                 If t(start).IsName AndAlso String.Equals(t(start).Text, column, StringComparison.OrdinalIgnoreCase) Then
+                    If newDef Is Nothing Then
+                        ' ADD CONSTRAINT ... DEFAULT (x) FOR column: the column keeps its definition and gets the default
+                        newDef = t.GetRange(start, j - start)
+                        newDef.AddRange({New Token("W"c, "DEFAULT"), New Token("P"c, "(")})
+                        newDef.AddRange(defaultExpr)
+                        newDef.Add(New Token("P"c, ")"))
+                    End If
                     t.RemoveRange(start, j - start)
                     t.InsertRange(start, newDef)
                     Exit For

@@ -153,6 +153,7 @@ Friend Module TSql
         Dim t = tokens(i)
         If t.Kind <> "W"c OrElse Not Starters.Contains(t.Text) Then Return False
         Dim first = cur(0).Text.ToUpperInvariant()
+        If tokens(i - 1).IsWord("GO") Then Return True
         If first = "WITH" AndAlso Not t.IsWord("SET", "USE", "BEGIN", "COMMIT", "ROLLBACK", "IF", "ELSE", "END") Then Return False
         Dim prev = tokens(i - 1)
         Dim nextT = If(i + 1 < tokens.Count, tokens(i + 1), Nothing)
@@ -166,8 +167,12 @@ Friend Module TSql
                 Return first <> "CREATE" AndAlso first <> "ALTER" AndAlso first <> "DECLARE"
             Case "INSERT", "UPDATE", "DELETE"
                 Return Not prev.IsWord("ON", "FOR", "AFTER", "OF", "INSTEAD", "GRANT") AndAlso Not prev.Is_(",") AndAlso first <> "CREATE"
-            Case "DROP", "ALTER", "CREATE", "SAVE"
-                Return first <> "ALTER" AndAlso first <> "CREATE" AndAlso first <> "GRANT"
+            Case "DROP", "ALTER", "CREATE"
+                If first = "GRANT" OrElse first = "DENY" OrElse first = "REVOKE" Then Return False
+                Return (first <> "ALTER" AndAlso first <> "CREATE") OrElse (nextT IsNot Nothing AndAlso nextT.IsWord(
+                    "TABLE", "DATABASE", "INDEX", "VIEW", "PROCEDURE", "PROC", "FUNCTION", "TRIGGER", "UNIQUE", "CLUSTERED", "NONCLUSTERED", "SCHEMA", "TYPE"))
+            Case "GO", "SAVE"
+                Return True
             Case "IF"
                 Return Not prev.IsWord("TABLE", "DATABASE", "INDEX", "VIEW", "PROCEDURE", "PROC", "FUNCTION", "TRIGGER", "SCHEMA", "COLUMN", "CONSTRAINT")
             Case "BEGIN", "COMMIT", "ROLLBACK", "ELSE", "END"
@@ -208,6 +213,12 @@ Friend Module TSql
         Dim t As New List(Of Token)(src)
         Dim isDdl = t.Count > 1 AndAlso (t(0).IsWord("CREATE") OrElse t(0).IsWord("ALTER")) AndAlso
             t.Take(4).Any(Function(x) x.IsWord("TABLE", "INDEX"))
+        ' [nvarchar](50): a bracketed type name after a column name is the type
+        If isDdl Then
+            For j = 1 To t.Count - 1
+                If t(j).Kind = "Q"c AndAlso t(j - 1).IsName AndAlso TypeMap.IsTypeName(t(j).Text) Then t(j) = New Token("W"c, t(j).Text)
+            Next
+        End If
         ' #temp tables: quoted names, created TEMP; SELECT ... INTO #t FROM -> CREATE TEMP TABLE #t AS SELECT ...
         ' ##global temp tables live in the shared tempdb file that every connection attaches
         For j = t.Count - 1 To 0 Step -1
@@ -480,6 +491,8 @@ Friend Module TSql
             t(i) = New Token("N"c, "2147483647")
         ElseIf k.IsWord("INCLUDE") AndAlso i + 1 < t.Count AndAlso t(i + 1).Is_("(") Then
             t.RemoveRange(i, Closing(t, i + 1) - i + 1) : Return i - 1
+        ElseIf k.Is_(",") AndAlso i + 1 < t.Count AndAlso t(i + 1).Is_(")") Then
+            t.RemoveAt(i) : Return i - 1 ' SQL Server allows a comma before the closing parenthesis
         ElseIf k.IsWord("CLUSTERED", "NONCLUSTERED") Then
             t.RemoveAt(i) : Return i - 1
         ElseIf k.IsWord("ON", "TEXTIMAGE_ON", "FILESTREAM_ON") AndAlso i > 0 AndAlso (t(i - 1).Is_(")") OrElse k.Text.ToUpperInvariant() <> "ON") AndAlso i + 1 < t.Count AndAlso t(i + 1).IsName AndAlso Not t(i + 1).IsWord("DELETE", "UPDATE") Then

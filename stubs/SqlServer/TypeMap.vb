@@ -40,6 +40,15 @@ Friend Module TypeMap
         End Select
     End Function
 
+    Private ReadOnly TypeNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
+        "int", "bigint", "smallint", "tinyint", "bit", "float", "real", "datetime", "datetime2", "smalldatetime", "date", "time",
+        "decimal", "numeric", "money", "smallmoney", "uniqueidentifier", "varbinary", "binary", "image", "nvarchar", "varchar",
+        "nchar", "char", "ntext", "text", "xml", "sysname", "timestamp", "rowversion"}
+
+    Function IsTypeName(name As String) As Boolean
+        Return TypeNames.Contains(name)
+    End Function
+
     Function BaseName(decl As String) As String
         Dim s = If(decl, "").Trim().ToLowerInvariant()
         Dim cut = s.IndexOfAny(New Char() {"("c, " "c})
