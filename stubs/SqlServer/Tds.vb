@@ -141,7 +141,7 @@ Friend Class TokenWriter
 
     ''' <summary>Clears the "more" bit of the last DONE so the batch ends there.</summary>
     Sub EndBatch()
-        If lastDone < 0 OrElse Ms.Position > lastDone + 13 Then
+        If lastDone < 0 OrElse Ms.Position > lastDone + 12 Then
             Done(&HFD, 0, 0, 0)
         End If
         Dim buf = Ms.GetBuffer()
