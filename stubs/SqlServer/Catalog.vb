@@ -29,6 +29,13 @@ Friend Module Catalog
         Dim second = If(st.Count > 1, st(1).Text.ToUpperInvariant(), "")
         Select Case head
             Case "CREATE", "DROP", "ALTER"
+                If head = "ALTER" AndAlso second = "TABLE" Then Return AlterTable(ex, st, w, done)
+                If head = "DROP" AndAlso second = "INDEX" Then
+                    Dim onAt = st.FindIndex(Function(t) t.IsWord("ON"))
+                    ex.Run("DROP INDEX IF EXISTS [" & If(onAt > 0, st(onAt - 1), st.Last()).Text & "]")
+                    w.Done(done, 1, 0, 0)
+                    Return True
+                End If
                 If second <> "DATABASE" Then Return False
                 If head = "CREATE" Then CreateDatabase(ex, st)
                 If head = "DROP" Then DropDatabase(ex, st)
@@ -57,9 +64,7 @@ Friend Module Catalog
     End Function
 
     Private Function Open(srv As Server, db As String) As SqliteConnection
-        Dim c As New SqliteConnection("Data Source=" & srv.FilePath(db) & ";Pooling=False;Default Timeout=30")
-        c.Open()
-        Return c
+        Return Server.OpenFile(srv.FilePath(db))
     End Function
 
     Private Sub Exec(c As SqliteConnection, sql As String, ParamArray values As Object())
@@ -88,6 +93,12 @@ Friend Module Catalog
             End Using
         End Using
         Return rows
+    End Function
+
+    ''' <summary>A database name as written, or the value of the @parameter that holds it.</summary>
+    Private Function NameOf_(ex As Executor, t As Token) As String
+        If t.Kind = "V"c AndAlso ex.CurrentParams IsNot Nothing AndAlso ex.CurrentParams.ContainsKey(t.Text) Then Return CStr(ex.CurrentParams(t.Text))
+        Return t.Text
     End Function
 
     Private Function Existing(ex As Executor, name As String) As String
@@ -138,7 +149,7 @@ Friend Module Catalog
     End Function
 
     Private Sub CreateDatabase(ex As Executor, st As List(Of Token))
-        Dim name = st(2).Text
+        Dim name = NameOf_(ex, st(2))
         If ex.Srv.FindDatabase(name) IsNot Nothing Then Throw New SqlError(1801, String.Format("Database '{0}' already exists. Choose a different database name.", name))
         Dim specs = FileSpecs(st, 3, 0, "PRIMARY")
         Using c = Open(ex.Srv, name)
@@ -166,20 +177,20 @@ Friend Module Catalog
     Private Sub DropDatabase(ex As Executor, st As List(Of Token))
         Dim i = 2
         If st.Count > 3 AndAlso st(2).IsWord("IF") AndAlso st(3).IsWord("EXISTS") Then i = 4
-        For Each t In st.Skip(i).Where(Function(x) x.IsName)
-            Dim canonical = ex.Srv.FindDatabase(t.Text)
+        For Each t In st.Skip(i).Where(Function(x) x.IsName OrElse x.Kind = "V"c)
+            Dim canonical = ex.Srv.FindDatabase(NameOf_(ex, t))
             If canonical Is Nothing Then
                 If i = 4 Then Continue For
                 Throw New SqlError(3701, String.Format("Cannot drop the database '{0}', because it does not exist or you do not have permission.", t.Text))
             End If
             If String.Equals(canonical, ex.Database, StringComparison.OrdinalIgnoreCase) Then Throw New SqlError(3702, String.Format("Cannot drop database ""{0}"" because it is currently in use.", canonical))
-            File.Delete(ex.Srv.FilePath(canonical))
+            Server.DeleteFile(ex.Srv.FilePath(canonical))
         Next
     End Sub
 
     ''' <summary>ADD FILEGROUP [CONTAINS FILESTREAM], ADD [LOG] FILE ... [TO FILEGROUP], REMOVE FILE, MODIFY NAME/FILE; SET and COLLATE change nothing here.</summary>
     Private Sub AlterDatabase(ex As Executor, st As List(Of Token))
-        Dim name = If(st(2).IsWord("CURRENT"), ex.Database, Existing(ex, st(2).Text))
+        Dim name = If(st(2).IsWord("CURRENT"), ex.Database, Existing(ex, NameOf_(ex, st(2))))
         If st.Count < 4 Then Return
         Using c = Open(ex.Srv, name)
             Files(c, ex.Srv, name)
@@ -215,10 +226,101 @@ Friend Module Catalog
                 Dim newName = st(6).Text
                 If ex.Srv.FindDatabase(newName) IsNot Nothing Then Throw New SqlError(1801, String.Format("Database '{0}' already exists. Choose a different database name.", newName))
                 c.Close()
-                File.Move(ex.Srv.FilePath(name), ex.Srv.FilePath(newName))
+                For Each suffix In {"", "-wal", "-shm"}
+                    If File.Exists(ex.Srv.FilePath(name) & suffix) Then File.Move(ex.Srv.FilePath(name) & suffix, ex.Srv.FilePath(newName) & suffix)
+                Next
                 If String.Equals(ex.Database, name, StringComparison.OrdinalIgnoreCase) Then ex.Database = newName
             End If
         End Using
+    End Sub
+
+    ''' <summary>
+    ''' ALTER TABLE: several ADD columns run one by one; ADD CONSTRAINT PRIMARY KEY/UNIQUE becomes a unique
+    ''' index; ALTER COLUMN rebuilds the table with the new column definition; DROP CONSTRAINT drops such an index.
+    ''' </summary>
+    Private Function AlterTable(ex As Executor, st As List(Of Token), w As TokenWriter, done As Integer) As Boolean
+        Dim at = 3
+        While at < st.Count AndAlso st(at).Is_(".") : at += 2 : End While
+        If at >= st.Count Then Return False
+        Dim table = st(at - 1).Text
+        Dim action = st(at).Text.ToUpperInvariant()
+        Dim rest = st.GetRange(at + 1, st.Count - at - 1)
+        Dim prefix = "ALTER TABLE [" & table & "] "
+        If action = "ADD" AndAlso rest.Count > 0 AndAlso rest(0).IsWord("CONSTRAINT", "PRIMARY", "UNIQUE", "FOREIGN", "CHECK", "DEFAULT") Then
+            Dim name = If(rest(0).IsWord("CONSTRAINT"), rest(1).Text, "UQ_" & table)
+            Dim k = rest.FindIndex(Function(t) t.IsWord("PRIMARY", "UNIQUE"))
+            Dim dflt = rest.FindIndex(Function(t) t.IsWord("DEFAULT"))
+            Dim forAt = rest.FindIndex(Function(t) t.IsWord("FOR"))
+            If dflt >= 0 AndAlso forAt > dflt AndAlso forAt + 1 < rest.Count Then
+                Rebuild(ex, table, rest(forAt + 1).Text, Nothing, rest.GetRange(dflt + 1, forAt - dflt - 1))
+            ElseIf k >= 0 Then
+                Dim open = rest.FindIndex(k, Function(t) t.Is_("("))
+                Dim cols = rest.GetRange(open + 1, TSql.Closing(rest, open) - open - 1).Where(Function(t) t.IsName AndAlso Not t.IsWord("ASC", "DESC"))
+                ex.Run(String.Format("CREATE UNIQUE INDEX [{0}] ON [{1}] ({2})", name, table, String.Join(", ", cols.Select(Function(c) "[" & c.Text & "]"))))
+            End If
+        ElseIf action = "ADD" Then
+            Dim parts As New List(Of List(Of Token)) From {New List(Of Token)}
+            Dim d = 0
+            For Each t In rest
+                If t.Is_("(") Then d += 1
+                If t.Is_(")") Then d -= 1
+                If d = 0 AndAlso t.Is_(",") Then parts.Add(New List(Of Token)) Else parts.Last().Add(t)
+            Next
+            For Each p In parts
+                ex.Run(TSql.Rewrite(TSql.Tokenize(prefix & "ADD " & TSql.Join(p)), ex))
+            Next
+        ElseIf action = "ALTER" AndAlso rest.Count > 2 AndAlso rest(0).IsWord("COLUMN") Then
+            Rebuild(ex, table, rest(1).Text, rest.GetRange(1, rest.Count - 1))
+        ElseIf action = "DROP" AndAlso rest.Count > 1 AndAlso rest(0).IsWord("CONSTRAINT") Then
+            ex.Run("DROP INDEX IF EXISTS [" & rest(1).Text & "]")
+        Else
+            Return False
+        End If
+        w.Done(done, 1, 0, 0)
+        Return True
+    End Function
+
+    ''' <summary>Recreates a table with one column definition replaced, keeping its rows and indexes.</summary>
+    Private Sub Rebuild(ex As Executor, table As String, column As String, definition As List(Of Token), Optional defaultExpr As List(Of Token) = Nothing)
+        Dim rows = Query(ex.Conn, "SELECT sql FROM main.sqlite_master WHERE type = 'table' AND name = @p0 COLLATE NOCASE", table)
+        If rows.Count = 0 Then Throw New SqlError(4902, String.Format("Cannot find the object ""{0}"" because it does not exist or you do not have permissions.", table))
+        table = CStr(Query(ex.Conn, "SELECT name FROM main.sqlite_master WHERE type = 'table' AND name = @p0 COLLATE NOCASE", table)(0)(0))
+        Dim t = TSql.Tokenize(CStr(rows(0)(0)))
+        Dim newDef As List(Of Token) = Nothing
+        If definition IsNot Nothing Then
+            newDef = TSql.Tokenize(TSql.Rewrite(TSql.Tokenize("CREATE TABLE x (" & TSql.Join(definition) & ")"), ex))
+            newDef = newDef.GetRange(4, newDef.Count - 5)
+        End If
+        Dim open = t.FindIndex(Function(x) x.Is_("("))
+        Dim d = 0, start = open + 1
+        For j = open To t.Count - 1
+            If t(j).Is_("(") Then d += 1
+            If t(j).Is_(")") Then d -= 1
+            If (d = 1 AndAlso t(j).Is_(",")) OrElse d = 0 Then
+                If t(start).IsName AndAlso String.Equals(t(start).Text, column, StringComparison.OrdinalIgnoreCase) Then
+                    If newDef Is Nothing Then
+                        ' ADD CONSTRAINT ... DEFAULT (x) FOR column: the column keeps its definition and gets the default
+                        newDef = t.GetRange(start, j - start)
+                        newDef.AddRange({New Token("W"c, "DEFAULT"), New Token("P"c, "(")})
+                        newDef.AddRange(defaultExpr)
+                        newDef.Add(New Token("P"c, ")"))
+                    End If
+                    t.RemoveRange(start, j - start)
+                    t.InsertRange(start, newDef)
+                    Exit For
+                End If
+                start = j + 1
+            End If
+        Next
+        t(open - 1) = New Token("Q"c, "__rebuild")
+        Dim indexes = Query(ex.Conn, "SELECT sql FROM main.sqlite_master WHERE type = 'index' AND tbl_name = @p0 AND sql IS NOT NULL", table)
+        ex.Run(TSql.Join(t))
+        ex.Run("INSERT INTO [__rebuild] SELECT * FROM [" & table & "]")
+        ex.Run("DROP TABLE [" & table & "]")
+        ex.Run("ALTER TABLE [__rebuild] RENAME TO [" & table & "]")
+        For Each r In indexes
+            ex.Run(CStr(r(0)))
+        Next
     End Sub
 
     ''' <summary>The DISK = '...' path of a BACKUP or RESTORE statement.</summary>
@@ -241,18 +343,22 @@ Friend Module Catalog
     End Function
 
     Private Sub BackupDatabase(ex As Executor, st As List(Of Token))
-        Dim name = Existing(ex, st(2).Text)
+        Dim name = Existing(ex, NameOf_(ex, st(2)))
         Dim target = DiskPath(st, ex.CurrentParams)
         Dim dir = Path.GetDirectoryName(Path.GetFullPath(target))
         If Not Directory.Exists(dir) Then
             Throw New SqlError(3201, String.Format("Cannot open backup device '{0}'. Operating system error 3(The system cannot find the path specified.).", target))
         End If
-        If File.Exists(target) Then File.Delete(target)
+        If File.Exists(target) Then Server.DeleteFile(target)
         Using c = Open(ex.Srv, name)
             Files(c, ex.Srv, name)
             Using dest As New SqliteConnection("Data Source=" & target & ";Pooling=False")
                 dest.Open()
                 c.BackupDatabase(dest)
+                Using cmd = dest.CreateCommand()
+                    cmd.CommandText = "PRAGMA journal_mode=DELETE" ' the backup is one self-contained file
+                    cmd.ExecuteScalar()
+                End Using
             End Using
         End Using
     End Sub
@@ -262,10 +368,11 @@ Friend Module Catalog
             Throw New SqlError(3201, String.Format("Cannot open backup device '{0}'. Operating system error 2(The system cannot find the file specified.).", path))
         End If
         Dim head(15) As Byte
+        Dim n As Integer
         Using fs = File.OpenRead(path)
-            fs.Read(head, 0, 16)
+            n = fs.ReadAtLeast(head, 16, False)
         End Using
-        If Text.Encoding.ASCII.GetString(head) <> "SQLite format 3" & ChrW(0) Then
+        If n < 16 OrElse Text.Encoding.ASCII.GetString(head) <> "SQLite format 3" & ChrW(0) Then
             Throw New SqlError(3241, String.Format("The media family on device '{0}' is incorrectly formed. SQL Server cannot process this media family.", path))
         End If
         Dim c As New SqliteConnection("Data Source=" & path & ";Mode=ReadOnly;Pooling=False")
@@ -306,7 +413,7 @@ Friend Module Catalog
                 Case Else
                     Return False
             End Select
-            Dim name = st(2).Text
+            Dim name = NameOf_(ex, st(2))
             Dim existingName = ex.Srv.FindDatabase(name)
             If existingName IsNot Nothing Then
                 name = existingName
@@ -361,15 +468,23 @@ Friend Module Catalog
     Private Sub Exec(ex As Executor, st As List(Of Token), params As Dictionary(Of String, Object), w As TokenWriter, done As Integer)
         Dim i = 1
         Dim proc = ""
+        If i < st.Count AndAlso st(i).Is_("(") Then
+            ' EXEC ('...' + '...'): the string is run as a batch
+            ex.RunBatch(String.Concat(st.Skip(2).Where(Function(t) t.Kind = "S"c).Select(Function(t) t.Text)), params, w, done)
+            Return
+        End If
+        If i + 1 < st.Count AndAlso st(i).Kind = "V"c AndAlso st(i + 1).Is_("=") Then i += 2 ' EXEC @ret = proc
         While i < st.Count AndAlso (st(i).IsName OrElse st(i).Is_("."))
             If st(i).IsName Then proc = st(i).Text
             i += 1
         End While
         Dim args As New List(Of Object)
+        Dim named As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         Dim cur As New List(Of Token)
         For Each t In st.Skip(i).Concat({New Token("P"c, ",")})
             If t.Is_(",") Then
                 If cur.Count > 0 Then args.Add(ArgValue(cur.Last(), params))
+                If cur.Count > 2 AndAlso cur(0).Kind = "V"c AndAlso cur(1).Is_("=") Then named(cur(0).Text) = args.Last()
                 cur.Clear()
             Else
                 cur.Add(t)
@@ -401,6 +516,9 @@ Friend Module Catalog
                              {New Object() {ex.Database, (kb / 1024.0).ToString("0.00", Inv) & " MB", "0.00 MB"}}.ToList())
                 ex.WriteRows(w, done, {"reserved", "data", "index_size", "unused"}, {"varchar(18)", "varchar(18)", "varchar(18)", "varchar(18)"},
                              {New Object() {kb & " KB", kb & " KB", "0 KB", "0 KB"}}.ToList())
+            Case "sp_executesql"
+                ex.RunBatch(CStr(args(0)), named, w, done)
+                Return
             Case "sp_rename"
                 Dim from = CStr(args(0)).Replace("[", "").Replace("]", "")
                 Dim dot = from.LastIndexOf("."c)
@@ -560,8 +678,14 @@ Friend Module Catalog
     Function ObjectId(ex As Executor, name As String) As Long?
         If name Is Nothing Then Return Nothing
         Dim n = name.Replace("[", "").Replace("]", "")
+        Dim schema = If(n.StartsWith("#"), If(n.StartsWith("##"), "tempdb", "temp"), "main")
+        If n.StartsWith("tempdb.", StringComparison.OrdinalIgnoreCase) Then
+            n = n.Substring(n.LastIndexOf("."c) + 1)
+            schema = If(n.StartsWith("##"), "tempdb", "temp")
+        End If
         If n.StartsWith("dbo.", StringComparison.OrdinalIgnoreCase) Then n = n.Substring(4)
-        Dim found = Query(ex.Conn, "SELECT name FROM main.sqlite_master WHERE type IN ('table','view') AND name = @p0 COLLATE NOCASE", n)
+        If schema = "tempdb" AndAlso ex.Database = "tempdb" Then schema = "main"
+        Dim found = Query(ex.Conn, "SELECT name FROM [" & schema & "].sqlite_master WHERE type IN ('table','view') AND name = @p0 COLLATE NOCASE", n)
         If found.Count = 0 Then Return Nothing
         Return IdOf(CStr(found(0)(0)))
     End Function

@@ -153,6 +153,8 @@ Friend Module TSql
         Dim t = tokens(i)
         If t.Kind <> "W"c OrElse Not Starters.Contains(t.Text) Then Return False
         Dim first = cur(0).Text.ToUpperInvariant()
+        If tokens(i - 1).IsWord("GO") Then Return True
+        If first = "WITH" AndAlso Not t.IsWord("SET", "USE", "BEGIN", "COMMIT", "ROLLBACK", "IF", "ELSE", "END") Then Return False
         Dim prev = tokens(i - 1)
         Dim nextT = If(i + 1 < tokens.Count, tokens(i + 1), Nothing)
         Select Case t.Text.ToUpperInvariant()
@@ -161,12 +163,19 @@ Friend Module TSql
                 Return first <> "UPDATE" AndAlso first <> "ALTER" AndAlso first <> "CREATE" AndAlso Not prev.IsWord("DELETE", "UPDATE")
             Case "SELECT"
                 If prev.IsWord("UNION", "ALL", "EXCEPT", "INTERSECT", "AS", "DISTINCT") OrElse prev.Is_("(") Then Return False
-                Return first <> "INSERT" AndAlso first <> "CREATE" AndAlso first <> "ALTER" AndAlso first <> "DECLARE"
+                If first = "INSERT" Then Return cur.Any(Function(x) x.IsWord("VALUES"))
+                Return first <> "CREATE" AndAlso first <> "ALTER" AndAlso first <> "DECLARE"
             Case "INSERT", "UPDATE", "DELETE"
                 Return Not prev.IsWord("ON", "FOR", "AFTER", "OF", "INSTEAD", "GRANT") AndAlso Not prev.Is_(",") AndAlso first <> "CREATE"
-            Case "DROP", "ALTER", "CREATE", "SAVE"
-                Return first <> "ALTER" AndAlso first <> "CREATE" AndAlso first <> "GRANT"
-            Case "BEGIN", "COMMIT", "ROLLBACK", "IF", "ELSE", "END"
+            Case "DROP", "ALTER", "CREATE"
+                If first = "GRANT" OrElse first = "DENY" OrElse first = "REVOKE" Then Return False
+                Return (first <> "ALTER" AndAlso first <> "CREATE") OrElse (nextT IsNot Nothing AndAlso nextT.IsWord(
+                    "TABLE", "DATABASE", "INDEX", "VIEW", "PROCEDURE", "PROC", "FUNCTION", "TRIGGER", "UNIQUE", "CLUSTERED", "NONCLUSTERED", "SCHEMA", "TYPE"))
+            Case "GO", "SAVE"
+                Return True
+            Case "IF"
+                Return Not prev.IsWord("TABLE", "DATABASE", "INDEX", "VIEW", "PROCEDURE", "PROC", "FUNCTION", "TRIGGER", "SCHEMA", "COLUMN", "CONSTRAINT")
+            Case "BEGIN", "COMMIT", "ROLLBACK", "ELSE", "END"
                 Return True
             Case Else
                 Return first <> "CREATE" AndAlso first <> "ALTER"
@@ -202,10 +211,39 @@ Friend Module TSql
     ''' <summary>Rewrites one statement into SQLite's dialect.</summary>
     Function Rewrite(src As List(Of Token), ctx As Executor) As String
         Dim t As New List(Of Token)(src)
-        Dim isDdl = t.Count > 1 AndAlso (t(0).IsWord("CREATE") OrElse t(0).IsWord("ALTER")) AndAlso t(1).IsWord("TABLE")
+        Dim isDdl = t.Count > 1 AndAlso (t(0).IsWord("CREATE") OrElse t(0).IsWord("ALTER")) AndAlso
+            t.Take(4).Any(Function(x) x.IsWord("TABLE", "INDEX"))
+        ' [nvarchar](50): a bracketed type name after a column name is the type
+        If isDdl Then
+            For j = 1 To t.Count - 1
+                If t(j).Kind = "Q"c AndAlso t(j - 1).IsName AndAlso TypeMap.IsTypeName(t(j).Text) Then t(j) = New Token("W"c, t(j).Text)
+            Next
+        End If
+        ' #temp tables: quoted names, created TEMP; SELECT ... INTO #t FROM -> CREATE TEMP TABLE #t AS SELECT ...
+        ' ##global temp tables live in the shared tempdb file that every connection attaches
+        For j = t.Count - 1 To 0 Step -1
+            If t(j).IsName AndAlso t(j).Text.StartsWith("#") Then
+                t(j) = New Token("Q"c, t(j).Text)
+                If t(j).Text.StartsWith("##") AndAlso (j = 0 OrElse Not t(j - 1).Is_(".")) AndAlso ctx.Database <> "tempdb" Then
+                    t.InsertRange(j, {New Token("Q"c, "tempdb"), New Token("P"c, ".")})
+                End If
+            End If
+        Next
+        If isDdl AndAlso t(0).IsWord("CREATE") AndAlso t(1).IsWord("TABLE") AndAlso t(2).Kind = "Q"c AndAlso t(2).Text.StartsWith("#") Then t.Insert(1, New Token("W"c, "TEMP"))
+        If isDdl AndAlso t(0).IsWord("CREATE") AndAlso t(1).IsWord("TABLE") AndAlso t.Count > 4 AndAlso t(2).Text = "tempdb" AndAlso t(3).Is_(".") Then ctx.CreatedGlobal(t(4).Text)
+        Dim into = t.FindIndex(Function(x) x.IsWord("INTO"))
+        If t(0).IsWord("SELECT") AndAlso into > 0 AndAlso into + 1 < t.Count Then
+            Dim target = t(into + 1)
+            t.RemoveRange(into, 2)
+            t.InsertRange(0, {New Token("W"c, "CREATE"), New Token("W"c, If(target.Text.StartsWith("#"), "TEMP", "")), New Token("W"c, "TABLE"), target, New Token("W"c, "AS")})
+        End If
         ' names: db.dbo.x, db..x, dbo.x
         Dim i = 0
         While i < t.Count
+            If t(i).IsName AndAlso i + 3 < t.Count AndAlso t(i + 1).Is_(".") AndAlso t(i + 2).IsWord("sys", "INFORMATION_SCHEMA") AndAlso t(i + 3).Is_(".") Then
+                t.RemoveRange(i, 2) ' db.sys.view: the catalog views describe the current database (server views: all)
+                Continue While
+            End If
             If t(i).IsName AndAlso i + 2 < t.Count AndAlso t(i + 1).Is_(".") Then
                 If t(i + 2).Is_(".") OrElse (t(i + 2).IsWord("dbo") AndAlso i + 3 < t.Count AndAlso t(i + 3).Is_(".")) Then
                     Dim dbName = t(i).Text
@@ -226,7 +264,9 @@ Friend Module TSql
             i += 1
         End While
 
-        SelectAliases(t)
+        If t.Count > 1 AndAlso t(0).IsWord("INSERT") AndAlso Not t(1).IsWord("INTO") Then t.Insert(1, New Token("W"c, "INTO"))
+        If t.Count > 1 AndAlso t(0).IsWord("DELETE") AndAlso Not t(1).IsWord("FROM") AndAlso Not t.Skip(2).Any(Function(x) x.IsWord("FROM")) Then t.Insert(1, New Token("W"c, "FROM"))
+        SelectAliases(t, ctx)
         Dim limits As New Dictionary(Of Integer, List(Of Token))
         Dim depth = 0
         i = 0
@@ -252,6 +292,18 @@ Friend Module TSql
             ElseIf k.IsWord("WITH") AndAlso i + 2 < t.Count AndAlso t(i + 1).Is_("(") AndAlso t(i + 2).Kind = "W"c AndAlso Hints.Contains(t(i + 2).Text) Then
                 t.RemoveRange(i, Closing(t, i + 1) - i + 1)
                 Continue While
+            ElseIf k.IsWord("OFFSET") AndAlso i + 2 < t.Count AndAlso t(i + 2).IsWord("ROWS", "ROW") Then
+                ' OFFSET n ROWS [FETCH NEXT m ROWS ONLY] -> LIMIT m OFFSET n
+                Dim n = t(i + 1)
+                Dim count As Token = New Token("N"c, "-1")
+                Dim e = i + 3
+                If e + 2 < t.Count AndAlso t(e).IsWord("FETCH") Then
+                    count = t(e + 2)
+                    e += 5
+                End If
+                t.RemoveRange(i, e - i)
+                t.InsertRange(i, {New Token("W"c, "LIMIT"), count, New Token("W"c, "OFFSET"), n})
+                i += 3
             ElseIf k.IsWord("ISNULL") Then
                 k.Text = "IFNULL"
             ElseIf k.IsWord("SCOPE_IDENTITY", "IDENT_CURRENT") AndAlso i + 1 < t.Count AndAlso t(i + 1).Is_("(") Then
@@ -305,7 +357,7 @@ Friend Module TSql
                 k.Text = "DELETE" : t(i + 1).Text = "FROM"
             ElseIf k.IsWord("COLLATE") AndAlso i + 1 < t.Count AndAlso Not t(i + 1).IsWord("SQLDATE", "SQLSERVER", "BINARY", "NOCASE") Then
                 t(i + 1) = New Token("W"c, If(t(i + 1).Text.ToUpperInvariant().Contains("_CS"), "BINARY", "SQLSERVER"))
-            ElseIf k.Is_("+") AndAlso i > 0 AndAlso i + 1 < t.Count AndAlso (t(i - 1).Kind = "S"c OrElse t(i + 1).Kind = "S"c OrElse ctx.IsText(t(i - 1)) OrElse ctx.IsText(t(i + 1))) Then
+            ElseIf k.Is_("+") AndAlso i > 0 AndAlso i + 1 < t.Count AndAlso (TextOperand(t, i - 1, -1, ctx) OrElse TextOperand(t, i + 1, 1, ctx)) Then
                 MarkConcat(t, i)
             ElseIf isDdl Then
                 i = RewriteDdl(t, i)
@@ -317,9 +369,11 @@ Friend Module TSql
     End Function
 
     ''' <summary>Select-list items "alias = expression" become "expression AS alias".</summary>
-    Private Sub SelectAliases(t As List(Of Token))
+    Private Sub SelectAliases(t As List(Of Token), ctx As Executor)
+        ctx.TypeHints = Nothing
         For s = t.Count - 1 To 0 Step -1
             If Not t(s).IsWord("SELECT") Then Continue For
+            Dim outer = t.Take(s).Count(Function(x) x.Is_("(")) = t.Take(s).Count(Function(x) x.Is_(")"))
             Dim starts As New List(Of Integer) From {s + 1}
             Dim j = s + 1
             While j < t.Count
@@ -329,23 +383,42 @@ Friend Module TSql
                 j += 1
             End While
             starts.Add(j + 1)
+            Dim hints(starts.Count - 2) As String
             For n = starts.Count - 2 To 0 Step -1
                 Dim a = starts(n), e = starts(n + 1) - 1
                 While a < e AndAlso t(a).IsWord("DISTINCT", "ALL", "TOP")
                     If t(a).IsWord("TOP") Then a = If(t(a + 1).Is_("("), Closing(t, a + 1), a + 1)
                     a += 1
                 End While
+                If outer Then hints(n) = CastType(t, a, e)
                 If a + 2 < e AndAlso t(a).IsName AndAlso t(a + 1).Is_("=") Then
                     Dim name = t(a)
                     t.RemoveRange(a, 2)
                     t.InsertRange(e - 2, {New Token("W"c, "AS"), name})
-                ElseIf e > a AndAlso Not t(a).Kind = "V"c AndAlso Not IsPlainColumn(t, a, e) AndAlso Not HasAlias(t, a, e) Then
+                ElseIf e > a AndAlso Not (t(a).Kind = "V"c AndAlso a + 1 < e AndAlso t(a + 1).Is_("=")) AndAlso Not IsPlainColumn(t, a, e) AndAlso Not HasAlias(t, a, e) Then
                     ' SQL Server names an expression column ""
                     t.InsertRange(e, {New Token("W"c, "AS"), New Token("Q"c, "")})
                 End If
             Next
+            If outer Then ctx.TypeHints = If(t.GetRange(s, Math.Min(j, t.Count) - s).Any(Function(x) x.Is_("*")), Nothing, hints.ToList())
         Next
     End Sub
+
+    ''' <summary>The type of an item that is a whole CAST(x AS type) or CONVERT(type, x), else Nothing.</summary>
+    Private Function CastType(t As List(Of Token), a As Integer, e As Integer) As String
+        If a + 2 < e AndAlso t(a).IsName AndAlso t(a + 1).Is_("=") Then a += 2
+        If a + 1 >= e OrElse Not t(a).IsWord("CAST", "CONVERT") OrElse Not t(a + 1).Is_("(") Then Return Nothing
+        Dim close = Closing(t, a + 1)
+        If close <> e - 1 AndAlso Not (close + 1 < e AndAlso (t(close + 1).IsWord("AS") OrElse close + 2 = e)) Then Return Nothing
+        Dim d = 0
+        For j = a + 2 To close - 1
+            If t(j).Is_("(") Then d += 1
+            If t(j).Is_(")") Then d -= 1
+            If d = 0 AndAlso t(a).IsWord("CAST") AndAlso t(j).IsWord("AS") Then Return Join(t.GetRange(j + 1, close - j - 1)).Replace(" ", "")
+            If d = 0 AndAlso t(a).IsWord("CONVERT") AndAlso t(j).Is_(",") Then Return Join(t.GetRange(a + 2, j - a - 2)).Replace(" ", "")
+        Next
+        Return Nothing
+    End Function
 
     Private Function IsPlainColumn(t As List(Of Token), a As Integer, e As Integer) As Boolean
         For j = a To e - 1
@@ -360,6 +433,35 @@ Friend Module TSql
         If e - a < 2 OrElse Not t(e - 1).IsName OrElse t(e - 1).IsWord("END", "NULL") Then Return False
         Dim p = t(e - 2)
         Return p.IsWord("AS") OrElse p.Is_(")") OrElse p.Kind = "S"c OrElse p.Kind = "N"c OrElse (p.IsName AndAlso Not p.IsWord("ELSE", "THEN", "DISTINCT", "SELECT"))
+    End Function
+
+    Private ReadOnly TextFunctions As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
+        "UPPER", "LOWER", "LTRIM", "RTRIM", "TRIM", "LEFT", "RIGHT", "SUBSTRING", "REPLACE", "REPLICATE", "SPACE", "STR",
+        "DB_NAME", "NCHAR", "CHAR", "CONCAT", "STUFF", "FORMAT"}
+
+    ''' <summary>True when the operand next to a '+' is text: a string, a text column or a text function's result.</summary>
+    Private Function TextOperand(t As List(Of Token), at As Integer, sgn As Integer, ctx As Executor) As Boolean
+        Dim k = t(at)
+        If k.Kind = "S"c OrElse ctx.IsText(k) Then Return True
+        Dim fn = -1
+        If sgn > 0 AndAlso k.Kind = "W"c AndAlso at + 1 < t.Count AndAlso t(at + 1).Is_("(") Then fn = at
+        If sgn < 0 AndAlso k.Is_(")") Then
+            Dim d = 0
+            For j = at To 1 Step -1
+                If t(j).Is_(")") Then d += 1
+                If t(j).Is_("(") Then d -= 1
+                If d = 0 Then fn = j - 1 : Exit For
+            Next
+        End If
+        If fn < 0 OrElse t(fn).Kind <> "W"c Then Return False
+        If TextFunctions.Contains(t(fn).Text) Then Return True
+        ' CONVERT(varchar, ...) / CAST(x AS nvarchar(..)), before or after their rewrite
+        Dim typeTok = If(t(fn).IsWord("CONVERT", "convert_") AndAlso fn + 2 < t.Count, t(fn + 2), Nothing)
+        If t(fn).IsWord("CAST") Then
+            Dim close = Closing(t, fn + 1)
+            typeTok = t.GetRange(fn + 1, close - fn).LastOrDefault(Function(x) x.IsName)
+        End If
+        Return typeTok IsNot Nothing AndAlso TypeMap.Kind(typeTok.Text) = "nvarchar" AndAlso Not typeTok.IsWord("AS")
     End Function
 
     ''' <summary>Turns '+' into '||' along one expression once one of its operands is text.</summary>
@@ -387,6 +489,10 @@ Friend Module TSql
         Dim k = t(i)
         If k.IsWord("max") AndAlso i > 0 AndAlso t(i - 1).Is_("(") Then
             t(i) = New Token("N"c, "2147483647")
+        ElseIf k.IsWord("INCLUDE") AndAlso i + 1 < t.Count AndAlso t(i + 1).Is_("(") Then
+            t.RemoveRange(i, Closing(t, i + 1) - i + 1) : Return i - 1
+        ElseIf k.Is_(",") AndAlso i + 1 < t.Count AndAlso t(i + 1).Is_(")") Then
+            t.RemoveAt(i) : Return i - 1 ' SQL Server allows a comma before the closing parenthesis
         ElseIf k.IsWord("CLUSTERED", "NONCLUSTERED") Then
             t.RemoveAt(i) : Return i - 1
         ElseIf k.IsWord("ON", "TEXTIMAGE_ON", "FILESTREAM_ON") AndAlso i > 0 AndAlso (t(i - 1).Is_(")") OrElse k.Text.ToUpperInvariant() <> "ON") AndAlso i + 1 < t.Count AndAlso t(i + 1).IsName AndAlso Not t(i + 1).IsWord("DELETE", "UPDATE") Then
