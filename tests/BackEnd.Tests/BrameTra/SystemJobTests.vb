@@ -1,0 +1,91 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports BrameTra
+Imports Xunit
+
+Namespace VeltaTixV5.Menu
+    Public Class Form1
+        Public Shared Function Outer() As String
+            Return Inner()
+        End Function
+        Private Shared Function Inner() As String
+            Return fc._StackTrace()
+        End Function
+    End Class
+End Namespace
+
+Namespace BrameTraTests
+    <Collection("BrameTra")>
+    Public Class SystemJobTests
+        Private ReadOnly fx As BrameTraFixture
+
+        Public Sub New(fx As BrameTraFixture)
+            Me.fx = fx
+        End Sub
+
+        ''' <summary>Job 10: version strings, paths, drive type, stack trace and the exception report.</summary>
+        <Fact>
+        Public Sub SystemHelpersAndDiagnostics()
+            With fc.aシステム関係
+                Dim v = .バージョン番号_簡易()
+                Assert.Matches("^\d+\.\d+\.\d{3}$", v)
+                Assert.Equal(CInt(v.Replace(".", "")), .GetIntegerVersionNumber(v))
+                Assert.Equal(.実行時のEXEパス() & "\data\a.txt", .実行時のEXEパスを追加した完全パスを作成("data\a.txt"))
+                Assert.Equal(.実行時のEXEパス() & "\a.txt", .実行時のEXEパスを追加した完全パスを作成("\a.txt"))
+                Assert.Equal(en.DriveType.Fixed, .GetDriveType("/"))
+                Assert.Equal(en.DriveType.DRIVE_NOT_READY, .GetDriveType("Q:"))
+                Assert.Equal("■a.vb:line 3" & vbCrLf, .Editスタックトレース("at X in C:\src\a.vb:line 3" & vbCrLf & "at Y"))
+            End With
+            Assert.StartsWith("Menu.Form1.Outer(", VeltaTixV5.Menu.Form1.Outer())
+            Dim ended = False
+            Dim onEnd As aシステム関係_DATA._evEndEventHandler = Sub() ended = True
+            AddHandler aシステム関係_DATA._evEnd, onEnd
+            Try
+                fc._Exception("想定外のエラー")
+            Finally
+                RemoveHandler aシステム関係_DATA._evEnd, onEnd
+            End Try
+            Assert.True(ended)
+            Assert.Contains(fx.Log, Function(m) m.StartsWith("想定外のエラー" & vbCr & vbCr) AndAlso m.Contains("SystemJobTests"))
+            Assert.Contains(" 想定外のエラー", File.ReadAllText(fファイル関係_Data_Path(PropLog.LogFileName)))
+            ' The report closed the update connection; the next use connects again.
+            fc.AdoObj_Upd.GetRs("Select Count(*) As [n] From [K_管理情報]")
+            Assert.Equal(1, fc.AdoObj_Upd.GetInt("n"))
+        End Sub
+
+        Private Shared Function fファイル関係_Data_Path(name As String) As String
+            Return Path.Combine(fc.aシステム関係.実行時のEXEパス(), name)
+        End Function
+
+        ''' <summary>Job 11: a running SQL Server service passes; an unknown one shows the stop dialog with the computer name and logs.</summary>
+        <Fact>
+        Public Sub SqlServerServiceCheck()
+            Dim settings = Path.Combine(fx.DataDirectory, "services.ini")
+            File.WriteAllText(settings, "[MSSQL$" & fx.Instances(0) & "]" & vbLf & "address = 127.0.0.1:" & fx.Port & vbLf)
+            Environment.SetEnvironmentVariable("BACKEND_SERVICES", settings)
+            Try
+                Assert.True(mSQLServerサービス開始確認.IsSQL_Serverサービス中("MSSQL$" & fx.Instances(0)))
+                Dim shown As String = Nothing
+                Dim timer As New Timer With {.Interval = 200}
+                AddHandler timer.Tick, Sub()
+                                           For Each f As Form In Application.OpenForms
+                                               If TypeOf f Is dlgSqlServerサービス停止 Then
+                                                   shown = f.Controls("RichTextBox1").Text
+                                                   f.Close()
+                                                   timer.Stop()
+                                                   Exit For
+                                               End If
+                                           Next
+                                       End Sub
+                timer.Start()
+                Assert.False(mSQLServerサービス開始確認.IsSQL_Serverサービス中("MSSQL$NONE"))
+                timer.Dispose()
+                Assert.Contains("MSSQL$NONE", shown)
+                Assert.Contains("「" & My.Computer.Name & "」", shown)
+                Assert.Contains("エラー詳細：", File.ReadAllText(fファイル関係_Data_Path(PropLog.LogFileName)))
+            Finally
+                Environment.SetEnvironmentVariable("BACKEND_SERVICES", Nothing)
+            End Try
+        End Sub
+    End Class
+End Namespace
