@@ -3,6 +3,11 @@ Imports System.IO
 Imports BrameTra
 Imports Xunit
 
+' Windows Forms under Mono hangs when two test threads run message loops at once (seen with the
+' service dialog beside other form tests), and several collections set process-wide state
+' (BACKEND_SERVICES, the BrameTra modules): collections run one after another.
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
 Namespace BrameTraTests
 ''' <summary>
 ''' Sets BrameTra up as the desktop program runs it: Japanese culture, messages to the log instead

@@ -74,9 +74,10 @@ Namespace BrameTraTests
             Try
                 Assert.True(cAdo.Isロック中)
                 Assert.Same(ado, fc.AdoObj_Seq)
-                Using cn As New SqlConnection(fx.ConnectionString(BrameTraFixture.Db)), cmd As New SqlCommand(lockSql, cn)
+                ' Another session's attempt fails; its own transaction, ended with the session, undoes a late success.
+                Using cn As New SqlConnection(fx.ConnectionString(BrameTraFixture.Db) & ";Pooling=False")
                     cn.Open()
-                    cmd.CommandTimeout = 5
+                    Dim cmd As New SqlCommand(lockSql, cn, cn.BeginTransaction()) With {.CommandTimeout = 2}
                     Assert.ThrowsAny(Of Exception)(Sub() cmd.ExecuteNonQuery())
                 End Using
             Finally

@@ -56,15 +56,22 @@ Namespace BrameTraTests
         Private Shared Function fファイル関係_Data_Path(name As String) As String
             Return Path.Combine(fc.aシステム関係.実行時のEXEパス(), name)
         End Function
+    End Class
 
+    ''' <summary>Sets BACKEND_SERVICES, so it runs with the other tests that do (FcFsMigration's).</summary>
+    <Collection("BACKEND_SERVICES")>
+    Public Class ServiceCheckTests
         ''' <summary>Job 11: a running SQL Server service passes; an unknown one shows the stop dialog with the computer name and logs.</summary>
         <Fact>
         Public Sub SqlServerServiceCheck()
-            Dim settings = Path.Combine(fx.DataDirectory, "services.ini")
-            File.WriteAllText(settings, "[MSSQL$" & fx.Instances(0) & "]" & vbLf & "address = 127.0.0.1:" & fx.Port & vbLf)
+            ' A listener stands for the running instance: the service stand-in reports Running while its address answers.
+            Dim listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            listener.Start()
+            Dim settings = Path.GetTempFileName()
+            File.WriteAllText(settings, "[MSSQL$BRAMETRA]" & vbLf & "address = 127.0.0.1:" & CType(listener.LocalEndpoint, Net.IPEndPoint).Port & vbLf)
             Environment.SetEnvironmentVariable("BACKEND_SERVICES", settings)
             Try
-                Assert.True(mSQLServerサービス開始確認.IsSQL_Serverサービス中("MSSQL$" & fx.Instances(0)))
+                Assert.True(mSQLServerサービス開始確認.IsSQL_Serverサービス中("MSSQL$BRAMETRA"))
                 Dim shown As String = Nothing
                 Dim timer As New Timer With {.Interval = 200}
                 AddHandler timer.Tick, Sub()
@@ -82,9 +89,11 @@ Namespace BrameTraTests
                 timer.Dispose()
                 Assert.Contains("MSSQL$NONE", shown)
                 Assert.Contains("「" & My.Computer.Name & "」", shown)
-                Assert.Contains("エラー詳細：", File.ReadAllText(fファイル関係_Data_Path(PropLog.LogFileName)))
+                Assert.Contains("エラー詳細：", File.ReadAllText(Path.Combine(fc.aシステム関係.実行時のEXEパス(), PropLog.LogFileName)))
             Finally
                 Environment.SetEnvironmentVariable("BACKEND_SERVICES", Nothing)
+                listener.Stop()
+                File.Delete(settings)
             End Try
         End Sub
     End Class
