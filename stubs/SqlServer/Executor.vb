@@ -41,24 +41,60 @@ Friend Class Executor
         If Conn IsNot Nothing Then Conn.Dispose()
         Conn = Srv.Connect(name, Me)
         Database = name
-        attached.Clear() : textColumns = Nothing : savepoints.Clear()
+        Run("ATTACH DATABASE ':memory:' AS [sys]")
+        Run("ATTACH DATABASE ':memory:' AS [INFORMATION_SCHEMA]")
+        attached.Clear()
+        If name <> "tempdb" Then
+            Using cmd = Conn.CreateCommand()
+                cmd.CommandText = "ATTACH DATABASE @f AS [tempdb]"
+                cmd.Parameters.AddWithValue("@f", Srv.FilePath(Srv.FindDatabase("tempdb")))
+                cmd.ExecuteNonQuery()
+            End Using
+            attached("tempdb") = "tempdb"
+        End If : textColumns = Nothing : savepoints.Clear()
     End Sub
 
-    ''' <summary>Pooled connection reuse: roll back, go back to the login database, default options.</summary>
+    ''' <summary>Pooled connection reuse: roll back, drop #temp tables, go back to the login database, default options.</summary>
     Sub Reset()
-        If TranCount > 0 Then Run("ROLLBACK") : TranCount = 0
-        If Not String.Equals(Database, loginDb, StringComparison.OrdinalIgnoreCase) Then Open(loginDb)
+        If TranCount > 0 Then EndTransaction("ROLLBACK") : TranCount = 0
+        If Not String.Equals(Database, loginDb, StringComparison.OrdinalIgnoreCase) Then
+            Open(loginDb)
+        Else
+            Dim temps As New List(Of String)
+            Using cmd = Conn.CreateCommand()
+                cmd.CommandText = "SELECT name FROM temp.sqlite_master WHERE type = 'table'"
+                Using r = cmd.ExecuteReader()
+                    While r.Read() : temps.Add(r.GetString(0)) : End While
+                End Using
+            End Using
+            For Each t In temps
+                Run("DROP TABLE temp.[" & t & "]")
+            Next
+        End If
         noCount = False : browse = False : fmtOnly = False
+    End Sub
+
+    Sub Interrupt()
+        Dim c = Conn
+        If c IsNot Nothing Then SQLitePCL.raw.sqlite3_interrupt(c.Handle)
+    End Sub
+
+    Private ReadOnly globals As New HashSet(Of String)
+
+    ''' <summary>A ##table this session created: SQL Server drops it when the session ends.</summary>
+    Sub CreatedGlobal(name As String)
+        globals.Add(name)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Conn IsNot Nothing Then
-            If TranCount > 0 Then
-                Try
-                    Run("ROLLBACK")
-                Catch ex As SqliteException
-                End Try
-            End If
+            Try
+                If TranCount > 0 Then EndTransaction("ROLLBACK")
+                For Each g In globals
+                    Run("DROP TABLE IF EXISTS " & If(Database = "tempdb", "", "[tempdb].") & "[" & g & "]")
+                Next
+            Catch ex As SqliteException
+            End Try
             Conn.Dispose()
             Conn = Nothing
         End If
@@ -72,13 +108,19 @@ Friend Class Executor
     End Sub
 
     ''' <summary>Runs a batch; False after an error (the ERROR token is written).</summary>
+    Public CurrentParams As Dictionary(Of String, Object)
+    ''' <summary>Types of the outer SELECT's CAST/CONVERT items, by column.</summary>
+    Public TypeHints As List(Of String)
+    Friend Shared ReadOnly Trace As Boolean = Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_TRACE") = "1"
+
     Function Execute(text As String, params As Dictionary(Of String, Object), w As TokenWriter, done As Integer) As Boolean
-        Dim stmts = TSql.Split(TSql.Tokenize(text))
-        Dim i = 0
+        CurrentParams = params
+        tableInfo.Clear() : textColumns = Nothing ' other connections may have changed the schema
         Try
-            While i < stmts.Count
-                Unit(stmts, i, params, w, done, True)
-            End While
+            RunBatch(text, params, w, done)
+        Catch ex As SqliteException When ex.SqliteErrorCode = 9
+            If done = &HFD Then w.Done(&HFD, 3, 0, 0)
+            Return False ' interrupted by an attention, which the session acknowledges
         Catch ex As Exception
             Dim e = Srv.Describe(ex)
             w.Message(True, e.Number, 16, e.Message, Srv.Name)
@@ -87,6 +129,15 @@ Friend Class Executor
         End Try
         Return True
     End Function
+
+    ''' <summary>Runs a batch; errors are thrown (EXEC('...') and sp_executesql run through here too).</summary>
+    Friend Sub RunBatch(text As String, params As Dictionary(Of String, Object), w As TokenWriter, done As Integer)
+        Dim stmts = TSql.Split(TSql.Tokenize(text))
+        Dim i = 0
+        While i < stmts.Count
+            Unit(stmts, i, params, w, done, True)
+        End While
+    End Sub
 
     Private Shared Function IsBlock(st As List(Of Token)) As Boolean
         Return st(0).IsWord("BEGIN") AndAlso (st.Count = 1 OrElse Not st(1).IsWord("TRAN", "TRANSACTION", "DISTRIBUTED"))
@@ -167,6 +218,11 @@ Friend Class Executor
         End Select
     End Sub
 
+    ''' <summary>COMMIT or ROLLBACK, unless SQLite has already ended the transaction (an error, or USE in between).</summary>
+    Private Sub EndTransaction(sql As String)
+        If SQLitePCL.raw.sqlite3_get_autocommit(Conn.Handle) = 0 Then Run(sql)
+    End Sub
+
     Friend Sub Begin(w As TokenWriter)
         If TranCount = 0 Then
             Run("BEGIN")
@@ -180,7 +236,7 @@ Friend Class Executor
         If TranCount = 0 Then Throw New SqlError(3902, "The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.")
         TranCount = If(all, 0, TranCount - 1)
         If TranCount = 0 Then
-            Run("COMMIT")
+            EndTransaction("COMMIT")
             savepoints.Clear()
             w.EnvBytes(9, New Byte() {}, BitConverter.GetBytes(tranId))
         End If
@@ -192,7 +248,7 @@ Friend Class Executor
             Run("ROLLBACK TO [" & name & "]")
             Return
         End If
-        Run("ROLLBACK")
+        EndTransaction("ROLLBACK")
         TranCount = 0
         savepoints.Clear()
         w.EnvBytes(10, New Byte() {}, BitConverter.GetBytes(tranId))
@@ -251,7 +307,9 @@ Friend Class Executor
 
     Private Sub Sqlite(st As List(Of Token), params As Dictionary(Of String, Object), w As TokenWriter, done As Integer)
         catalogs.Clear()
+        hiddenCount = If(browse, AddHiddenKeys(st), 0)
         Dim sql = TSql.Rewrite(st, Me)
+        If Trace Then Console.Error.WriteLine("{2} [{0}] {1}", Database, sql, Date.Now.ToString("HH:mm:ss.fff"))
         If catalogs.Count > 0 Then Catalog.Fill(Me, catalogs)
         Dim head = If(st(0).Kind = "W"c, st(0).Text.ToUpperInvariant(), "")
         If fmtOnly AndAlso head <> "SELECT" Then Return
@@ -275,6 +333,45 @@ Friend Class Executor
         End Using
     End Sub
 
+    Private hiddenCount As Integer
+
+    ''' <summary>Browse mode (KeyInfo): a single-table SELECT gets the primary key columns it leaves out, sent hidden.</summary>
+    Private Function AddHiddenKeys(st As List(Of Token)) As Integer
+        If Not st(0).IsWord("SELECT") OrElse st.Any(Function(t) t.IsWord("DISTINCT", "GROUP", "UNION", "JOIN", "INTO")) Then Return 0
+        Dim d = 0, from = -1
+        For i = 0 To st.Count - 1
+            If st(i).Is_("(") Then d += 1
+            If st(i).Is_(")") Then d -= 1
+            If d = 0 AndAlso st(i).IsWord("FROM") Then from = i : Exit For
+        Next
+        If from < 0 OrElse from + 1 >= st.Count OrElse Not st(from + 1).IsName Then Return 0
+        Dim at = from + 1
+        While at + 2 < st.Count AndAlso st(at + 1).Is_(".") : at += 2 : End While
+        Dim table = st(at).Text, tableAlias = table
+        Dim nxt = at + 1
+        If nxt < st.Count AndAlso st(nxt).IsWord("AS") Then nxt += 1
+        If nxt < st.Count AndAlso st(nxt).IsName AndAlso Not st(nxt).IsWord("WHERE", "ORDER", "WITH", "OPTION", "FOR", "HAVING") Then tableAlias = st(nxt).Text : nxt += 1
+        If nxt < st.Count AndAlso st(nxt).Is_(",") Then Return 0
+        Dim listed = st.GetRange(1, from - 1)
+        If listed.Any(Function(t) t.Is_("*")) Then Return 0
+        Dim keys As New List(Of String)
+        Using cmd = Conn.CreateCommand()
+            cmd.CommandText = "SELECT name FROM pragma_table_info(@t, 'main') WHERE pk > 0 ORDER BY pk"
+            cmd.Parameters.AddWithValue("@t", table)
+            Using r = cmd.ExecuteReader()
+                While r.Read()
+                    Dim k = r.GetString(0)
+                    If Not listed.Any(Function(t) t.IsName AndAlso String.Equals(t.Text, k, StringComparison.OrdinalIgnoreCase)) Then keys.Add(k)
+                End While
+            End Using
+        End Using
+        For Each k In keys
+            st.InsertRange(from, {New Token("P"c, ","), New Token("Q"c, tableAlias), New Token("P"c, "."), New Token("Q"c, k)})
+            from += 4
+        Next
+        Return keys.Count
+    End Function
+
     Private Function Info(catalogName As String, table As String) As DataTable
         Dim key = catalogName & "." & table
         Dim dt As DataTable = Nothing
@@ -291,6 +388,21 @@ Friend Class Executor
         tableInfo(key) = dt
         Return dt
     End Function
+
+    ''' <summary>Writes a result set built here (procedures, RESTORE ... ONLY) with declared column types.</summary>
+    Friend Sub WriteRows(w As TokenWriter, done As Integer, names As String(), decls As String(), rows As List(Of Object()))
+        Dim cols As New List(Of Column)
+        For i = 0 To names.Length - 1
+            Dim c As New Column With {.Name = names(i)}
+            TypeMap.Apply(c, decls(i), rows, i)
+            cols.Add(c)
+        Next
+        w.ColMetadata(cols)
+        For Each r In rows
+            w.Row(cols, r)
+        Next
+        w.Done(done, 1 Or If(noCount, 0, &H10), &HC1, rows.Count)
+    End Sub
 
     Private Sub WriteResult(r As SqliteDataReader, w As TokenWriter, done As Integer)
         Dim schema = r.GetSchemaTable()
@@ -322,7 +434,9 @@ Friend Class Executor
                 Next
                 If cat = "main" OrElse attached.ContainsKey(cat) Then c.BaseTable = table : c.BaseColumn = colName
             End If
+            If decl Is Nothing AndAlso TypeHints IsNot Nothing AndAlso i < TypeHints.Count Then decl = TypeHints(i)
             TypeMap.Apply(c, decl, rows, i)
+            c.Hidden = i >= r.FieldCount - hiddenCount
             Dim ord = i
             c.Nullable = Not notNull OrElse rows.Any(Function(v) IsDBNull(v(ord)))
             cols.Add(c)

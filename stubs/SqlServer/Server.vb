@@ -13,8 +13,10 @@ Friend Class Server
     Private Const Loose As CompareOptions = CompareOptions.IgnoreCase Or CompareOptions.IgnoreKanaType Or CompareOptions.IgnoreWidth
     Public Shared ReadOnly Version As String = "15.0.2000.5"
 
-    Sub New(dir As String, acceptedUser As String, acceptedPassword As String)
-        DataDir = dir : user = acceptedUser : password = acceptedPassword
+    Public ReadOnly Instance As String
+
+    Sub New(dir As String, acceptedUser As String, acceptedPassword As String, instanceName As String)
+        DataDir = dir : user = acceptedUser : password = acceptedPassword : Instance = instanceName
     End Sub
 
     ''' <summary>Any login when none is configured, else that user (any case) with that password.</summary>
@@ -29,30 +31,59 @@ Friend Class Server
 
     ''' <summary>The database's name as created, or Nothing; master always exists.</summary>
     Function FindDatabase(db As String) As String
-        For Each f In Directory.GetFiles(DataDir, "*.mdf")
+        For Each f In Directory.GetFiles(DataDir, "*.mdf").Where(Function(x) x.EndsWith(".mdf"))
             Dim n = Path.GetFileNameWithoutExtension(f)
             If String.Equals(n, db, StringComparison.OrdinalIgnoreCase) Then Return n
         Next
-        If String.Equals(db, "master", StringComparison.OrdinalIgnoreCase) Then
-            Using c As New SqliteConnection("Data Source=" & FilePath("master") & ";Pooling=False")
-                c.Open()
+        If String.Equals(db, "master", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(db, "tempdb", StringComparison.OrdinalIgnoreCase) Then
+            db = db.ToLowerInvariant()
+            Using c = OpenFile(FilePath(db))
             End Using
-            Return "master"
+            Return db
         End If
         Return Nothing
     End Function
 
     Function Databases() As List(Of String)
-        Return Directory.GetFiles(DataDir, "*.mdf").Select(Function(f) Path.GetFileNameWithoutExtension(f)).
-            OrderBy(Function(n) If(n = "master", 0, 1)).ThenBy(Function(n) n, StringComparer.OrdinalIgnoreCase).ToList()
+        Return Directory.GetFiles(DataDir, "*.mdf").Where(Function(f) f.EndsWith(".mdf")).Select(Function(f) Path.GetFileNameWithoutExtension(f)).
+            OrderBy(Function(n) If(n = "master", 0, If(n = "tempdb", 1, 2))).ThenBy(Function(n) n, StringComparer.OrdinalIgnoreCase).ToList()
     End Function
 
-    Function Connect(db As String, ex As Executor) As SqliteConnection
-        Dim c As New SqliteConnection("Data Source=" & FilePath(db) & ";Pooling=False;Default Timeout=30")
+    ''' <summary>Opens (or creates) a database file in WAL mode, so readers and one writer do not block each other.</summary>
+    Shared Function OpenFile(path As String) As SqliteConnection
+        Dim c As New SqliteConnection("Data Source=" & path & ";Pooling=False;Default Timeout=30")
         c.Open()
-        c.CreateCollation("SQLSERVER", Function(a As String, b As String) Ja.Compare(a, b, Loose))
+        Using cmd = c.CreateCommand()
+            cmd.CommandText = "PRAGMA journal_mode"
+            If Not String.Equals(CStr(cmd.ExecuteScalar()), "wal", StringComparison.OrdinalIgnoreCase) Then
+                cmd.CommandText = "PRAGMA journal_mode=WAL"
+                cmd.ExecuteScalar()
+            End If
+        End Using
+        Return c
+    End Function
+
+    ''' <summary>Deletes a database file with its WAL files.</summary>
+    Shared Sub DeleteFile(path As String)
+        For Each f In {path, path & "-wal", path & "-shm"}
+            File.Delete(f)
+        Next
+    End Sub
+
+    Function Connect(db As String, ex As Executor) As SqliteConnection
+        Dim c = OpenFile(FilePath(db))
+        c.CreateCollation("SQLSERVER", Function(a As String, b As String) Ja.Compare(a.TrimEnd(" "c), b.TrimEnd(" "c), Loose))
+        c.CreateCollation("SQLDATE", AddressOf CompareDates)
         Functions.Register(c, Me, ex)
         Return c
+    End Function
+
+    ''' <summary>datetime columns compare as dates, whatever text form they were written in.</summary>
+    Private Shared Function CompareDates(a As String, b As String) As Integer
+        If a = b Then Return 0
+        Dim x, y As Date
+        If TypeMap.TryParseDate(a, x) AndAlso TypeMap.TryParseDate(b, y) Then Return x.CompareTo(y)
+        Return String.CompareOrdinal(a, b)
     End Function
 
     ''' <summary>The number and text SQL Server would give for this failure.</summary>
@@ -69,8 +100,10 @@ Friend Class Server
                 Dim p = m.Substring(28).Split("."c)
                 Return New SqlError(515, String.Format("Cannot insert the value NULL into column '{0}', table '{1}'; column does not allow nulls.", p.Last(), p.First()))
             End If
-            If m.StartsWith("table ") AndAlso m.EndsWith("already exists") Then Return New SqlError(2714, "There is already an object named " & m.Substring(6, m.Length - 21).Trim() & " in the database.")
-            If m.Contains("syntax error") Then Return New SqlError(102, "Incorrect syntax: " & m)
+            If m.StartsWith("table ") AndAlso m.EndsWith("already exists") Then Return New SqlError(2714, "There is already an object named '" & m.Substring(6, m.Length - 21).Trim().Trim(ChrW(34), "["c, "]"c) & "' in the database.")
+            Dim near = Text.RegularExpressions.Regex.Match(m, "near ""(.*)"": syntax error")
+            If near.Success Then Return New SqlError(102, String.Format("Incorrect syntax near '{0}'.", near.Groups(1).Value))
+            If m.Contains("syntax error") OrElse m.Contains("incomplete input") Then Return New SqlError(102, "Incorrect syntax: " & m)
             Return New SqlError(50000, m)
         End If
         Return New SqlError(50000, m)
@@ -114,10 +147,32 @@ Friend Module Functions
         c.CreateFunction("db_id", Function() CLng(srv.Databases().IndexOf(ex.Database) + 1))
         c.CreateFunction("db_id", Function(n As String) If(srv.FindDatabase(n) Is Nothing, CType(Nothing, Long?), srv.Databases().IndexOf(srv.FindDatabase(n)) + 1))
         c.CreateFunction("object_id", Function(n As String) Catalog.ObjectId(ex, n))
+        c.CreateFunction("object_id", Function(n As String, type As String) Catalog.ObjectId(ex, n))
+        c.CreateFunction("col_length", Function(t As String, n As String) ColLength(ex, t, n))
         c.CreateFunction("serverproperty", Function(n As String) Catalog.ServerProperty(ex, n))
         c.CreateFunction("convert_", Function(t As String, v As Object) ConvertTo(t, v, 0))
         c.CreateFunction("convert_", Function(t As String, v As Object, style As Long) ConvertTo(t, v, style))
     End Sub
+
+    Private Function ColLength(ex As Executor, table As String, column As String) As Long?
+        Using cmd = ex.Conn.CreateCommand()
+            cmd.CommandText = "SELECT type FROM pragma_table_info(@t, 'main') WHERE name = @c COLLATE NOCASE"
+            cmd.Parameters.AddWithValue("@t", table.Replace("[", "").Replace("]", "").Replace("dbo.", ""))
+            cmd.Parameters.AddWithValue("@c", column)
+            Dim decl = TryCast(cmd.ExecuteScalar(), String)
+            If decl Is Nothing Then Return Nothing
+            Dim c As New Column()
+            TypeMap.Apply(c, decl, New List(Of Object()), 0)
+            Select Case c.Kind
+                Case "int" : Return 4
+                Case "bit" : Return 1
+                Case "guid" : Return 16
+                Case "decimal" : Return 17
+                Case "nvarchar", "varbinary" : Return c.MaxLength
+                Case Else : Return 8
+            End Select
+        End Using
+    End Function
 
     Private Function DateAdd(part As String, n As Long, d As Date) As Date
         Select Case part.ToLowerInvariant()
@@ -166,7 +221,7 @@ Friend Module Functions
                 Dim s = Str(v)
                 If TypeOf v Is Byte() Then s = Text.Encoding.Unicode.GetString(CType(v, Byte()))
                 Dim d As Date
-                If style <> 0 AndAlso TypeOf v Is String AndAlso Date.TryParseExact(CStr(v).Trim(), {"yyyy-MM-dd HH:mm:ss.FFFFFFF", "yyyy-MM-dd HH:mm:ss", "yyyy-MM-dd"}, Inv, DateTimeStyles.None, d) Then
+                If style <> 0 AndAlso TypeOf v Is String AndAlso TypeMap.TryParseDate(CStr(v), d) Then
                     Select Case style
                         Case 112 : s = d.ToString("yyyyMMdd", Inv)
                         Case 111 : s = d.ToString("yyyy/MM/dd", Inv)

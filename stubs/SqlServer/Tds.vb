@@ -15,6 +15,7 @@ Friend Class Column
     Public BaseColumn As String
     Public IsKey As Boolean
     Public IsIdentity As Boolean
+    Public Hidden As Boolean
 End Class
 
 ''' <summary>Reads and writes whole TDS messages over one socket.</summary>
@@ -140,7 +141,7 @@ Friend Class TokenWriter
 
     ''' <summary>Clears the "more" bit of the last DONE so the batch ends there.</summary>
     Sub EndBatch()
-        If lastDone < 0 Then
+        If lastDone < 0 OrElse Ms.Position > lastDone + 13 Then
             Done(&HFD, 0, 0, 0)
         End If
         Dim buf = Ms.GetBuffer()
@@ -151,11 +152,14 @@ Friend Class TokenWriter
         B(&H81) : U16(cols.Count)
         For Each c In cols
             I32(0)
-            Dim flags = If(c.Nullable, 1, 0) Or If(c.BaseTable IsNot Nothing, 8, 0) Or If(c.IsIdentity, &H10, 0) Or If(c.IsKey, &H4000, 0)
+            Dim flags = If(c.Nullable, 1, 0) Or If(c.BaseTable IsNot Nothing, 8, 0) Or If(c.IsIdentity, &H10, 0) Or If(c.IsKey, &H4000, 0) Or If(c.Hidden, &H2000, 0)
             U16(flags)
             Select Case c.Kind
                 Case "int" : If c.Nullable Then B(&H26) : B(4) Else B(&H38)
                 Case "bigint" : If c.Nullable Then B(&H26) : B(8) Else B(&H7F)
+                Case "smallint" : If c.Nullable Then B(&H26) : B(2) Else B(&H34)
+                Case "tinyint" : If c.Nullable Then B(&H26) : B(1) Else B(&H30)
+                Case "real" : If c.Nullable Then B(&H6D) : B(4) Else B(&H3B)
                 Case "bit" : If c.Nullable Then B(&H68) : B(1) Else B(&H32)
                 Case "float" : If c.Nullable Then B(&H6D) : B(8) Else B(&H3E)
                 Case "datetime" : If c.Nullable Then B(&H6F) : B(8) Else B(&H3D)
@@ -188,7 +192,7 @@ Friend Class TokenWriter
                             Else
                                 Dim different = Not String.Equals(c.BaseColumn, c.Name, StringComparison.Ordinal)
                                 t.B(tables.IndexOf(c.BaseTable) + 1)
-                                t.B(If(c.IsKey, 8, 0) Or If(different, &H20, 0))
+                                t.B(If(c.IsKey, 8, 0) Or If(c.Hidden, &H10, 0) Or If(different, &H20, 0))
                                 If different Then t.BVarChar(c.BaseColumn)
                             End If
                         Next
@@ -205,8 +209,8 @@ Friend Class TokenWriter
     Private Sub Value(c As Column, v As Object)
         Dim isNull = v Is Nothing OrElse TypeOf v Is DBNull
         Select Case c.Kind
-            Case "int", "bigint", "bit", "float", "datetime"
-                Dim size = If(c.Kind = "int", 4, If(c.Kind = "bit", 1, 8))
+            Case "int", "bigint", "bit", "float", "datetime", "smallint", "tinyint", "real"
+                Dim size = If(c.Kind = "int" OrElse c.Kind = "real", 4, If(c.Kind = "bit" OrElse c.Kind = "tinyint", 1, If(c.Kind = "smallint", 2, 8)))
                 If c.Nullable Then
                     If isNull Then B(0) : Return
                     B(size)
@@ -214,6 +218,9 @@ Friend Class TokenWriter
                 Select Case c.Kind
                     Case "int" : I32(CInt(v))
                     Case "bigint" : I64(CLng(v))
+                    Case "smallint" : U16(CShort(v))
+                    Case "tinyint" : B(CByte(v))
+                    Case "real" : Raw(BitConverter.GetBytes(CSng(v)))
                     Case "bit" : B(If(CBool(v), 1, 0))
                     Case "float" : Raw(BitConverter.GetBytes(CDbl(v)))
                     Case Else

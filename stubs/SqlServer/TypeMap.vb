@@ -8,6 +8,8 @@ Friend Module TypeMap
         "yyyy/MM/dd HH:mm:ss.FFFFFFF", "yyyy/MM/dd HH:mm:ss", "yyyy/MM/dd HH:mm", "yyyy/MM/dd", "yyyy/M/d H:mm:ss", "yyyy/M/d",
         "yyyyMMdd", "yyyyMMdd HH:mm:ss", "yyyy-MM-ddTHH:mm:ss.FFFFFFF", "yyyy-MM-ddTHH:mm:ss"}
 
+    Private ReadOnly OwnDate As New Text.RegularExpressions.Regex("^\d{4}-\d{2}-\d{2} \d{2}:\d{2}:\d{2}\.\d{3}$")
+
     Function FormatDate(d As Date) As String
         Return d.ToString("yyyy-MM-dd HH:mm:ss.fff", Inv)
     End Function
@@ -16,14 +18,20 @@ Friend Module TypeMap
         Return Date.ParseExact(s.Trim(), DateFormats, Inv, DateTimeStyles.AllowWhiteSpaces)
     End Function
 
+    Function TryParseDate(s As String, ByRef d As Date) As Boolean
+        Return Date.TryParseExact(s.Trim(), DateFormats, Inv, DateTimeStyles.AllowWhiteSpaces, d)
+    End Function
+
     ''' <summary>The stand-in's type kind for a declared type such as "nvarchar(50)" or "decimal(18,2)".</summary>
     Function Kind(decl As String) As String
         Dim name = BaseName(decl)
         Select Case name
             Case "bigint" : Return "bigint"
-            Case "int", "integer", "smallint", "tinyint" : Return "int"
+            Case "int", "integer" : Return "int"
+            Case "smallint", "tinyint" : Return name
+            Case "real" : Return "real"
             Case "bit", "boolean" : Return "bit"
-            Case "float", "real", "double" : Return "float"
+            Case "float", "double" : Return "float"
             Case "datetime", "datetime2", "smalldatetime", "date", "datetimeoffset" : Return "datetime"
             Case "decimal", "numeric", "money", "smallmoney" : Return "decimal"
             Case "uniqueidentifier" : Return "guid"
@@ -95,6 +103,8 @@ Friend Module TypeMap
             If kinds(0) Is GetType(Byte()) Then Return "varbinary"
         End If
         If kinds.All(Function(k) k Is GetType(Long) OrElse k Is GetType(Double)) Then Return "float"
+        ' GETDATE(), DATEADD() and the like give the stand-in's own date text
+        If rows.All(Function(r) IsDBNull(r(i)) OrElse (TypeOf r(i) Is String AndAlso OwnDate.IsMatch(CStr(r(i))))) Then Return "datetime"
         Return "nvarchar"
     End Function
 
@@ -103,6 +113,9 @@ Friend Module TypeMap
         Select Case c.Kind
             Case "int" : Return If(TypeOf v Is String, Integer.Parse(CStr(v), Inv), CInt(v))
             Case "bigint" : Return If(TypeOf v Is String, Long.Parse(CStr(v), Inv), CLng(v))
+            Case "smallint" : Return If(TypeOf v Is String, Short.Parse(CStr(v), Inv), CShort(v))
+            Case "tinyint" : Return If(TypeOf v Is String, Byte.Parse(CStr(v), Inv), CByte(v))
+            Case "real" : Return If(TypeOf v Is String, Single.Parse(CStr(v), Inv), CSng(v))
             Case "float" : Return If(TypeOf v Is String, Double.Parse(CStr(v), Inv), CDbl(v))
             Case "decimal" : Return If(TypeOf v Is String, Decimal.Parse(CStr(v), NumberStyles.Float, Inv), CDec(v))
             Case "bit"
@@ -114,6 +127,7 @@ Friend Module TypeMap
                 End If
                 Return CDbl(v) <> 0
             Case "datetime"
+                If TypeOf v Is Date Then Return v
                 If TypeOf v Is String Then Return ParseDate(CStr(v))
                 If TypeOf v Is Byte() Then Throw New InvalidCastException()
                 Return New Date(1900, 1, 1).AddDays(CDbl(v))
