@@ -61,7 +61,9 @@ Namespace BrameTraTests
             Assert.Equal("a&c_b" & Chr(11), ReadDirect("Select [バージョンアップ更新履歴] From [K_管理情報]"))
             Assert.Equal(fc.aシステム関係.バージョン番号_簡易(), ReadDirect("Select [更新直前バージョン番号] From [K_管理情報]"))
             fx.Execute(BrameTraFixture.Db, "Delete From [M_登録情報_職員]; Insert Into [M_登録情報_職員] ([職員コード]) Values ('A01')")
-            Assert.True(PropDB.IsExists_職員コード("A01"))
+            Assert.True(PropDB.IsExists_職員コード("a01"))
+            ' SQL matches despite the trailing space; the code's own comparison rejects it.
+            Assert.False(PropDB.IsExists_職員コード("A01 "))
             Assert.False(PropDB.IsExists_職員コード("B'02"))
             Assert.False(PropDB.IsExists_職員コード(""))
         End Sub
