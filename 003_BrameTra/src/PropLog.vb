@@ -9,7 +9,7 @@ Public Module PropLog
         Try
             Dim p As String = fファイル関係_Data.ToLocalPath(fc.aシステム関係.実行時のEXEパスを追加した完全パスを作成(LogFileName))
             SyncLock mLock
-                IO.File.AppendAllText(p, msg & vbCrLf, System.Text.Encoding.UTF8)
+                IO.File.AppendAllText(p, msg & vbCrLf, New System.Text.UTF8Encoding(False))
             End SyncLock
         Catch ex As Exception
             Debug.Print(msg)

@@ -10,7 +10,7 @@ Imports Xunit
 
 Namespace BrameTraTests
 ''' <summary>
-''' Sets BrameTra up as the desktop program runs it: Japanese culture, messages to the log instead
+''' Sets BrameTra up as the desktop program runs it: messages to the log instead
 ''' of message boxes, the shipped ini files beside the library, and VeltaTix.Ini [MSEE] pointing at
 ''' the SQL Server stand-in, whose database holds the shipped schema (Data/K_管理情報.sql).
 ''' </summary>
@@ -21,8 +21,6 @@ Public Class BrameTraFixture
     Public ReadOnly Log As New List(Of String)
 
     Public Sub New()
-        CultureInfo.DefaultThreadCurrentCulture = New CultureInfo("ja-JP")
-        Threading.Thread.CurrentThread.CurrentCulture = CultureInfo.DefaultThreadCurrentCulture
         aシステム関係_DATA._アウトプット_出力形式 = aシステム関係_DATA._アウトプット_出力形式_enum.evLog
         AddHandler aシステム関係_DATA._evLog, Sub(msg, ex) Log.Add(msg)
         ' The library looks for its files beside itself, which is a shadow copy under the test runner.
@@ -43,6 +41,20 @@ Public Class BrameTraFixture
             first = False
         Next
         fc._AdoObj_ReNew()
+    End Sub
+End Class
+
+''' <summary>Runs each test under the Japanese culture the library is written for.</summary>
+Public MustInherit Class JapaneseCultureTest
+    Implements IDisposable
+    Private ReadOnly previous As CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+
+    Protected Sub New()
+        Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("ja-JP")
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Threading.Thread.CurrentThread.CurrentCulture = previous
     End Sub
 End Class
 

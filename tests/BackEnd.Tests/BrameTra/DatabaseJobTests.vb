@@ -6,6 +6,7 @@ Imports Xunit
 Namespace BrameTraTests
     <Collection("BrameTra")>
     Public Class DatabaseJobTests
+        Inherits JapaneseCultureTest
         Private ReadOnly fx As BrameTraFixture
 
         Public Sub New(fx As BrameTraFixture)

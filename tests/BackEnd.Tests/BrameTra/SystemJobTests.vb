@@ -17,6 +17,7 @@ End Namespace
 Namespace BrameTraTests
     <Collection("BrameTra")>
     Public Class SystemJobTests
+        Inherits JapaneseCultureTest
         Private ReadOnly fx As BrameTraFixture
 
         Public Sub New(fx As BrameTraFixture)
@@ -61,6 +62,7 @@ Namespace BrameTraTests
     ''' <summary>Sets BACKEND_SERVICES, so it runs with the other tests that do (FcFsMigration's).</summary>
     <Collection("BACKEND_SERVICES")>
     Public Class ServiceCheckTests
+        Inherits JapaneseCultureTest
         ''' <summary>Job 11: a running SQL Server service passes; an unknown one shows the stop dialog with the computer name and logs.</summary>
         <Fact>
         Public Sub SqlServerServiceCheck()
