@@ -1,6 +1,7 @@
 Imports System.Globalization
 Imports System.IO
 Imports BrameTra
+Imports System.Windows.Forms
 Imports Xunit
 
 ' Windows Forms under Mono hangs when two test threads run message loops at once (seen with the
@@ -63,3 +64,31 @@ Public Class BrameTraCollection
     Implements ICollectionFixture(Of BrameTraFixture)
 End Class
 End Namespace
+
+''' <summary>
+''' One UI thread with a running message loop for the tests' forms and controls. Mono binds Windows
+''' Forms' marshaling to the first thread that uses it, so that thread must keep pumping messages.
+''' </summary>
+Public Module UiThread
+    Private ReadOnly host As Control = Start()
+
+    Private Function Start() As Control
+        Dim c As Control = Nothing
+        Dim ready As New Threading.ManualResetEvent(False)
+        Dim t As New Threading.Thread(Sub()
+                                          c = New Control()
+                                          c.CreateControl()
+                                          Dim h = c.Handle
+                                          ready.Set()
+                                          Application.Run()
+                                      End Sub) With {.IsBackground = True}
+        t.SetApartmentState(Threading.ApartmentState.STA)
+        t.Start()
+        ready.WaitOne()
+        Return c
+    End Function
+
+    Public Sub Run(action As Action)
+        host.Invoke(action)
+    End Sub
+End Module

@@ -113,12 +113,14 @@ Namespace BrameTraTests
             Dim b As New CountingBatch With {.Fail = True}
             Assert.Throws(Of InvalidOperationException)(Sub() b.doMentenance(Nothing, Nothing))
             b.Fail = False
-            Dim lbl As New Label(), bar As New ProgressBar()
-            b.doMentenance(lbl, bar)
-            b.doMentenance(lbl, bar)
+            UiThread.Run(Sub()
+                             Dim lbl As New Label(), bar As New ProgressBar()
+                             b.doMentenance(lbl, bar)
+                             b.doMentenance(lbl, bar)
+                             Assert.Equal("移行...(120/100)", lbl.Text)
+                             Assert.Equal(121, bar.Maximum)
+                         End Sub)
             Assert.Equal(1, b.Runs)
-            Assert.Equal("移行...(120/100)", lbl.Text)
-            Assert.Equal(121, bar.Maximum)
             Assert.StartsWith("済,", PropDB.Patch_計画書2_キー附番)
         End Sub
 

@@ -162,6 +162,10 @@ Namespace BrameTraTests
             Dim item As New cComboData("A01", "Tokyo", 10, "k1")
             Assert.Equal("A01Tokyo", item.ToString())
             Assert.Equal("k1", item.内部キー)
+            UiThread.Run(Sub() MonthCombo())
+        End Sub
+
+        Private Sub MonthCombo()
             Using combo As New ComboBox()
                 fc.d日付関係.MakeCmb対象年月(combo, #6/15/2019#, #12/31/2019#)
                 Assert.Equal(21, combo.Items.Count)

@@ -75,8 +75,8 @@ Namespace BrameTraTests
             Try
                 Assert.True(mSQLServerサービス開始確認.IsSQL_Serverサービス中("MSSQL$BRAMETRA"))
                 Dim shown As String = Nothing
-                Dim timer As New Timer With {.Interval = 200}
-                AddHandler timer.Tick, Sub()
+                Dim timer As Timer = Nothing
+                Dim onTick As EventHandler = Sub()
                                            For Each f As Form In Application.OpenForms
                                                If TypeOf f Is dlgSqlServerサービス停止 Then
                                                    shown = f.Controls("RichTextBox1").Text
@@ -86,9 +86,15 @@ Namespace BrameTraTests
                                                End If
                                            Next
                                        End Sub
-                timer.Start()
-                Assert.False(mSQLServerサービス開始確認.IsSQL_Serverサービス中("MSSQL$NONE"))
-                timer.Dispose()
+                Dim result As Boolean = True
+                UiThread.Run(Sub()
+                                 timer = New Timer With {.Interval = 200}
+                                 AddHandler timer.Tick, onTick
+                                 timer.Start()
+                                 result = mSQLServerサービス開始確認.IsSQL_Serverサービス中("MSSQL$NONE")
+                                 timer.Dispose()
+                             End Sub)
+                Assert.False(result)
                 Assert.Contains("MSSQL$NONE", shown)
                 Assert.Contains("「" & My.Computer.Name & "」", shown)
                 Assert.Contains("エラー詳細：", File.ReadAllText(Path.Combine(fc.aシステム関係.実行時のEXEパス(), PropLog.LogFileName)))
