@@ -42,6 +42,29 @@ Namespace BrameTraTests
             Assert.Equal(1, fc.AdoObj_Seq.GetInt("n"))
         End Sub
 
+        ''' <summary>Job 1, first start on a database with a FILESTREAM file: the row is marked as migrated.</summary>
+        <Fact>
+        Public Sub FirstRunOnFilestreamDatabaseSetsMigrationFlag()
+            Const fsDb = "VELTATIXFS"
+            fx.Execute(fsDb, "ALTER DATABASE [VELTATIXFS] ADD FILEGROUP [FS] CONTAINS FILESTREAM", True)
+            fx.Execute(fsDb, "ALTER DATABASE [VELTATIXFS] ADD FILE (NAME = N'fs', FILENAME = N'" & IO.Path.Combine(fx.DataDirectory, "fs") & "') TO FILEGROUP [FS]")
+            For Each batch In Text.RegularExpressions.Regex.Split(IO.File.ReadAllText(IO.Path.Combine(fc.aシステム関係.実行時のEXEパス(), "Data", "K_管理情報.sql")), "^GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
+                If batch.Trim() <> "" Then fx.Execute(fsDb, batch)
+            Next
+            PropIni.MSEE_DbName = fsDb
+            Try
+                fc._AdoObj_ReNew()
+            Finally
+                PropIni.MSEE_DbName = BrameTraFixture.Db
+            End Try
+            Using cn As New SqlConnection(fx.ConnectionString(fsDb)), cmd As New SqlCommand("Select [データ更新情報_バイナリ_FS移行] From [K_管理情報]", cn)
+                cn.Open()
+                Assert.StartsWith("済,", CStr(cmd.ExecuteScalar()))
+            End Using
+            fc._AdoObj_ReNew()
+            Assert.False(mAdo.DatabaseSupportsFilestream())
+        End Sub
+
         ''' <summary>Job 2: K_管理情報 fields through PropDB.</summary>
         <Fact>
         Public Sub PropDBFieldsRoundTrip()
