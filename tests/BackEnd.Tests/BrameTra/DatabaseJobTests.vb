@@ -6,6 +6,7 @@ Imports Xunit
 Namespace BrameTraTests
     <Collection("BrameTra")>
     Public Class DatabaseJobTests
+        Inherits JapaneseCultureTest
         Private ReadOnly fx As BrameTraFixture
 
         Public Sub New(fx As BrameTraFixture)
@@ -41,6 +42,29 @@ Namespace BrameTraTests
             Assert.Equal(1, fc.AdoObj_Seq.GetInt("n"))
         End Sub
 
+        ''' <summary>Job 1, first start on a database with a FILESTREAM file: the row is marked as migrated.</summary>
+        <Fact>
+        Public Sub FirstRunOnFilestreamDatabaseSetsMigrationFlag()
+            Const fsDb = "VELTATIXFS"
+            fx.Execute(fsDb, "ALTER DATABASE [VELTATIXFS] ADD FILEGROUP [FS] CONTAINS FILESTREAM", True)
+            fx.Execute(fsDb, "ALTER DATABASE [VELTATIXFS] ADD FILE (NAME = N'fs', FILENAME = N'" & IO.Path.Combine(fx.DataDirectory, "fs") & "') TO FILEGROUP [FS]")
+            For Each batch In Text.RegularExpressions.Regex.Split(IO.File.ReadAllText(IO.Path.Combine(fc.aシステム関係.実行時のEXEパス(), "Data", "K_管理情報.sql")), "^GO\s*$", Text.RegularExpressions.RegexOptions.Multiline)
+                If batch.Trim() <> "" Then fx.Execute(fsDb, batch)
+            Next
+            PropIni.MSEE_DbName = fsDb
+            Try
+                fc._AdoObj_ReNew()
+            Finally
+                PropIni.MSEE_DbName = BrameTraFixture.Db
+            End Try
+            Using cn As New SqlConnection(fx.ConnectionString(fsDb)), cmd As New SqlCommand("Select [データ更新情報_バイナリ_FS移行] From [K_管理情報]", cn)
+                cn.Open()
+                Assert.StartsWith("済,", CStr(cmd.ExecuteScalar()))
+            End Using
+            fc._AdoObj_ReNew()
+            Assert.False(mAdo.DatabaseSupportsFilestream())
+        End Sub
+
         ''' <summary>Job 2: K_管理情報 fields through PropDB.</summary>
         <Fact>
         Public Sub PropDBFieldsRoundTrip()
@@ -61,7 +85,9 @@ Namespace BrameTraTests
             Assert.Equal("a&c_b" & Chr(11), ReadDirect("Select [バージョンアップ更新履歴] From [K_管理情報]"))
             Assert.Equal(fc.aシステム関係.バージョン番号_簡易(), ReadDirect("Select [更新直前バージョン番号] From [K_管理情報]"))
             fx.Execute(BrameTraFixture.Db, "Delete From [M_登録情報_職員]; Insert Into [M_登録情報_職員] ([職員コード]) Values ('A01')")
-            Assert.True(PropDB.IsExists_職員コード("A01"))
+            Assert.True(PropDB.IsExists_職員コード("a01"))
+            ' SQL matches despite the trailing space; the code's own comparison rejects it.
+            Assert.False(PropDB.IsExists_職員コード("A01 "))
             Assert.False(PropDB.IsExists_職員コード("B'02"))
             Assert.False(PropDB.IsExists_職員コード(""))
         End Sub
@@ -74,9 +100,10 @@ Namespace BrameTraTests
             Try
                 Assert.True(cAdo.Isロック中)
                 Assert.Same(ado, fc.AdoObj_Seq)
-                Using cn As New SqlConnection(fx.ConnectionString(BrameTraFixture.Db)), cmd As New SqlCommand(lockSql, cn)
+                ' Another session's attempt fails; its own transaction, ended with the session, undoes a late success.
+                Using cn As New SqlConnection(fx.ConnectionString(BrameTraFixture.Db) & ";Pooling=False")
                     cn.Open()
-                    cmd.CommandTimeout = 5
+                    Dim cmd As New SqlCommand(lockSql, cn, cn.BeginTransaction()) With {.CommandTimeout = 2}
                     Assert.ThrowsAny(Of Exception)(Sub() cmd.ExecuteNonQuery())
                 End Using
             Finally
@@ -109,12 +136,14 @@ Namespace BrameTraTests
             Dim b As New CountingBatch With {.Fail = True}
             Assert.Throws(Of InvalidOperationException)(Sub() b.doMentenance(Nothing, Nothing))
             b.Fail = False
-            Dim lbl As New Label(), bar As New ProgressBar()
-            b.doMentenance(lbl, bar)
-            b.doMentenance(lbl, bar)
+            UiThread.Run(Sub()
+                             Dim lbl As New Label(), bar As New ProgressBar()
+                             b.doMentenance(lbl, bar)
+                             b.doMentenance(lbl, bar)
+                             Assert.Equal("移行...(120/100)", lbl.Text)
+                             Assert.Equal(121, bar.Maximum)
+                         End Sub)
             Assert.Equal(1, b.Runs)
-            Assert.Equal("移行...(120/100)", lbl.Text)
-            Assert.Equal(121, bar.Maximum)
             Assert.StartsWith("済,", PropDB.Patch_計画書2_キー附番)
         End Sub
 
