@@ -1,4 +1,5 @@
 Imports Microsoft.Practices.Unity
+Imports System.Threading.Tasks
 
 Partial Friend Class BinaryMigrationCommand
     Implements IMigrationCommand
@@ -14,25 +15,63 @@ Partial Friend Class BinaryMigrationCommand
         DiContainer = UnityHelper.GetPropertInjectionContainer(Me)
     End Sub
 
-    Public Async Function ExecuteAsync(parameter As CommandParameter, progress As IProgress(Of ProgressReport)) As Task _
-        Implements IMigrationCommand.ExecuteAsync
+    Public Async Function CanExecuteAsync(parameter As CommandParameter) As Task(Of CommandExecutability) Implements IMigrationCommand.CanExecuteAsync
+        ' An unsupported version blocks regardless of the databases, and NeedNot is returned only
+        ' when databases exist but none is left to migrate.
+        If Not parameter.SqlServer.CurrentProductVersionSupportsFilestream Then
+            Return New CommandExecutability With {.Div = ExecutabilityDiv.CanNot,
+                .Message = "SQL Server が FILESTREAM に対応していないバージョンです。"}
+        End If
 
-        For Each serverInstance In parameter.ServerInstances
-            For Each databaseName In EnumerateDatabaseNamesToMigrate(serverInstance, parameter.DatabaseNames)
-                ' NeedToCancel only goes into the report. The loop goes on with the next database
-                ' whatever the migration returned.
-                Dim progressReport As New ProgressReport() With
-                {
-                   .TargetServerInstance = serverInstance.ServerInstance,
-                   .TargetDatabaseName = databaseName,
-                   .ProgressText = ResultMessages.Migration,
-                   .NeedToCancel = Await MigrateBinaryTableAsync(serverInstance.ServerInstance, databaseName,
-                                                                 parameter.KeepBinary)
-                }
-                ' A Nothing progress is allowed; reports are then dropped.
-                progress?.Report(progressReport)
-            Next
+        Dim databaseNames = Await DataAccessService.EnumerateVeltaTixDatabaseNamesAsync(parameter.ConnectionFactory).ConfigureAwait(False)
+        If Not databaseNames.Any Then
+            Return New CommandExecutability With {.Div = ExecutabilityDiv.CanNot,
+                .Message = "ファーストケア データベースが1つもありません。"}
+        End If
+
+        If Not EnumerateDatabaseNamesToMigrate(parameter.ConnectionFactory, databaseNames).Any Then
+            Return New CommandExecutability With {.Div = ExecutabilityDiv.NeedNot,
+                .Message = "未移行のデータベースはありません。"}
+        End If
+
+        Return New CommandExecutability With {.Div = ExecutabilityDiv.Can}
+    End Function
+
+    Public Async Function ExecuteAsync(parameter As CommandParameter, progress As IProgress(Of ProgressReport)) As Task Implements IMigrationCommand.ExecuteAsync
+
+        progress.Report(New ProgressReport With {.ProcessedPercent = 5})
+        ' Instance-level FILESTREAM must be on before any database can use it, so this runs before
+        ' the loop.
+        Await DataAccessService.EnableInstanceFilestreamIfNeededAsync(parameter.ConnectionFactory, parameter.SqlServer).ConfigureAwait(False)
+
+        ' Names are read again, not reused from CanExecuteAsync, because databases can change
+        ' between the check and the run.
+        Dim databaseNames = (Await DataAccessService.EnumerateVeltaTixDatabaseNamesAsync(parameter.ConnectionFactory).ConfigureAwait(False)).ToArray()
+
+        Dim migrationPercent = 10
+        progress.Report(New ProgressReport With {.ProcessedPercent = migrationPercent})
+        Dim databaseNamesToMigrate = EnumerateDatabaseNamesToMigrate(parameter.ConnectionFactory, databaseNames).ToArray
+        ' An empty list skips the loop, so Length is never zero in the division below.
+        For i = 0 To databaseNamesToMigrate.Length - 1
+            Dim databaseName = databaseNamesToMigrate(i)
+
+            progress.Report(New ProgressReport With {.ProcessedPercent = migrationPercent,
+                .Message = "データベース処理開始：" & databaseName})
+
+            Await DataAccessService.EnableDatabaseFilestreamIfNeededAsync(parameter.ConnectionFactory,
+                                                                          parameter.SqlServer.CurrentInstanceDataDirectory,
+                                                                          databaseName)
+
+            Await MigrateBinaryTableAsync(parameter.ConnectionFactory.ServerInstance, databaseName, parameter.KeepOldBinary).ConfigureAwait(False)
+
+            ' Spreads 10 to 100 by index with truncation. With 4 databases: 10, 32, 55, 77; 100 is
+            ' reported after the loop.
+            migrationPercent = 10 + ((i * 90) \ databaseNamesToMigrate.Length)
+            progress.Report(New ProgressReport With {.ProcessedPercent = migrationPercent,
+                .Message = "データベース処理終了：" & databaseName})
         Next
+
+        progress.Report(New ProgressReport With {.ProcessedPercent = 100})
     End Function
 
     Protected Function EnumerateDatabaseNamesToMigrate(connectionFactory As ConnectionFactory,
@@ -76,6 +115,20 @@ Partial Friend Class BinaryMigrationCommand
         ' 2. should not be migrated yet
         Dim binaryMigration = CreateBinaryMigration(connectionFactory.ServerInstance, databaseName)
         If binaryMigration.IsMigrated() Then Return False
+
+        Return True
+    End Function
+
+    ''' <summary>
+    ''' Returns False without doing any work when the tables are already migrated.
+    ''' </summary>
+    Friend Async Function MigrateToFilestreamAsync(factory As ConnectionFactory, batchName As String, [readOnly] As Boolean) As Task(Of Boolean)
+        Dim migration = CreateBinaryMigration(factory.ServerInstance, batchName)
+        If migration.IsMigrated Then
+            Return False
+        End If
+
+        Await migration.ExecuteAsync(Not [readOnly]).ConfigureAwait(False)
 
         Return True
     End Function

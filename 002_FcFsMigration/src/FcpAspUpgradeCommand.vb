@@ -1,3 +1,6 @@
+Imports System.Text
+Imports System.Collections.Concurrent
+Imports FcFsMigration.Contracts
 Imports System.IO
 Imports System.ServiceProcess
 Imports Microsoft.Web.Administration
@@ -65,11 +68,36 @@ Class FcpAspUpgradeCommand
     ''' <param name="parameter">コマンドの実行に必要な情報を含んだインスタンス。</param>
     ''' <returns>実行可能か否かの情報。</returns>
     Public Async Function CanExecuteAsync(parameter As CommandParameter) As Task(Of CommandExecutability) Implements IMigrationCommand.CanExecuteAsync
+        Dim iisVersion = IisService.GetIisVersion()
+        If Not iisVersion.HasValue Then
+            Return New CommandExecutability With {.Div = ExecutabilityDiv.NeedNot, .Message = "IIS がインストールされていません。"}
+        End If
 
+        If IisService.FindApplication(FcpAspApplicationName) Is Nothing Then
+            Return New CommandExecutability With {.Div = ExecutabilityDiv.NeedNot, .Message = FcpAspApplicationName & " がインストールされていません。"}
+        End If
 
-        Return New CommandExecutability With {
-            .Div = ExecutabilityDiv.Can
-        }
+        If parameter.SqlServer.CurrentProductVersion Is Nothing Then
+            Return New CommandExecutability With {.Div = ExecutabilityDiv.CanNot, .Message = "SQL Server がインストールされていません。"}
+        End If
+
+        Dim dbNames = Await DataAccessService.EnumerateVeltaTixDatabaseNamesAsync(parameter.ConnectionFactory).ConfigureAwait(False)
+        Dim isMigrated As Boolean = False
+        ' One migrated database is enough, so the loop stops at the first one. If no databases are
+        ' found, isMigrated stays False and the result is CanNot.
+        For Each dbName In dbNames
+            Dim mig = CreateBinaryMigration(parameter.ConnectionFactory.ServerInstance, dbName)
+            If mig.IsMigrated() Then
+                isMigrated = True
+                Exit For
+            End If
+        Next
+
+        If Not isMigrated Then
+            Return New CommandExecutability With {.Div = ExecutabilityDiv.CanNot, .Message = "データベースが FILESTREAM 対応版に移行されていません。"}
+        End If
+
+        Return New CommandExecutability With {.Div = ExecutabilityDiv.Can}
     End Function
 
     ''' <summary>
@@ -78,8 +106,13 @@ Class FcpAspUpgradeCommand
     ''' <param name="parameter">コマンドの実行に必要な情報を含んだインスタンス。</param>
     ''' <param name="progress">進捗状況を通知するインスタンス。</param>
     Public Async Function ExecuteAsync(parameter As CommandParameter, progress As IProgress(Of ProgressReport)) As Task Implements IMigrationCommand.ExecuteAsync
+        progress.Report(New ProgressReport With {.ProcessedPercent = 10})
+        Await InstallWebDeployAsync().ConfigureAwait(False)
 
+        progress.Report(New ProgressReport With {.ProcessedPercent = 50})
+        Await SyncFiles().ConfigureAwait(False)
 
+        progress.Report(New ProgressReport With {.ProcessedPercent = 100})
     End Function
 
     ''' <summary>
@@ -87,10 +120,55 @@ Class FcpAspUpgradeCommand
     ''' </summary>
     ''' <returns>新たにインストールを行った場合は true。</returns>
     Friend Async Function InstallWebDeployAsync() As Task(Of Boolean)
+        Dim webDeployVersionString = DirectCast(RegistryService.GetLocalMachineValue(Path.Combine(MsDeployRegistryKeyName, "3"), "Version"), String)
+        Dim webDeployVersion As Version = Nothing
 
+        ' A registry version alone is not enough. If the agent service is absent, the installer
+        ' still runs.
+        Dim isAlreadyInstalled As Boolean = Version.TryParse(webDeployVersionString, webDeployVersion)
+        If isAlreadyInstalled Then
+            Using controller = GetWebDeployServiceController()
+                If controller Is Nothing Then isAlreadyInstalled = False
+            End Using
+        End If
 
-        Return False
+        Dim isNewlyInstalled As Boolean = False
+        If Not isAlreadyInstalled Then
+            EnableIisManagementService()
 
+            Dim webDeployMsiName = If(EnvironmentService.Is64BitOperatingSystem, WebDeployMsiName64, WebDeployMsiName86)
+            Dim webDeployMsiPath = FileService.GetBundleResourcePath(webDeployMsiName)
+            If String.IsNullOrEmpty(webDeployMsiPath) Then Throw New Exception($"{webDeployMsiName} が見つかりません。")
+            Dim webDeployLogPath = Path.ChangeExtension(webDeployMsiPath, ".log")
+            ' The install is silent (/qn) and never reboots (/norestart). A verbose log is written
+            ' beside the MSI under the same name with a .log extension.
+            Dim startInfo As New ProcessStartInfo("msiexec", $"/i ""{webDeployMsiPath}"" ADDLOCAL=ALL /qn /norestart /l*v ""{webDeployLogPath}""") With {
+                .UseShellExecute = False,
+                .CreateNoWindow = True
+            }
+
+            Dim returnCode = Await ProcessService.ExecuteAsync(startInfo).ConfigureAwait(False)
+            ' A nonzero exit code does not throw here. The service check below decides whether the
+            ' method fails.
+            If returnCode = 0 Then
+                isNewlyInstalled = True
+            End If
+        End If
+
+        ' This runs on every path, so an existing install also gets its agent started. Only a
+        ' Stopped service is started.
+        Using controller = GetWebDeployServiceController()
+            If controller Is Nothing Then
+                Dim sb As New StringBuilder()
+                sb.AppendLine("Web Deploy のリモートエージェントサービス（Web Deployment Agent Service）がインストールされていません。")
+                sb.AppendLine("Web Deploy 3.6 がすでにインストールされている場合、アンインストールしてから再実行してください。")
+                Throw New Exception(sb.ToString())
+            Else
+                If controller.Status = ServiceControllerStatus.Stopped Then controller.Start()
+            End If
+        End Using
+        ' True only when msiexec ran in this call and returned 0.
+        Return isNewlyInstalled
     End Function
 
     ''' <summary>
