@@ -1,5 +1,6 @@
 ' Stand-in for Windows' msiexec.exe and Dism.exe, which this machine lacks; it plays the one whose
-' name it is started under (the build copies msiexec.exe to Dism.exe; put their folder on PATH).
+' name it is built under (msiexec/ and Dism/ build it as msiexec.exe and Dism.exe; FcFsMigration
+' copies both beside itself: put that folder on PATH, where the tool looks for them).
 ' msiexec /i <package> ... /l*v <log>: the package is a text file of what installing it does:
 '   registry = <HKLM key> | <value name> | <value>    (written to Mono's registry)
 '   service = <name>                                   (added, Stopped, to the service-manager
