@@ -70,7 +70,7 @@ Module Program
         If String.IsNullOrEmpty(settingsPath) Then settingsPath = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "services.ini")
         Dim lines = If(File.Exists(settingsPath), File.ReadAllLines(settingsPath, Encoding.UTF8), New String() {})
         If lines.Any(Function(l) l.Trim().Equals($"[{name}]", StringComparison.OrdinalIgnoreCase)) Then Return
-        File.AppendAllText(settingsPath, $"{vbLf}[{name}]{vbLf}status = Stopped{vbLf}", Encoding.UTF8)
+        File.AppendAllText(settingsPath, $"{vbLf}[{name}]{vbLf}status = Stopped{vbLf}", New UTF8Encoding(False))
     End Sub
 
 End Module
