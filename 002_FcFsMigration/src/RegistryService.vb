@@ -26,7 +26,7 @@ Friend Class RegistryService
     ' The 64-bit view reads the native hive even from a 32-bit process, which would otherwise be
     ' redirected to WOW6432Node.
     Using key = RegistryKey.OpenBaseKey(RegistryHive.LocalMachine, RegistryView.Registry64)
-      Dim path = String.Format("SOFTWARE\Microsoft\Microsoft SQL Server\{0}\MSSQLServer\SuperSocketNetLib\Tcp", instanceName)
+      Dim path = String.Format("SOFTWARE\Microsoft\Microsoft SQL Server\{0}\MSSQLServer\SuperSocketNetLib\Tcp\IPAll", instanceName)
       Using subKey = key.OpenSubKey(path, False)
         Dim port As Int32
         If Int32.TryParse(DirectCast(subKey.GetValue("TcpPort"), String), port) Then

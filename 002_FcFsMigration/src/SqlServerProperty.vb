@@ -59,7 +59,7 @@ Class SqlServerProperty
         DiContainer = UnityHelper.GetPropertInjectionContainer(Me)
     End Sub
 
-    Public Async Function FillNewAsync(connectionFactory As SqlConnectionFactory, gardeRioExePath As String, oldInstanceDataDirectory As String) As Task
+    Public Async Function FillNewAsync(connectionFactory As ConnectionFactory, gardeRioExePath As String, oldInstanceDataDirectory As String) As Task
         Await Me.FillCurrentAsync(connectionFactory).ConfigureAwait(False)
         Me.OldInstanceDataDirectory = oldInstanceDataDirectory
 
@@ -93,7 +93,7 @@ Class SqlServerProperty
     ''' Returns False when the service cannot be started or the connection fails. All properties
     ''' then keep their earlier values.
     ''' </summary>
-    Public Async Function FillCurrentAsync(connectionFactory As SqlConnectionFactory) As Task(Of Boolean)
+    Public Async Function FillCurrentAsync(connectionFactory As ConnectionFactory) As Task(Of Boolean)
         If Not Me.DataAccessService.StartSqlServerServiceIfNot(connectionFactory.InstanceName) Then
             Return False
         End If
