@@ -63,7 +63,7 @@ Friend Module Program
     ''' restart registers this program for the next logon and ends the run. Returns the exit code.
     ''' </summary>
     Friend Function RunCommands(parameter As CommandParameter, commands As IEnumerable(Of IMigrationCommand)) As Integer
-        For Each command In commands
+        For Each command As IMigrationCommand In commands
             Dim name = command.GetType().Name
             Dim executability = Task.Run(Function() command.CanExecuteAsync(parameter)).Result
             LoggerHelper.Instance.WriteInfo($"{name}: {executability.Div} {executability.Message}")
