@@ -18,9 +18,9 @@ Public Class BinaryMigration
 
 	Private migrationTargetFile_ As String
 
-	Public Sub New(databaseName As String, connectionString As String)
+	Public Sub New(serverInstanceName As String, databaseName As String)
 		databaseName_ = databaseName
-		connectionString_ = connectionString
+		connectionString_ = DaoFactory.CreateConnectionString(serverInstanceName)
 
 		BinaryTableDao = DaoFactory.CreateBinaryTableDao(connectionString_)
 		LoggerHelper = New LoggerHelper()
@@ -36,7 +36,7 @@ Public Class BinaryMigration
 	''' </summary>
 	''' <returns></returns>
 	Public Function IsHealthy() As Boolean
-		' Returns True when no marker exists; once one exists, GetDoneFlag returns False.
+		' Returns True when no marker exists; once one exists, GetDoneFlag tells whether it is set.
 		If Not File.Exists(migrationTargetFile_) Then
 			Return True
 		End If
@@ -115,7 +115,7 @@ Public Class BinaryMigration
 	End Sub
 
 	Private Function GetDoneFlag() As Boolean
-		Return Not File.Exists(migrationTargetFile_)
+		Return File.Exists(migrationTargetFile_)
 	End Function
 
 	#End Region
