@@ -13,7 +13,7 @@ Imports System.Threading.Tasks
 Class FcpAspUpgradeCommand
     Implements IMigrationCommand
 
-    Friend DiContainer As Microsoft.Practices.Unity.IUnityContainer = UnityHelper.GetPropertInjectionContainer(Of FcpAspUpgradeCommand)(Me)
+    Friend DiContainer As Unity.IUnityContainer = UnityHelper.GetPropertInjectionContainer(Of FcpAspUpgradeCommand)(Me)
 
     Const WebDeployMsiName86 As String = "WebDeploy_x86_ja-JP.msi"
     Const WebDeployMsiName64 As String = "WebDeploy_amd64_ja-JP.msi"
@@ -34,32 +34,32 @@ Class FcpAspUpgradeCommand
     ''' <summary>
     ''' データアクセスのためのサービス。
     ''' </summary>
-    <Microsoft.Practices.Unity.Dependency()>
+    <Unity.Dependency()>
     Protected Property DataAccessService As DataAccessService
     ''' <summary>
     ''' ファイル操作のためのサービス。
     ''' </summary>
-    <Microsoft.Practices.Unity.Dependency()>
+    <Unity.Dependency()>
     Protected Property FileService As FileService
     ''' <summary>
     ''' 子プロセスを操作するためのサービス。
     ''' </summary>
-    <Microsoft.Practices.Unity.Dependency()>
+    <Unity.Dependency()>
     Protected Property ProcessService As ProcessService
     ''' <summary>
     ''' 環境操作のためのサービス。
     ''' </summary>
-    <Microsoft.Practices.Unity.Dependency()>
+    <Unity.Dependency()>
     Protected Property EnvironmentService As EnvironmentService
     ''' <summary>
     ''' IIS 管理操作のためのサービス。
     ''' </summary>
-    <Microsoft.Practices.Unity.Dependency()>
+    <Unity.Dependency()>
     Protected Property IisService As IisService
     ''' <summary>
     ''' レジストリ操作のためのサービス。
     ''' </summary>
-    <Microsoft.Practices.Unity.Dependency()>
+    <Unity.Dependency()>
     Protected Property RegistryService As RegistryService
 
     ''' <summary>
@@ -222,7 +222,7 @@ Class FcpAspUpgradeCommand
         ' These extensions are off on both sides, so the sync does not follow links to the app
         ' pool, content or certificates.
         For Each options In New DeploymentBaseOptions() {sourceOptions, destinationOptions}
-            For Each extension In options.LinkExtensions.Where(
+            For Each extension As DeploymentLinkExtension In options.LinkExtensions.Where(
                 Function(e) e.Name = "AppPoolExtension" OrElse e.Name = "ContentExtension" OrElse e.Name = "CertificateExtension")
                 extension.Enabled = False
             Next

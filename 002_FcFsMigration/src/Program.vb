@@ -22,7 +22,7 @@ Friend Module Program
     End Function
 
     Friend Function CreateCommands() As IMigrationCommand()
-        Return {New SqlUninstallCommand(), New SqlInstallCommand(), New BinaryMigrationCommand()}
+        Return {New SqlUninstallCommand(), New SqlInstallCommand(), New BinaryMigrationCommand(), New ProgramFileStoreCommand(), New FcpAspUpgradeCommand()}
     End Function
 
     ''' <summary>

@@ -17,7 +17,7 @@ Class ProgramDbStoreCommand
     ''' <summary>
     ''' Built in a field initializer that passes Me, so it exists before the constructor body runs.
     ''' </summary>
-    Friend DiContainer As Microsoft.Practices.Unity.IUnityContainer = UnityHelper.GetPropertInjectionContainer(Of ProgramDbStoreCommand)(Me)
+    Friend DiContainer As Unity.IUnityContainer = UnityHelper.GetPropertInjectionContainer(Of ProgramDbStoreCommand)(Me)
 
     ''' <summary>
     ''' 実行完了時にコマンドが設定する、結果に関するメッセージ。
@@ -31,17 +31,17 @@ Class ProgramDbStoreCommand
     ''' <summary>
     ''' データアクセスのためのサービス。
     ''' </summary>
-    <Microsoft.Practices.Unity.Dependency()>
+    <Unity.Dependency()>
     Protected Property DataAccessService As DataAccessService
     ''' <summary>
     ''' ファイル操作のためのサービス。
     ''' </summary>
-    <Microsoft.Practices.Unity.Dependency()>
+    <Unity.Dependency()>
     Protected Property FileService As FileService
     ''' <summary>
     ''' アップデーターコンテキストのためのサービス。
     ''' </summary>
-    <Microsoft.Practices.Unity.Dependency()>
+    <Unity.Dependency()>
     Protected Property UpdaterContextService As UpdaterContextService
 
     ''' <summary>
