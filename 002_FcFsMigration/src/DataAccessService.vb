@@ -9,9 +9,9 @@ Friend Class DataAccessService
     Private Const MaintenanceTableName As String = "K_管理情報"
 
     ''' <summary>
-    ''' The configured instance, for the calls that name only a database.
+    ''' The configured instance, for the calls that name only a database (registered by the start).
     ''' </summary>
-    <Dependency>
+    <OptionalDependency>
     Public Property ConnectionFactory As ConnectionFactory
 
     <Dependency>
