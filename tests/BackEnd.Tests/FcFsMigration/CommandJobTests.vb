@@ -1,0 +1,82 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports FcFsMigration
+Imports Unity
+Imports Xunit
+
+' The SQL Server commands run through their own code against the SQL Server stand-in, whose
+' service the service-manager stand-in reports (BACKEND_SERVICES).
+Public Class FcFsMigrationCommandJobTests
+    Implements IClassFixture(Of SqlServerFixture), IDisposable
+
+    Private ReadOnly sql As SqlServerFixture
+    Private ReadOnly work As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "fcfs-" & Guid.NewGuid().ToString("N"))).FullName
+
+    Public Sub New(fixture As SqlServerFixture)
+        sql = fixture
+        File.WriteAllText(Path.Combine(work, "services.ini"), $"[MSSQL${sql.Instances(0)}]{vbLf}address = 127.0.0.1:{sql.Port}{vbLf}")
+        Environment.SetEnvironmentVariable("BACKEND_SERVICES", Path.Combine(work, "services.ini"))
+        ZalteRo.My.MySettings.Default.SqlUserId = sql.UserId
+        ZalteRo.My.MySettings.Default.SqlPassword = sql.Password
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(work, True)
+    End Sub
+
+    Friend Class Recorder
+        Implements IProgress(Of ProgressReport)
+        Public ReadOnly Reports As New List(Of String)
+        Public Sub Report(value As ProgressReport) Implements IProgress(Of ProgressReport).Report
+            Reports.Add($"{value.ProcessedPercent} {value.Message}".Trim())
+        End Sub
+    End Class
+
+    ''' <summary>As the program start builds it: the instance's factory and the filled server properties.</summary>
+    Private Function CreateParameter() As CommandParameter
+        Dim factory As New ConnectionFactory(sql.InstanceDataSourceWithPort(), sql.UserId, sql.Password)
+        UnityHelper.Container.RegisterInstance(factory)
+        Dim sqlServer As New SqlServerProperty()
+        Assert.True(sqlServer.FillCurrentAsync(factory).Result)
+        Return New CommandParameter With {.ConnectionFactory = factory, .SqlServer = sqlServer, .KeepOldBinary = True}
+    End Function
+
+    Private Function Scalar(database As String, query As String) As Object
+        Using cn As New SqlConnection(sql.ConnectionString(database)), cmd As New SqlCommand(query, cn)
+            cn.Open()
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ''' <summary>A database with a K_管理情報 row at the version and two rows in T_バイナリ.</summary>
+    Private Sub CreateVeltaTixDatabase(name As String, version As String)
+        sql.Execute(name, "CREATE TABLE [K_管理情報] ([更新キー] uniqueidentifier NULL, [居宅版_最新バージョン番号] nvarchar(20) NULL, [施設系_最新バージョン番号] nvarchar(20) NULL); " &
+                    $"INSERT INTO [K_管理情報] VALUES (NEWID(), N'{version}', NULL); " &
+                    "CREATE TABLE [T_バイナリ] ([レコード作成情報] nvarchar(255) NULL, [レコード更新情報] nvarchar(255) NULL, [レコード削除情報] nvarchar(255) NULL, " &
+                    "[更新キー] uniqueidentifier NULL, [更新ユーザー情報] nvarchar(255) NULL, [ファイル名] nvarchar(255) NULL, [キー] nvarchar(255) NULL, [データ] varbinary(max) NULL); " &
+                    "INSERT INTO [T_バイナリ] ([ファイル名], [キー], [データ]) VALUES (N'a.txt', N'1', 0x4142), (N'b.txt', N'2', 0x43)", create:=True)
+    End Sub
+
+    ' Job 4: FILESTREAM goes on for the instance and each database of version 7 or later that is
+    ' not migrated yet, whose T_バイナリ moves to T_バイナリ_FS; the older one is left alone.
+    <Fact>
+    Public Sub BinaryMigrationMovesEachVersion7DatabaseToFilestream()
+        Dim current = "居宅" & Guid.NewGuid().ToString("N").Substring(0, 6), old = "旧版" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        CreateVeltaTixDatabase(current, "7.1.000")
+        CreateVeltaTixDatabase(old, "6.5.000")
+        sql.Execute("master", "EXEC sp_configure 'filestream access level', 2; RECONFIGURE")
+        Dim parameter = CreateParameter()
+        Dim command As New BinaryMigrationCommand()
+        Assert.Equal(ExecutabilityDiv.Can, command.CanExecuteAsync(parameter).Result.Div)
+
+        Dim recorder As New Recorder()
+        command.ExecuteAsync(parameter, recorder).Wait()
+
+        Assert.Equal({"5", "10", "10 データベース処理開始：" & current, "10 データベース処理終了：" & current, "100"}, recorder.Reports)
+        Assert.Equal(2, CInt(Scalar(current, "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
+        Assert.Equal(1, CInt(Scalar(current, "SELECT COUNT(*) FROM sys.database_files WHERE type = 2")))
+        Assert.Equal(0, CInt(Scalar(old, "SELECT COUNT(*) FROM sys.database_files WHERE type = 2")))
+        Assert.Equal(ExecutabilityDiv.NeedNot, command.CanExecuteAsync(parameter).Result.Div)
+    End Sub
+
+End Class
