@@ -22,7 +22,7 @@ Friend Module Program
     End Function
 
     Friend Function CreateCommands() As IMigrationCommand()
-        Return {New SqlUninstallCommand(), New SqlInstallCommand(), New BinaryMigrationCommand(), New ProgramFileStoreCommand(), New FcpAspUpgradeCommand()}
+        Return {New SqlUninstallCommand(), New SqlInstallCommand(), New BinaryMigrationCommand(), New ProgramFileStoreCommand(), New ProgramDbStoreCommand(), New FcpAspUpgradeCommand()}
     End Function
 
     ''' <summary>

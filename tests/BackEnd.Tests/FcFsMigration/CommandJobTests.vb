@@ -6,6 +6,7 @@ Imports Xunit
 
 ' The SQL Server commands run through their own code against the SQL Server stand-in, whose
 ' service the service-manager stand-in reports (BACKEND_SERVICES).
+<Collection("BACKEND_SERVICES")>
 Public Class FcFsMigrationCommandJobTests
     Implements IClassFixture(Of SqlServerFixture), IDisposable
 

@@ -1,3 +1,4 @@
+Imports System.Data.SqlClient
 Imports System.IO
 Imports FcFsMigration
 Imports Microsoft.Win32
@@ -9,20 +10,25 @@ Namespace FcFsMigration2
     ''' <summary>
     ''' ProgramFileStoreCommand, ProgramDbStoreCommand and FcpAspUpgradeCommand through their own
     ''' code. One class, so its tests run one after another: they share the bundle setting, the
-    ''' environment (PATH, BACKEND_IIS, BACKEND_SERVICES) and the registry.
+    ''' environment (PATH, BACKEND_IIS) and the registry; and in the collection of the other tests that
+    ''' set BACKEND_SERVICES.
     ''' </summary>
+    <Collection("BACKEND_SERVICES")>
     Public Class ClientProgramAndWebUpgradeTests
-        Implements IDisposable
+        Implements IClassFixture(Of SqlServerFixture), IDisposable
 
         Private Shared ReadOnly Bundle As String = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FcFsMigration2", "TestData", "Bundle")
         ' "C:\" is a relative folder name here: the tool's C drive is that folder of the working directory.
         Private Const CDrive As String = "C:\"
         Private ReadOnly work_ As String = Path.Combine(Path.GetTempPath(), "fcfs2-" & Guid.NewGuid().ToString("N"))
 
-        Public Sub New()
+        Private ReadOnly sql_ As SqlServerFixture
+
+        Public Sub New(fixture As SqlServerFixture)
+            sql_ = fixture
             Directory.CreateDirectory(work_)
             Global.FcFsMigration.My.MySettings.Default("BundleDirectory") = Bundle
-            UnityHelper.Container.RegisterInstance(Of ConnectionFactory)(New ConnectionFactory("127.0.0.1,1", "sa", ""))
+            UnityHelper.Container.RegisterInstance(New ConnectionFactory(sql_.DataSource, sql_.UserId, sql_.Password))
             Environment.SetEnvironmentVariable("BACKEND_IIS", Path.Combine(work_, "iis.ini"))
             Environment.SetEnvironmentVariable("BACKEND_SERVICES", Path.Combine(work_, "services.ini"))
             ' msiexec and Dism.exe stand-ins are built beside the tests.
@@ -77,6 +83,49 @@ Namespace FcFsMigration2
             Assert.Equal("kept", File.ReadAllText(Path.Combine(kept, "VeltaTixKyotakuEx.zip")))
             Assert.Empty(Directory.GetFiles(empty))
             Assert.Single(Directory.GetFiles(older))
+        End Function
+
+        Private Function Query(database As String, sql As String) As DataTable
+            Dim table = New DataTable()
+            Using adapter = New SqlDataAdapter(sql, sql_.ConnectionString(database))
+                adapter.Fill(table)
+            End Using
+            Return table
+        End Function
+
+        Private Shared Function Hex(path As String) As String
+            Return BitConverter.ToString(File.ReadAllBytes(path)).Replace("-", "").ToLowerInvariant()
+        End Function
+
+        <Fact>
+        Public Async Function ProgramDbStoreStoresTheNewerEditionInOlderDatabasesOnly() As Task
+            Dim uploadColumns = "([更新キー] nvarchar(40), [レコード作成情報] nvarchar(20), [レコード更新情報] nvarchar(20), [更新ユーザー情報] nvarchar(255), [Seq番号] int, [データ情報] ntext)"
+            For Each database In {"VeltaTix_特養", "VeltaTix_居宅"}
+                Dim isSisetsu = database.EndsWith("特養")
+                sql_.Execute(database, "CREATE TABLE [K_管理情報] ([更新キー] nvarchar(40), [インストール日時] datetime NULL, [事業所番号] nvarchar(10), [Ver7認証番号] nvarchar(20), " &
+                    "[居宅版_最新バージョン番号] nvarchar(20), [施設系_最新バージョン番号] nvarchar(20), [常駐ソフト_最新バージョン番号] nvarchar(20), [バージョンアップ更新履歴] ntext, [更新直前バージョン番号] nvarchar(20), " &
+                    "[レコード更新情報] nvarchar(20), [更新ユーザー情報] nvarchar(255), [プログラム更新中フラグ] nvarchar(10), [プログラムアップロード日付] datetime NULL, " &
+                    "[居宅版_最新プログラムアップロード日付] datetime NULL, [施設系_最新プログラムアップロード日付] datetime NULL, [常駐ソフト_最新プログラムアップロード日付] datetime NULL); " &
+                    $"INSERT INTO [K_管理情報] ([事業所番号], [Ver7認証番号], [{If(isSisetsu, "施設系", "居宅版")}_最新バージョン番号], [プログラム更新中フラグ]) VALUES (N'1234567890', N'A1', N'{If(isSisetsu, "7.1.000", "7.2.000")}', N'-'); " &
+                    $"CREATE TABLE [K_アップロード] {uploadColumns}; CREATE TABLE [K_アップロード_常駐ソフト] {uploadColumns}; " &
+                    "INSERT INTO [K_アップロード] ([Seq番号], [データ情報]) VALUES (1, N'old')", create:=True)
+            Next
+            Dim command = New ProgramDbStoreCommand()
+            Dim parameter = New CommandParameter With {.ConnectionFactory = New ConnectionFactory(sql_.DataSource, sql_.UserId, sql_.Password)}
+            Assert.Equal(ExecutabilityDiv.Can, (Await command.CanExecuteAsync(parameter)).Div)
+
+            Await command.ExecuteAsync(parameter, NoProgress)
+
+            Dim maintenance = Query("VeltaTix_特養", "SELECT * FROM [K_管理情報]").Rows(0)
+            Assert.Equal({"7.2.000", "完", "7.0.000", "1.3.0"}, {"施設系_最新バージョン番号", "プログラム更新中フラグ", "更新直前バージョン番号", "常駐ソフト_最新バージョン番号"}.Select(Function(c) maintenance(c).ToString()))
+            Assert.Equal("施設の帳票を直しました。", maintenance("バージョンアップ更新履歴"))
+            Assert.False(maintenance.IsNull("施設系_最新プログラムアップロード日付"))
+            Dim chunks = Query("VeltaTix_特養", "SELECT [データ情報] FROM [K_アップロード] ORDER BY [Seq番号]").Rows.Cast(Of DataRow)().Select(Function(r) r(0).ToString()).ToArray()
+            Assert.Equal(2, chunks.Length)
+            Assert.Equal(Hex(Path.Combine(Bundle, "VeltaTixSisetsuEx.zip")), String.Concat(chunks))
+            Assert.Equal(Hex(Path.Combine(Bundle, "VeltaTixWebTools.zip")), Query("VeltaTix_特養", "SELECT [データ情報] FROM [K_アップロード_常駐ソフト]").Rows(0)(0).ToString())
+            Assert.Equal("-", Query("VeltaTix_居宅", "SELECT [プログラム更新中フラグ] FROM [K_管理情報]").Rows(0)(0))
+            Assert.Equal("old", Query("VeltaTix_居宅", "SELECT [データ情報] FROM [K_アップロード]").Rows(0)(0))
         End Function
 
         <Fact>
