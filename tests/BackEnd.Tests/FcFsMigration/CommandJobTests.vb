@@ -79,4 +79,74 @@ Public Class FcFsMigrationCommandJobTests
         Assert.Equal(ExecutabilityDiv.NeedNot, command.CanExecuteAsync(parameter).Result.Div)
     End Sub
 
+    ''' <summary>Runs the action with these environment variables and working directory, then puts them back.</summary>
+    Private Shared Sub WithEnvironment(env As IDictionary(Of String, String), directory As String, action As Action)
+        Dim saved = env.Keys.ToDictionary(Function(k) k, Function(k) Environment.GetEnvironmentVariable(k))
+        Dim cwd = Environment.CurrentDirectory
+        Try
+            For Each pair In env
+                Environment.SetEnvironmentVariable(pair.Key, pair.Value)
+            Next
+            Environment.CurrentDirectory = directory
+            action()
+        Finally
+            Environment.CurrentDirectory = cwd
+            For Each pair In saved
+                Environment.SetEnvironmentVariable(pair.Key, pair.Value)
+            Next
+        End Try
+    End Sub
+
+    ' Job 2: the bootstrap setup.exe of the installed version (Program Files is "" under Mono, so
+    ' its folder is found from the working directory) uninstalls the instance.
+    <Fact>
+    Public Sub UninstallRunsTheBootstrapSetupForTheInstance()
+        Dim parameter = CreateParameter()
+        parameter.SqlServer.NewProductVersion = New Version(16, 0)
+        Dim command As New SqlUninstallCommand()
+        Assert.Equal(ExecutabilityDiv.Can, command.CanExecuteAsync(parameter).Result.Div)
+        Dim bootstrap = Path.Combine(work, "Microsoft SQL Server\150\Setup Bootstrap", "SQLServer2019")
+        Directory.CreateDirectory(bootstrap)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Installers.exe"), Path.Combine(bootstrap, "setup.exe"))
+        Dim log = Path.Combine(work, "installers.log")
+
+        WithEnvironment(New Dictionary(Of String, String) From {{"INSTALLERS_LOG", log}}, work,
+                        Sub() command.ExecuteAsync(parameter, New Recorder()).Wait())
+
+        Assert.Equal({$"SETUP /Q /Action=Uninstall /FEATURES=SQL /INSTANCENAME={sql.Instances(0)}"}, File.ReadAllLines(log))
+    End Sub
+
+    ' Job 3: GardeRio.exe installs the server (its setup stand-in is version 14, the running
+    ' stand-in 15, so the re-check finds the new server) and the firewall rules of both instances
+    ' are replaced through netsh; a failing setup makes GardeRio fail.
+    <Fact>
+    Public Sub InstallRunsGardeRioThenUpdatesTheFirewall()
+        Using home As New GardeRioTests.GardeRioHome()
+            Dim parameter = CreateParameter()
+            parameter.GardeRioExePath = Path.Combine(home.Dir, "GardeRio.exe")
+            parameter.NewSqlInstanceDrive = "C"
+            Dim netsh = Directory.CreateDirectory(Path.Combine(work, "bin")).FullName
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "netsh.exe"), Path.Combine(netsh, "netsh"))
+            Process.Start("chmod", "+x """ & Path.Combine(netsh, "netsh") & """").WaitForExit()
+            Dim rules = Path.Combine(work, "rules.txt")
+            File.WriteAllLines(rules, {"name=SQL Server(VeltaTixV6)" & vbTab & "program=old"})
+            home.Env("PATH") = netsh & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH")
+            home.Env("NETSH_RULES_FILE") = rules
+            Dim command As New SqlInstallCommand()
+
+            WithEnvironment(home.Env, home.Dir,
+                            Sub()
+                                parameter.SqlServer.FillNewAsync(parameter.ConnectionFactory, parameter.GardeRioExePath, sql.DataDirectory).Wait()
+                                command.ExecuteAsync(parameter, New Recorder()).Wait()
+                            End Sub)
+
+            Assert.Equal(New Version(14, 0, 1000, 169), parameter.SqlServer.NewProductVersion)
+            Assert.Contains($"/INSTANCENAME={sql.Instances(0)} ", home.Log.Single(Function(l) l.StartsWith("SETUP")) & " ")
+            Dim program = Path.Combine(New DirectoryInfo(sql.DataDirectory).Parent.FullName, "Binn\Sqlservr.exe")
+            Assert.Equal({$"name=SQL Server(VeltaTixV6){vbTab}dir=in{vbTab}action=allow{vbTab}program={program}{vbTab}enable=yes{vbTab}profile=private,domain",
+                          $"name=SQL Server(VeltaTixV6S){vbTab}dir=in{vbTab}action=allow{vbTab}program={program}{vbTab}enable=yes{vbTab}profile=private,domain"}, File.ReadAllLines(rules))
+            Assert.False(command.NeedToRestartOs)
+        End Using
+    End Sub
+
 End Class
