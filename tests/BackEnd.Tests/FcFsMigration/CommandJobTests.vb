@@ -17,8 +17,8 @@ Public Class FcFsMigrationCommandJobTests
         sql = fixture
         File.WriteAllText(Path.Combine(work, "services.ini"), $"[MSSQL${sql.Instances(0)}]{vbLf}address = 127.0.0.1:{sql.Port}{vbLf}")
         Environment.SetEnvironmentVariable("BACKEND_SERVICES", Path.Combine(work, "services.ini"))
-        ZalteRo.My.MySettings.Default.SqlUserId = sql.UserId
-        ZalteRo.My.MySettings.Default.SqlPassword = sql.Password
+        ZalteRo.My.MySettings.Default("SqlUserId") = sql.UserId
+        ZalteRo.My.MySettings.Default("SqlPassword") = sql.Password
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
