@@ -129,7 +129,7 @@ Namespace FcFsMigration2
         End Function
 
         <Fact>
-        Public Async Function FcpAspUpgradeIsNeedlessWithoutIisOrItsApplicationAndBlockedWithoutSqlServer() As Task
+        Public Async Function FcpAspUpgradeIsNeedlessWithoutIisOrItsApplicationAndBlockedWithoutSqlServerOrAMigratedDatabase() As Task
             Dim command = New FcpAspUpgradeCommand()
             Dim parameter = New CommandParameter With {.SqlServer = New SqlServerProperty()}
             Assert.Equal(ExecutabilityDiv.NeedNot, (Await command.CanExecuteAsync(parameter)).Div)
@@ -143,6 +143,17 @@ Namespace FcFsMigration2
 
             File.AppendAllText(Path.Combine(work_, "iis.ini"), vbLf & "Default Web Site/fcportable_asp_v2 = " & Folder("site"))
             Assert.Equal(ExecutabilityDiv.CanNot, (Await command.CanExecuteAsync(parameter)).Div)
+
+            ' A version-6 database (so that no other job here takes it), migrated to FILESTREAM.
+            sql_.Execute("VeltaTix_移行済", "CREATE TABLE [K_管理情報] ([居宅版_最新バージョン番号] nvarchar(20), [データ更新情報_バイナリ_FS移行] nvarchar(40)); " &
+                         "INSERT INTO [K_管理情報] VALUES (N'6.0.000', NULL)", create:=True)
+            ZalteRo.My.MySettings.Default("SqlUserId") = sql_.UserId
+            ZalteRo.My.MySettings.Default("SqlPassword") = sql_.Password
+            parameter.ConnectionFactory = New ConnectionFactory(sql_.DataSource, sql_.UserId, sql_.Password)
+            parameter.SqlServer.CurrentProductVersion = New Version(15, 0)
+            Assert.Equal(ExecutabilityDiv.CanNot, (Await command.CanExecuteAsync(parameter)).Div)
+            sql_.Execute("VeltaTix_移行済", "UPDATE [K_管理情報] SET [データ更新情報_バイナリ_FS移行] = N'済 2026/12/01'")
+            Assert.Equal(ExecutabilityDiv.Can, (Await command.CanExecuteAsync(parameter)).Div)
         End Function
 
         <Fact>
