@@ -40,7 +40,11 @@ Namespace FcFsMigration2
             Global.FcFsMigration.My.MySettings.Default("BundleDirectory") = ""
             DeleteRegistry()
             Directory.Delete(work_, True)
-            If Directory.Exists(CDrive) Then Directory.Delete(CDrive, True)
+            If Directory.Exists(CDrive) Then
+                For Each found As String In Directory.GetDirectories(CDrive, "VeltaTixVer*")
+                    Directory.Delete(found, True)
+                Next
+            End If
         End Sub
 
         Private Shared Sub DeleteRegistry()
