@@ -86,7 +86,9 @@ Partial Class SqlInstallCommand
 
         Dim executability = Await Me.CanExecuteAsync(context).ConfigureAwait(False)
 
-        If executability.Div <> ExecutabilityDiv.Can Then
+        ' Only a server that is now new enough (NeedNot) has been installed; otherwise setup did not
+        ' finish and the port and firewall steps wait for the run after the restart.
+        If executability.Div <> ExecutabilityDiv.NeedNot Then
             Return
         End If
 

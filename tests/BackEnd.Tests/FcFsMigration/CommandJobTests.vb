@@ -6,6 +6,7 @@ Imports Xunit
 
 ' The SQL Server commands run through their own code against the SQL Server stand-in, whose
 ' service the service-manager stand-in reports (BACKEND_SERVICES).
+<Collection("FcFsMigration")>
 Public Class FcFsMigrationCommandJobTests
     Implements IClassFixture(Of SqlServerFixture), IDisposable
 
@@ -54,7 +55,7 @@ Public Class FcFsMigrationCommandJobTests
                     $"INSERT INTO [K_管理情報] VALUES (NEWID(), N'{version}', NULL); " &
                     "CREATE TABLE [T_バイナリ] ([レコード作成情報] nvarchar(255) NULL, [レコード更新情報] nvarchar(255) NULL, [レコード削除情報] nvarchar(255) NULL, " &
                     "[更新キー] uniqueidentifier NULL, [更新ユーザー情報] nvarchar(255) NULL, [ファイル名] nvarchar(255) NULL, [キー] nvarchar(255) NULL, [データ] varbinary(max) NULL); " &
-                    "INSERT INTO [T_バイナリ] ([ファイル名], [キー], [データ]) VALUES (N'a.txt', N'1', 0x4142), (N'b.txt', N'2', 0x43)", create:=True)
+                    "INSERT INTO [T_バイナリ] ([更新キー], [ファイル名], [キー], [データ]) VALUES (NEWID(), N'a.txt', N'1', 0x4142), (NEWID(), N'b.txt', N'2', 0x43)", create:=True)
     End Sub
 
     ' Job 4: FILESTREAM goes on for the instance and each database of version 7 or later that is
@@ -105,9 +106,14 @@ Public Class FcFsMigrationCommandJobTests
         parameter.SqlServer.NewProductVersion = New Version(16, 0)
         Dim command As New SqlUninstallCommand()
         Assert.Equal(ExecutabilityDiv.Can, command.CanExecuteAsync(parameter).Result.Div)
+        ' Without MONO_IOMAP the folder name holds the backslashes, while Process.Start reads them as
+        ' separators (a link gives that path too) and wants the exec bit.
         Dim bootstrap = Path.Combine(work, "Microsoft SQL Server\150\Setup Bootstrap", "SQLServer2019")
         Directory.CreateDirectory(bootstrap)
         File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Installers.exe"), Path.Combine(bootstrap, "setup.exe"))
+        Process.Start("chmod", "+x """ & Path.Combine(bootstrap, "setup.exe") & """").WaitForExit()
+        Directory.CreateDirectory(Path.Combine(work, "Microsoft SQL Server", "150"))
+        Process.Start("ln", $"-s ""{Path.GetDirectoryName(bootstrap)}"" ""{Path.Combine(work, "Microsoft SQL Server", "150", "Setup Bootstrap")}""").WaitForExit()
         Dim log = Path.Combine(work, "installers.log")
 
         WithEnvironment(New Dictionary(Of String, String) From {{"INSTALLERS_LOG", log}}, work,

@@ -3,6 +3,7 @@ Imports FcFsMigration
 Imports Xunit
 
 ' The rules the SQL Server commands decide by (CanExecuteAsync), without a server.
+<Collection("FcFsMigration")>
 Public Class FcFsMigrationCommandRuleTests
 
     Private Shared Function Parameter(current As String, [new] As String, Optional oldDataDirectory As String = Nothing) As CommandParameter
