@@ -13,7 +13,7 @@ Namespace FcFsMigration2
     ''' environment (PATH, BACKEND_IIS) and the registry; and in the collection of the other tests that
     ''' set BACKEND_SERVICES.
     ''' </summary>
-    <Collection("BACKEND_SERVICES")>
+    <Collection("FcFsMigration")>
     Public Class ClientProgramAndWebUpgradeTests
         Implements IClassFixture(Of SqlServerFixture), IDisposable
 
