@@ -71,10 +71,8 @@ Public Class DeploymentSyncParameter
     Public Property Value As String
 End Class
 
+' The caller keeps the summary but reads nothing from it.
 Public Class DeploymentChangeSummary
-    Public Property ObjectsAdded As Integer
-    Public Property ObjectsUpdated As Integer
-    Public Property ObjectsDeleted As Integer
 End Class
 
 Public NotInheritable Class DeploymentManager
@@ -123,7 +121,6 @@ Public Class DeploymentObject
         End If
         Dim applicationName = SyncParameters("IIS Web Application Name").Value
         Dim root = FindPhysicalPath(applicationName)
-        Dim summary = New DeploymentChangeSummary()
         Dim packaged = New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
 
         For Each entry In _archive.Entries.Where(Function(e) e.Name.Length > 0 AndAlso e.FullName <> "parameters.xml")
@@ -143,7 +140,6 @@ Public Class DeploymentObject
             If exists AndAlso File.ReadAllBytes(target).SequenceEqual(content) Then Continue For
             Directory.CreateDirectory(IO.Path.GetDirectoryName(target))
             File.WriteAllBytes(target, content)
-            If exists Then summary.ObjectsUpdated += 1 Else summary.ObjectsAdded += 1
             destinationBaseOptions.RaiseTrace($"{If(exists, "Updating", "Adding")} file ({applicationName}{relativePath}).")
         Next
 
@@ -152,11 +148,10 @@ Public Class DeploymentObject
                 Dim relativePath = "\" & target.Substring(root.Length).TrimStart(IO.Path.DirectorySeparatorChar).Replace(IO.Path.DirectorySeparatorChar, "\"c)
                 If packaged.Contains(relativePath) OrElse _options.Skips(relativePath) OrElse destinationBaseOptions.Skips(relativePath) Then Continue For
                 File.Delete(target)
-                summary.ObjectsDeleted += 1
                 destinationBaseOptions.RaiseTrace($"Deleting file ({applicationName}{relativePath}).")
             Next
         End If
-        Return summary
+        Return New DeploymentChangeSummary()
     End Function
 
     Private Shared Function FindPhysicalPath(applicationName As String) As String
