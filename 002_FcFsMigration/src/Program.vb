@@ -39,9 +39,8 @@ Friend Module Program
             settings.OldInstanceDataDirectory = sqlServer.CurrentInstanceDataDirectory
             Dim instanceDirName = $"MSSQL{sqlServer.CurrentProductVersion.Major}.{factory.InstanceName}"
             Dim registryService As New RegistryService()
-            If registryService.GetLocalMachineValueNames($"SOFTWARE\Microsoft\Microsoft SQL Server\{instanceDirName}\MSSQLServer\SuperSocketNetLib\Tcp\IPAll") IsNot Nothing Then
-                settings.SqlTcpPort = registryService.GetSqlServerTcpPort(instanceDirName)
-            End If
+            Dim hasTcpKey = registryService.GetLocalMachineValueNames($"SOFTWARE\Microsoft\Microsoft SQL Server\{instanceDirName}\MSSQLServer\SuperSocketNetLib\Tcp\IPAll") IsNot Nothing
+            settings.SqlTcpPort = If(hasTcpKey, registryService.GetSqlServerTcpPort(instanceDirName), 0)
             settings.Save()
         End If
 

@@ -155,4 +155,49 @@ Public Class FcFsMigrationCommandJobTests
         End Using
     End Sub
 
+    ' Job 1: the program, started beside GardeRio.exe as shipped, finds both SQL Server commands
+    ' not needed (the running stand-in is 15, GardeRio's setup 14), migrates the version 7
+    ' database in its progress dialog, and stops at the first command that cannot run, showing its
+    ' message until the user presses Return.
+    <Fact>
+    Public Sub ProgramStartRunsTheCommandsInOrderAndShowsTheirMessages()
+        Dim database = "起動" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        CreateVeltaTixDatabase(database, "7.2.000")
+        sql.Execute("master", "EXEC sp_configure 'filestream access level', 2; RECONFIGURE")
+        Using home As New GardeRioTests.GardeRioHome()
+            Dim bin = AppDomain.CurrentDomain.BaseDirectory
+            For Each f In Directory.GetFiles(bin, "*.dll").Concat({Path.Combine(bin, "FcFsMigration.exe"), Path.Combine(bin, "FcFsMigration.exe.config")})
+                If Not File.Exists(Path.Combine(home.Dir, Path.GetFileName(f))) Then File.Copy(f, Path.Combine(home.Dir, Path.GetFileName(f)))
+            Next
+            Dim config = XDocument.Load(Path.Combine(home.Dir, "FcFsMigration.exe.config"))
+            For Each setting In config.Descendants("setting")
+                Select Case setting.@name
+                    Case "SqlServerInstance" : setting.<value>.Single().Value = sql.InstanceDataSourceWithPort()
+                    Case "SqlPassword" : setting.<value>.Single().Value = sql.Password
+                End Select
+            Next
+            config.Save(Path.Combine(home.Dir, "FcFsMigration.exe.config"))
+            File.WriteAllText(Path.Combine(home.Dir, "drive.sh"),
+                """$@"" & pid=$!" & vbLf &
+                "while kill -0 $pid; do sleep 1" & vbLf &
+                "  for w in $(xdotool search --onlyvisible --name .); do xdotool getwindowname $w; done >> seen.txt" & vbLf &
+                "  xdotool key Return" & vbLf &
+                "done 2>/dev/null" & vbLf &
+                "wait $pid; echo $? > rc" & vbLf)
+            Dim info As New ProcessStartInfo("xvfb-run", "-a sh drive.sh mono FcFsMigration.exe") With {.UseShellExecute = False, .WorkingDirectory = home.Dir}
+            For Each pair In home.Env
+                info.EnvironmentVariables(pair.Key) = pair.Value
+            Next
+            info.EnvironmentVariables("BACKEND_SERVICES") = Path.Combine(work, "services.ini")
+            Using p = Process.Start(info)
+                If Not p.WaitForExit(120000) Then p.Kill()
+            End Using
+
+            Assert.Equal("1", File.ReadAllText(Path.Combine(home.Dir, "rc")).Trim())
+            Assert.Contains("アップデート用のクライアントプログラムが配置されていません。", File.ReadAllLines(Path.Combine(home.Dir, "seen.txt")))
+            Assert.Equal(2, CInt(Scalar(database, "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
+            Assert.Equal({"QUERY"}, home.Log.Select(Function(l) l.Split(" "c)(0)).Distinct())
+        End Using
+    End Sub
+
 End Class
