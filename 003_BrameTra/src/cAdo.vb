@@ -19,12 +19,14 @@ Public Class cAdo
     Public ReadOnly Property DataSource As String = ""
     Public ReadOnly Property DBName As String = ""
 
+    Private mConnectionString As String
     Private mCn As SqlConnection
     Private mTran As SqlTransaction
     Private mTable As DataTable
     Private mRow As Integer
     Private mNewRow As DataRow
     Private mTableName As String = ""
+    Private mKeys As DataColumn()
 
     Public Sub New(isUpdate As Boolean)
         Me.IsUpdate = isUpdate
@@ -44,7 +46,8 @@ Public Class cAdo
             b.Password = fc.IniFc.GetString("MSEE", "pwd")
         End If
         If 0 < PropIni.IniLoginTimeOut Then b.ConnectTimeout = PropIni.IniLoginTimeOut
-        mCn = New SqlConnection(b.ConnectionString)
+        mConnectionString = b.ConnectionString
+        mCn = New SqlConnection(mConnectionString)
         Try
             mCn.Open()
             PropRes.IsSQL_Server_ログイン成功 = True
@@ -56,7 +59,9 @@ Public Class cAdo
     End Sub
 
     Private Function NewCommand(sql As String) As SqlCommand
-        If mCn Is Nothing Then Throw New InvalidOperationException("OpenAdo has not been called.")
+        If mConnectionString Is Nothing Then Throw New InvalidOperationException("OpenAdo has not been called.")
+        ' After CloseAll the next command connects again.
+        If mCn Is Nothing Then mCn = New SqlConnection(mConnectionString)
         If mCn.State <> ConnectionState.Open Then mCn.Open()
         Return New SqlCommand(sql, mCn, mTran)
     End Function
@@ -89,6 +94,14 @@ Public Class cAdo
         If "" <> Trim(where) Then sql &= " Where " & where
         Fill(sql, True)
         mTableName = table
+        ' The key is kept for Update; the local copy takes rows whose defaults the server fills.
+        mKeys = mTable.PrimaryKey
+        mTable.PrimaryKey = Nothing
+        mTable.Constraints.Clear()
+        For Each c As DataColumn In mTable.Columns
+            c.AllowDBNull = True
+            c.ReadOnly = False
+        Next
     End Sub
 
     Public ReadOnly Property EOF() As Boolean
@@ -114,7 +127,7 @@ Public Class cAdo
 
     Private Function CurrentRow() As DataRow
         If mNewRow IsNot Nothing Then Return mNewRow
-        If EOF Then Throw New InvalidOperationException("EOF: no current record.")
+        If EOF() Then Throw New InvalidOperationException("EOF: no current record.")
         Return mTable.Rows(mRow)
     End Function
 
@@ -186,7 +199,7 @@ Public Class cAdo
                 Next
                 If sets.Count = 0 Then row.AcceptChanges() : Exit Sub
                 ' The row is found by its key columns, or by all its original values when the table has none.
-                Dim keys As DataColumn() = If(mTable.PrimaryKey.Length > 0, mTable.PrimaryKey, mTable.Columns.Cast(Of DataColumn)().Where(Function(c) c.DataType IsNot GetType(Byte())).ToArray())
+                Dim keys As DataColumn() = If(mKeys.Length > 0, mKeys, mTable.Columns.Cast(Of DataColumn)().Where(Function(c) c.DataType IsNot GetType(Byte())).ToArray())
                 Dim conds As New List(Of String)
                 For Each c As DataColumn In keys
                     Dim o As Object = row(c, DataRowVersion.Original)
@@ -238,7 +251,7 @@ Public Class cAdo
 
     Public Sub BeginTransaction()
         If mTran IsNot Nothing Then Exit Sub
-        If mCn.State <> ConnectionState.Open Then mCn.Open()
+        NewCommand("").Dispose()
         mTran = mCn.BeginTransaction()
         Isロック中 = True
     End Sub
@@ -259,7 +272,7 @@ Public Class cAdo
     Public Sub Close()
     End Sub
 
-    ''' <summary>Rolls back an open transaction, drops the rows and disconnects.</summary>
+    ''' <summary>Rolls back an open transaction, drops the rows and disconnects (a later command connects again).</summary>
     Public Sub CloseAll()
         If mTran IsNot Nothing Then RollbackTransaction()
         mTable = Nothing
