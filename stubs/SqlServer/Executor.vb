@@ -43,24 +43,58 @@ Friend Class Executor
         Database = name
         Run("ATTACH DATABASE ':memory:' AS [sys]")
         Run("ATTACH DATABASE ':memory:' AS [INFORMATION_SCHEMA]")
-        attached.Clear() : textColumns = Nothing : savepoints.Clear()
+        attached.Clear()
+        If name <> "tempdb" Then
+            Using cmd = Conn.CreateCommand()
+                cmd.CommandText = "ATTACH DATABASE @f AS [tempdb]"
+                cmd.Parameters.AddWithValue("@f", Srv.FilePath(Srv.FindDatabase("tempdb")))
+                cmd.ExecuteNonQuery()
+            End Using
+            attached("tempdb") = "tempdb"
+        End If : textColumns = Nothing : savepoints.Clear()
     End Sub
 
-    ''' <summary>Pooled connection reuse: roll back, go back to the login database, default options.</summary>
+    ''' <summary>Pooled connection reuse: roll back, drop #temp tables, go back to the login database, default options.</summary>
     Sub Reset()
-        If TranCount > 0 Then Run("ROLLBACK") : TranCount = 0
-        If Not String.Equals(Database, loginDb, StringComparison.OrdinalIgnoreCase) Then Open(loginDb)
+        If TranCount > 0 Then EndTransaction("ROLLBACK") : TranCount = 0
+        If Not String.Equals(Database, loginDb, StringComparison.OrdinalIgnoreCase) Then
+            Open(loginDb)
+        Else
+            Dim temps As New List(Of String)
+            Using cmd = Conn.CreateCommand()
+                cmd.CommandText = "SELECT name FROM temp.sqlite_master WHERE type = 'table'"
+                Using r = cmd.ExecuteReader()
+                    While r.Read() : temps.Add(r.GetString(0)) : End While
+                End Using
+            End Using
+            For Each t In temps
+                Run("DROP TABLE temp.[" & t & "]")
+            Next
+        End If
         noCount = False : browse = False : fmtOnly = False
+    End Sub
+
+    Sub Interrupt()
+        Dim c = Conn
+        If c IsNot Nothing Then SQLitePCL.raw.sqlite3_interrupt(c.Handle)
+    End Sub
+
+    Private ReadOnly globals As New HashSet(Of String)
+
+    ''' <summary>A ##table this session created: SQL Server drops it when the session ends.</summary>
+    Sub CreatedGlobal(name As String)
+        globals.Add(name)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Conn IsNot Nothing Then
-            If TranCount > 0 Then
-                Try
-                    Run("ROLLBACK")
-                Catch ex As SqliteException
-                End Try
-            End If
+            Try
+                If TranCount > 0 Then EndTransaction("ROLLBACK")
+                For Each g In globals
+                    Run("DROP TABLE IF EXISTS " & If(Database = "tempdb", "", "[tempdb].") & "[" & g & "]")
+                Next
+            Catch ex As SqliteException
+            End Try
             Conn.Dispose()
             Conn = Nothing
         End If
@@ -75,16 +109,18 @@ Friend Class Executor
 
     ''' <summary>Runs a batch; False after an error (the ERROR token is written).</summary>
     Public CurrentParams As Dictionary(Of String, Object)
-    Private Shared ReadOnly Trace As Boolean = Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_TRACE") = "1"
+    ''' <summary>Types of the outer SELECT's CAST/CONVERT items, by column.</summary>
+    Public TypeHints As List(Of String)
+    Friend Shared ReadOnly Trace As Boolean = Environment.GetEnvironmentVariable("SQLSERVER_STANDIN_TRACE") = "1"
 
     Function Execute(text As String, params As Dictionary(Of String, Object), w As TokenWriter, done As Integer) As Boolean
         CurrentParams = params
-        Dim stmts = TSql.Split(TSql.Tokenize(text))
-        Dim i = 0
+        tableInfo.Clear() : textColumns = Nothing ' other connections may have changed the schema
         Try
-            While i < stmts.Count
-                Unit(stmts, i, params, w, done, True)
-            End While
+            RunBatch(text, params, w, done)
+        Catch ex As SqliteException When ex.SqliteErrorCode = 9
+            If done = &HFD Then w.Done(&HFD, 3, 0, 0)
+            Return False ' interrupted by an attention, which the session acknowledges
         Catch ex As Exception
             Dim e = Srv.Describe(ex)
             w.Message(True, e.Number, 16, e.Message, Srv.Name)
@@ -93,6 +129,15 @@ Friend Class Executor
         End Try
         Return True
     End Function
+
+    ''' <summary>Runs a batch; errors are thrown (EXEC('...') and sp_executesql run through here too).</summary>
+    Friend Sub RunBatch(text As String, params As Dictionary(Of String, Object), w As TokenWriter, done As Integer)
+        Dim stmts = TSql.Split(TSql.Tokenize(text))
+        Dim i = 0
+        While i < stmts.Count
+            Unit(stmts, i, params, w, done, True)
+        End While
+    End Sub
 
     Private Shared Function IsBlock(st As List(Of Token)) As Boolean
         Return st(0).IsWord("BEGIN") AndAlso (st.Count = 1 OrElse Not st(1).IsWord("TRAN", "TRANSACTION", "DISTRIBUTED"))
@@ -173,6 +218,11 @@ Friend Class Executor
         End Select
     End Sub
 
+    ''' <summary>COMMIT or ROLLBACK, unless SQLite has already ended the transaction (an error, or USE in between).</summary>
+    Private Sub EndTransaction(sql As String)
+        If SQLitePCL.raw.sqlite3_get_autocommit(Conn.Handle) = 0 Then Run(sql)
+    End Sub
+
     Friend Sub Begin(w As TokenWriter)
         If TranCount = 0 Then
             Run("BEGIN")
@@ -186,7 +236,7 @@ Friend Class Executor
         If TranCount = 0 Then Throw New SqlError(3902, "The COMMIT TRANSACTION request has no corresponding BEGIN TRANSACTION.")
         TranCount = If(all, 0, TranCount - 1)
         If TranCount = 0 Then
-            Run("COMMIT")
+            EndTransaction("COMMIT")
             savepoints.Clear()
             w.EnvBytes(9, New Byte() {}, BitConverter.GetBytes(tranId))
         End If
@@ -198,7 +248,7 @@ Friend Class Executor
             Run("ROLLBACK TO [" & name & "]")
             Return
         End If
-        Run("ROLLBACK")
+        EndTransaction("ROLLBACK")
         TranCount = 0
         savepoints.Clear()
         w.EnvBytes(10, New Byte() {}, BitConverter.GetBytes(tranId))
@@ -259,7 +309,7 @@ Friend Class Executor
         catalogs.Clear()
         hiddenCount = If(browse, AddHiddenKeys(st), 0)
         Dim sql = TSql.Rewrite(st, Me)
-        If Trace Then Console.Error.WriteLine("[{0}] {1}", Database, sql)
+        If Trace Then Console.Error.WriteLine("{2} [{0}] {1}", Database, sql, Date.Now.ToString("HH:mm:ss.fff"))
         If catalogs.Count > 0 Then Catalog.Fill(Me, catalogs)
         Dim head = If(st(0).Kind = "W"c, st(0).Text.ToUpperInvariant(), "")
         If fmtOnly AndAlso head <> "SELECT" Then Return
@@ -384,6 +434,7 @@ Friend Class Executor
                 Next
                 If cat = "main" OrElse attached.ContainsKey(cat) Then c.BaseTable = table : c.BaseColumn = colName
             End If
+            If decl Is Nothing AndAlso TypeHints IsNot Nothing AndAlso i < TypeHints.Count Then decl = TypeHints(i)
             TypeMap.Apply(c, decl, rows, i)
             c.Hidden = i >= r.FieldCount - hiddenCount
             Dim ord = i
