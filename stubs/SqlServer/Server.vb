@@ -31,28 +31,48 @@ Friend Class Server
 
     ''' <summary>The database's name as created, or Nothing; master always exists.</summary>
     Function FindDatabase(db As String) As String
-        For Each f In Directory.GetFiles(DataDir, "*.mdf")
+        For Each f In Directory.GetFiles(DataDir, "*.mdf").Where(Function(x) x.EndsWith(".mdf"))
             Dim n = Path.GetFileNameWithoutExtension(f)
             If String.Equals(n, db, StringComparison.OrdinalIgnoreCase) Then Return n
         Next
-        If String.Equals(db, "master", StringComparison.OrdinalIgnoreCase) Then
-            Using c As New SqliteConnection("Data Source=" & FilePath("master") & ";Pooling=False")
-                c.Open()
+        If String.Equals(db, "master", StringComparison.OrdinalIgnoreCase) OrElse String.Equals(db, "tempdb", StringComparison.OrdinalIgnoreCase) Then
+            db = db.ToLowerInvariant()
+            Using c = OpenFile(FilePath(db))
             End Using
-            Return "master"
+            Return db
         End If
         Return Nothing
     End Function
 
     Function Databases() As List(Of String)
-        Return Directory.GetFiles(DataDir, "*.mdf").Select(Function(f) Path.GetFileNameWithoutExtension(f)).
-            OrderBy(Function(n) If(n = "master", 0, 1)).ThenBy(Function(n) n, StringComparer.OrdinalIgnoreCase).ToList()
+        Return Directory.GetFiles(DataDir, "*.mdf").Where(Function(f) f.EndsWith(".mdf")).Select(Function(f) Path.GetFileNameWithoutExtension(f)).
+            OrderBy(Function(n) If(n = "master", 0, If(n = "tempdb", 1, 2))).ThenBy(Function(n) n, StringComparer.OrdinalIgnoreCase).ToList()
     End Function
 
-    Function Connect(db As String, ex As Executor) As SqliteConnection
-        Dim c As New SqliteConnection("Data Source=" & FilePath(db) & ";Pooling=False;Default Timeout=30")
+    ''' <summary>Opens (or creates) a database file in WAL mode, so readers and one writer do not block each other.</summary>
+    Shared Function OpenFile(path As String) As SqliteConnection
+        Dim c As New SqliteConnection("Data Source=" & path & ";Pooling=False;Default Timeout=30")
         c.Open()
-        c.CreateCollation("SQLSERVER", Function(a As String, b As String) Ja.Compare(a, b, Loose))
+        Using cmd = c.CreateCommand()
+            cmd.CommandText = "PRAGMA journal_mode"
+            If Not String.Equals(CStr(cmd.ExecuteScalar()), "wal", StringComparison.OrdinalIgnoreCase) Then
+                cmd.CommandText = "PRAGMA journal_mode=WAL"
+                cmd.ExecuteScalar()
+            End If
+        End Using
+        Return c
+    End Function
+
+    ''' <summary>Deletes a database file with its WAL files.</summary>
+    Shared Sub DeleteFile(path As String)
+        For Each f In {path, path & "-wal", path & "-shm"}
+            File.Delete(f)
+        Next
+    End Sub
+
+    Function Connect(db As String, ex As Executor) As SqliteConnection
+        Dim c = OpenFile(FilePath(db))
+        c.CreateCollation("SQLSERVER", Function(a As String, b As String) Ja.Compare(a.TrimEnd(" "c), b.TrimEnd(" "c), Loose))
         c.CreateCollation("SQLDATE", AddressOf CompareDates)
         Functions.Register(c, Me, ex)
         Return c
@@ -80,8 +100,10 @@ Friend Class Server
                 Dim p = m.Substring(28).Split("."c)
                 Return New SqlError(515, String.Format("Cannot insert the value NULL into column '{0}', table '{1}'; column does not allow nulls.", p.Last(), p.First()))
             End If
-            If m.StartsWith("table ") AndAlso m.EndsWith("already exists") Then Return New SqlError(2714, "There is already an object named " & m.Substring(6, m.Length - 21).Trim() & " in the database.")
-            If m.Contains("syntax error") Then Return New SqlError(102, "Incorrect syntax: " & m)
+            If m.StartsWith("table ") AndAlso m.EndsWith("already exists") Then Return New SqlError(2714, "There is already an object named '" & m.Substring(6, m.Length - 21).Trim().Trim(ChrW(34), "["c, "]"c) & "' in the database.")
+            Dim near = Text.RegularExpressions.Regex.Match(m, "near ""(.*)"": syntax error")
+            If near.Success Then Return New SqlError(102, String.Format("Incorrect syntax near '{0}'.", near.Groups(1).Value))
+            If m.Contains("syntax error") OrElse m.Contains("incomplete input") Then Return New SqlError(102, "Incorrect syntax: " & m)
             Return New SqlError(50000, m)
         End If
         Return New SqlError(50000, m)

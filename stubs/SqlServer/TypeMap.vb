@@ -8,6 +8,8 @@ Friend Module TypeMap
         "yyyy/MM/dd HH:mm:ss.FFFFFFF", "yyyy/MM/dd HH:mm:ss", "yyyy/MM/dd HH:mm", "yyyy/MM/dd", "yyyy/M/d H:mm:ss", "yyyy/M/d",
         "yyyyMMdd", "yyyyMMdd HH:mm:ss", "yyyy-MM-ddTHH:mm:ss.FFFFFFF", "yyyy-MM-ddTHH:mm:ss"}
 
+    Private ReadOnly OwnDate As New Text.RegularExpressions.Regex("^\d{4}-\d{2}-\d{2} \d{2}:\d{2}:\d{2}\.\d{3}$")
+
     Function FormatDate(d As Date) As String
         Return d.ToString("yyyy-MM-dd HH:mm:ss.fff", Inv)
     End Function
@@ -25,15 +27,26 @@ Friend Module TypeMap
         Dim name = BaseName(decl)
         Select Case name
             Case "bigint" : Return "bigint"
-            Case "int", "integer", "smallint", "tinyint" : Return "int"
+            Case "int", "integer" : Return "int"
+            Case "smallint", "tinyint" : Return name
+            Case "real" : Return "real"
             Case "bit", "boolean" : Return "bit"
-            Case "float", "real", "double" : Return "float"
+            Case "float", "double" : Return "float"
             Case "datetime", "datetime2", "smalldatetime", "date", "datetimeoffset" : Return "datetime"
             Case "decimal", "numeric", "money", "smallmoney" : Return "decimal"
             Case "uniqueidentifier" : Return "guid"
             Case "varbinary", "binary", "image", "blob", "rowversion", "timestamp" : Return "varbinary"
             Case Else : Return "nvarchar"
         End Select
+    End Function
+
+    Private ReadOnly TypeNames As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase) From {
+        "int", "bigint", "smallint", "tinyint", "bit", "float", "real", "datetime", "datetime2", "smalldatetime", "date", "time",
+        "decimal", "numeric", "money", "smallmoney", "uniqueidentifier", "varbinary", "binary", "image", "nvarchar", "varchar",
+        "nchar", "char", "ntext", "text", "xml", "sysname", "timestamp", "rowversion"}
+
+    Function IsTypeName(name As String) As Boolean
+        Return TypeNames.Contains(name)
     End Function
 
     Function BaseName(decl As String) As String
@@ -99,6 +112,8 @@ Friend Module TypeMap
             If kinds(0) Is GetType(Byte()) Then Return "varbinary"
         End If
         If kinds.All(Function(k) k Is GetType(Long) OrElse k Is GetType(Double)) Then Return "float"
+        ' GETDATE(), DATEADD() and the like give the stand-in's own date text
+        If rows.All(Function(r) IsDBNull(r(i)) OrElse (TypeOf r(i) Is String AndAlso OwnDate.IsMatch(CStr(r(i))))) Then Return "datetime"
         Return "nvarchar"
     End Function
 
@@ -107,6 +122,9 @@ Friend Module TypeMap
         Select Case c.Kind
             Case "int" : Return If(TypeOf v Is String, Integer.Parse(CStr(v), Inv), CInt(v))
             Case "bigint" : Return If(TypeOf v Is String, Long.Parse(CStr(v), Inv), CLng(v))
+            Case "smallint" : Return If(TypeOf v Is String, Short.Parse(CStr(v), Inv), CShort(v))
+            Case "tinyint" : Return If(TypeOf v Is String, Byte.Parse(CStr(v), Inv), CByte(v))
+            Case "real" : Return If(TypeOf v Is String, Single.Parse(CStr(v), Inv), CSng(v))
             Case "float" : Return If(TypeOf v Is String, Double.Parse(CStr(v), Inv), CDbl(v))
             Case "decimal" : Return If(TypeOf v Is String, Decimal.Parse(CStr(v), NumberStyles.Float, Inv), CDec(v))
             Case "bit"

@@ -6,6 +6,7 @@ Imports Xunit
 Namespace BrameTraTests
     <Collection("BrameTra")>
     Public Class DatabaseJobTests
+        Inherits JapaneseCultureTest
         Private ReadOnly fx As BrameTraFixture
 
         Public Sub New(fx As BrameTraFixture)
@@ -61,7 +62,9 @@ Namespace BrameTraTests
             Assert.Equal("a&c_b" & Chr(11), ReadDirect("Select [バージョンアップ更新履歴] From [K_管理情報]"))
             Assert.Equal(fc.aシステム関係.バージョン番号_簡易(), ReadDirect("Select [更新直前バージョン番号] From [K_管理情報]"))
             fx.Execute(BrameTraFixture.Db, "Delete From [M_登録情報_職員]; Insert Into [M_登録情報_職員] ([職員コード]) Values ('A01')")
-            Assert.True(PropDB.IsExists_職員コード("A01"))
+            Assert.True(PropDB.IsExists_職員コード("a01"))
+            ' SQL matches despite the trailing space; the code's own comparison rejects it.
+            Assert.False(PropDB.IsExists_職員コード("A01 "))
             Assert.False(PropDB.IsExists_職員コード("B'02"))
             Assert.False(PropDB.IsExists_職員コード(""))
         End Sub
@@ -74,9 +77,10 @@ Namespace BrameTraTests
             Try
                 Assert.True(cAdo.Isロック中)
                 Assert.Same(ado, fc.AdoObj_Seq)
-                Using cn As New SqlConnection(fx.ConnectionString(BrameTraFixture.Db)), cmd As New SqlCommand(lockSql, cn)
+                ' Another session's attempt fails; its own transaction, ended with the session, undoes a late success.
+                Using cn As New SqlConnection(fx.ConnectionString(BrameTraFixture.Db) & ";Pooling=False")
                     cn.Open()
-                    cmd.CommandTimeout = 5
+                    Dim cmd As New SqlCommand(lockSql, cn, cn.BeginTransaction()) With {.CommandTimeout = 2}
                     Assert.ThrowsAny(Of Exception)(Sub() cmd.ExecuteNonQuery())
                 End Using
             Finally
