@@ -10,8 +10,8 @@ Namespace FcFsMigration2
     ''' <summary>
     ''' ProgramFileStoreCommand, ProgramDbStoreCommand and FcpAspUpgradeCommand through their own
     ''' code. One class, so its tests run one after another: they share the bundle setting, the
-    ''' environment (PATH, BACKEND_IIS) and the registry; and in the collection of the other tests that
-    ''' set BACKEND_SERVICES.
+    ''' environment (PATH, BACKEND_IIS) and the registry; and in the collection of the other
+    ''' FcFsMigration tests, which set BACKEND_SERVICES too.
     ''' </summary>
     <Collection("FcFsMigration")>
     Public Class ClientProgramAndWebUpgradeTests
