@@ -168,6 +168,8 @@ Namespace FcFsMigration2
             File.WriteAllText(Path.Combine(site, "Web.config"), "old")
             File.WriteAllText(Path.Combine(site, "old.aspx"), "old")
             File.WriteAllText(Path.Combine(work_, "iis.ini"), "Default Web Site/fcportable_asp_v2 = " & site)
+            Dim msiLog = Path.Combine(Bundle, "WebDeploy_amd64_ja-JP.log")
+            File.Delete(msiLog)
 
             Await New FcpAspUpgradeCommand().ExecuteAsync(New CommandParameter(), NoProgress)
 
@@ -175,11 +177,20 @@ Namespace FcFsMigration2
                 Assert.Equal("3.6.0", key.GetValue("Version"))
             End Using
             Assert.Contains("[MsDepSvc]" & vbLf & "status = Running", File.ReadAllText(Path.Combine(work_, "services.ini")))
+            Assert.True(File.Exists(msiLog))
             Assert.Equal("<?xml version=""1.0""?>" & vbLf & "<configuration />" & vbLf, File.ReadAllText(Path.Combine(site, "Web.config")))
             Assert.True(File.Exists(Path.Combine(site, "bin", "fcportableasp.txt")))
             Assert.Equal("site data", File.ReadAllText(Path.Combine(site, "App_Data", "fcp.db")))
             Assert.False(File.Exists(Path.Combine(site, "packages.config")))
             Assert.True(File.Exists(Path.Combine(site, "old.aspx")))
+
+            ' Installed now (registry and service): a second run only starts the stopped agent.
+            Dim services = Path.Combine(work_, "services.ini")
+            File.WriteAllText(services, File.ReadAllText(services).Replace("status = Running", "status = Stopped"))
+            File.Delete(msiLog)
+            Await New FcpAspUpgradeCommand().ExecuteAsync(New CommandParameter(), NoProgress)
+            Assert.False(File.Exists(msiLog))
+            Assert.Contains("[MsDepSvc]" & vbLf & "status = Running", File.ReadAllText(services))
         End Function
 
     End Class
