@@ -158,7 +158,7 @@ Public Class FcFsMigrationCommandJobTests
     ' Job 1: the program, started beside GardeRio.exe as shipped, finds both SQL Server commands
     ' not needed (the running stand-in is 15, GardeRio's setup 14), migrates the version 7
     ' database in its progress dialog, and stops at the first command that cannot run, showing its
-    ' message until the user presses Return.
+    ' message until the user clicks OK.
     <Fact>
     Public Sub ProgramStartRunsTheCommandsInOrderAndShowsTheirMessages()
         Dim database = "起動" & Guid.NewGuid().ToString("N").Substring(0, 6)
@@ -181,7 +181,7 @@ Public Class FcFsMigrationCommandJobTests
                 """$@"" & pid=$!" & vbLf &
                 "while kill -0 $pid; do sleep 1" & vbLf &
                 "  for w in $(xdotool search --onlyvisible --name .); do xdotool getwindowname $w; done >> seen.txt" & vbLf &
-                "  xdotool key Return" & vbLf &
+                "  for w in $(xdotool search --onlyvisible --name '^OK$'); do xdotool mousemove --window $w 5 5 click 1; done" & vbLf &
                 "done 2>/dev/null" & vbLf &
                 "wait $pid; echo $? > rc" & vbLf)
             Dim info As New ProcessStartInfo("xvfb-run", "-a sh drive.sh mono FcFsMigration.exe") With {.UseShellExecute = False, .WorkingDirectory = home.Dir}
@@ -196,7 +196,7 @@ Public Class FcFsMigrationCommandJobTests
             Assert.Equal("1", File.ReadAllText(Path.Combine(home.Dir, "rc")).Trim())
             Assert.Contains("アップデート用のクライアントプログラムが配置されていません。", File.ReadAllLines(Path.Combine(home.Dir, "seen.txt")))
             Assert.Equal(2, CInt(Scalar(database, "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
-            Assert.Equal({"QUERY"}, home.Log.Select(Function(l) l.Split(" "c)(0)).Distinct())
+            Assert.Empty(home.Log)
         End Using
     End Sub
 
