@@ -155,6 +155,27 @@ Public Class FcFsMigrationCommandJobTests
         End Using
     End Sub
 
+    ' Job 3's failures: exit code 2 cancels; another code asks for a restart, and while the server
+    ' is still the old one the port and firewall steps wait (no netsh is on PATH here).
+    <Fact>
+    Public Sub InstallCancelsOnExitCode2AndWaitsForTheRestartOnOtherFailures()
+        Dim parameter = CreateParameter()
+        parameter.SqlServer.NewProductVersion = New Version(16, 0)
+        parameter.SqlServer.OldInstanceDataDirectory = sql.DataDirectory
+        parameter.GardeRioExePath = Path.Combine(work, "gardeRio-result.exe")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Installers.exe"), parameter.GardeRioExePath)
+        Dim env As New Dictionary(Of String, String) From {{"INSTALLERS_LOG", Path.Combine(work, "installers.log")}, {"INSTALLERS_EXIT_UNKNOWN", "2"}}
+        Dim command As New SqlInstallCommand()
+
+        WithEnvironment(env, work, Sub() Assert.Contains("キャンセル", Assert.ThrowsAny(Of Exception)(Sub() command.ExecuteAsync(parameter, New Recorder()).Wait()).InnerException.Message))
+        Assert.False(command.NeedToRestartOs)
+
+        env("INSTALLERS_EXIT_UNKNOWN") = "1"
+        WithEnvironment(env, work, Sub() command.ExecuteAsync(parameter, New Recorder()).Wait())
+        Assert.True(command.NeedToRestartOs)
+        Assert.Contains("再起動後にこのアップグレードプログラムが再度実行されます。", command.ResultMessage)
+    End Sub
+
     ' Job 1: the program, started beside GardeRio.exe as shipped, finds both SQL Server commands
     ' not needed (the running stand-in is 15, GardeRio's setup 14), migrates the version 7
     ' database in its progress dialog, and stops at the first command that cannot run, showing its
