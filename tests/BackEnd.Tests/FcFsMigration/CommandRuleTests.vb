@@ -55,4 +55,22 @@ Public Class FcFsMigrationCommandRuleTests
         Assert.Contains("FILESTREAM", result.Message)
     End Sub
 
+    ' The TCP port saved at the start is read from the key where SqlInstallCommand restores it.
+    <Fact>
+    Public Sub SavedTcpPortIsReadWhereItIsRestored()
+        Dim instance = "FCFSTEST" & Process.GetCurrentProcess().Id
+        Dim instanceKey = "SOFTWARE\Microsoft\Microsoft SQL Server\MSSQL99." & instance
+        Using key = Microsoft.Win32.Registry.LocalMachine.CreateSubKey(instanceKey & "\MSSQLServer\SuperSocketNetLib\Tcp\IPAll")
+            key.SetValue("TcpDynamicPorts", "49152")
+        End Using
+        Try
+            Dim registry As New RegistryService()
+            registry.SetSqlServerTcpPort(99, instance, 14330)
+            Assert.Equal(14330, registry.GetSqlServerTcpPort("MSSQL99." & instance))
+            Assert.Equal("", registry.GetLocalMachineValue(instanceKey & "\MSSQLServer\SuperSocketNetLib\Tcp\IPAll", "TcpDynamicPorts"))
+        Finally
+            Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree(instanceKey, False)
+        End Try
+    End Sub
+
 End Class
