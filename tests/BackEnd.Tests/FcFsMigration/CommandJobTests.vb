@@ -155,10 +155,31 @@ Public Class FcFsMigrationCommandJobTests
         End Using
     End Sub
 
+    ' Job 3's failures: exit code 2 cancels; another code asks for a restart, and while the server
+    ' is still the old one the port and firewall steps wait (no netsh is on PATH here).
+    <Fact>
+    Public Sub InstallCancelsOnExitCode2AndWaitsForTheRestartOnOtherFailures()
+        Dim parameter = CreateParameter()
+        parameter.SqlServer.NewProductVersion = New Version(16, 0)
+        parameter.SqlServer.OldInstanceDataDirectory = sql.DataDirectory
+        parameter.GardeRioExePath = Path.Combine(work, "gardeRio-result.exe")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Installers.exe"), parameter.GardeRioExePath)
+        Dim env As New Dictionary(Of String, String) From {{"INSTALLERS_LOG", Path.Combine(work, "installers.log")}, {"INSTALLERS_EXIT_UNKNOWN", "2"}}
+        Dim command As New SqlInstallCommand()
+
+        WithEnvironment(env, work, Sub() Assert.Contains("キャンセル", Assert.ThrowsAny(Of Exception)(Sub() command.ExecuteAsync(parameter, New Recorder()).Wait()).InnerException.Message))
+        Assert.False(command.NeedToRestartOs)
+
+        env("INSTALLERS_EXIT_UNKNOWN") = "1"
+        WithEnvironment(env, work, Sub() command.ExecuteAsync(parameter, New Recorder()).Wait())
+        Assert.True(command.NeedToRestartOs)
+        Assert.Contains("再起動後にこのアップグレードプログラムが再度実行されます。", command.ResultMessage)
+    End Sub
+
     ' Job 1: the program, started beside GardeRio.exe as shipped, finds both SQL Server commands
     ' not needed (the running stand-in is 15, GardeRio's setup 14), migrates the version 7
     ' database in its progress dialog, and stops at the first command that cannot run, showing its
-    ' message until the user presses Return.
+    ' message until the user clicks OK.
     <Fact>
     Public Sub ProgramStartRunsTheCommandsInOrderAndShowsTheirMessages()
         Dim database = "起動" & Guid.NewGuid().ToString("N").Substring(0, 6)
@@ -181,7 +202,7 @@ Public Class FcFsMigrationCommandJobTests
                 """$@"" & pid=$!" & vbLf &
                 "while kill -0 $pid; do sleep 1" & vbLf &
                 "  for w in $(xdotool search --onlyvisible --name .); do xdotool getwindowname $w; done >> seen.txt" & vbLf &
-                "  xdotool key Return" & vbLf &
+                "  for w in $(xdotool search --onlyvisible --name '^OK$'); do xdotool mousemove --window $w 5 5 click 1; done" & vbLf &
                 "done 2>/dev/null" & vbLf &
                 "wait $pid; echo $? > rc" & vbLf)
             Dim info As New ProcessStartInfo("xvfb-run", "-a sh drive.sh mono FcFsMigration.exe") With {.UseShellExecute = False, .WorkingDirectory = home.Dir}
@@ -196,7 +217,7 @@ Public Class FcFsMigrationCommandJobTests
             Assert.Equal("1", File.ReadAllText(Path.Combine(home.Dir, "rc")).Trim())
             Assert.Contains("アップデート用のクライアントプログラムが配置されていません。", File.ReadAllLines(Path.Combine(home.Dir, "seen.txt")))
             Assert.Equal(2, CInt(Scalar(database, "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
-            Assert.Equal({"QUERY"}, home.Log.Select(Function(l) l.Split(" "c)(0)).Distinct())
+            Assert.Empty(home.Log)
         End Using
     End Sub
 
