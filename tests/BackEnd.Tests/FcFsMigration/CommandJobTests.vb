@@ -1,0 +1,224 @@
+Imports System.Data.SqlClient
+Imports System.IO
+Imports FcFsMigration
+Imports Unity
+Imports Xunit
+
+' The SQL Server commands run through their own code against the SQL Server stand-in, whose
+' service the service-manager stand-in reports (BACKEND_SERVICES).
+<Collection("FcFsMigration")>
+Public Class FcFsMigrationCommandJobTests
+    Implements IClassFixture(Of SqlServerFixture), IDisposable
+
+    Private ReadOnly sql As SqlServerFixture
+    Private ReadOnly work As String = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "fcfs-" & Guid.NewGuid().ToString("N"))).FullName
+
+    Public Sub New(fixture As SqlServerFixture)
+        sql = fixture
+        File.WriteAllText(Path.Combine(work, "services.ini"), $"[MSSQL${sql.Instances(0)}]{vbLf}address = 127.0.0.1:{sql.Port}{vbLf}")
+        Environment.SetEnvironmentVariable("BACKEND_SERVICES", Path.Combine(work, "services.ini"))
+        ZalteRo.My.MySettings.Default("SqlUserId") = sql.UserId
+        ZalteRo.My.MySettings.Default("SqlPassword") = sql.Password
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(work, True)
+    End Sub
+
+    Friend Class Recorder
+        Implements IProgress(Of ProgressReport)
+        Public ReadOnly Reports As New List(Of String)
+        Public Sub Report(value As ProgressReport) Implements IProgress(Of ProgressReport).Report
+            Reports.Add($"{value.ProcessedPercent} {value.Message}".Trim())
+        End Sub
+    End Class
+
+    ''' <summary>As the program start builds it: the instance's factory and the filled server properties.</summary>
+    Private Function CreateParameter() As CommandParameter
+        Dim factory As New ConnectionFactory(sql.InstanceDataSourceWithPort(), sql.UserId, sql.Password)
+        UnityHelper.Container.RegisterInstance(factory)
+        Dim sqlServer As New SqlServerProperty()
+        Assert.True(sqlServer.FillCurrentAsync(factory).Result)
+        Return New CommandParameter With {.ConnectionFactory = factory, .SqlServer = sqlServer, .KeepOldBinary = True}
+    End Function
+
+    Private Function Scalar(database As String, query As String) As Object
+        Using cn As New SqlConnection(sql.ConnectionString(database)), cmd As New SqlCommand(query, cn)
+            cn.Open()
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
+    ''' <summary>A database with a K_管理情報 row at the version and two rows in T_バイナリ.</summary>
+    Private Sub CreateVeltaTixDatabase(name As String, version As String)
+        sql.Execute(name, "CREATE TABLE [K_管理情報] ([更新キー] uniqueidentifier NULL, [居宅版_最新バージョン番号] nvarchar(20) NULL, [施設系_最新バージョン番号] nvarchar(20) NULL); " &
+                    $"INSERT INTO [K_管理情報] VALUES (NEWID(), N'{version}', NULL); " &
+                    "CREATE TABLE [T_バイナリ] ([レコード作成情報] nvarchar(255) NULL, [レコード更新情報] nvarchar(255) NULL, [レコード削除情報] nvarchar(255) NULL, " &
+                    "[更新キー] uniqueidentifier NULL, [更新ユーザー情報] nvarchar(255) NULL, [ファイル名] nvarchar(255) NULL, [キー] nvarchar(255) NULL, [データ] varbinary(max) NULL); " &
+                    "INSERT INTO [T_バイナリ] ([更新キー], [ファイル名], [キー], [データ]) VALUES (NEWID(), N'a.txt', N'1', 0x4142), (NEWID(), N'b.txt', N'2', 0x43)", create:=True)
+    End Sub
+
+    ' Job 4: FILESTREAM goes on for the instance and each database of version 7 or later that is
+    ' not migrated yet, whose T_バイナリ moves to T_バイナリ_FS; the older one is left alone.
+    <Fact>
+    Public Sub BinaryMigrationMovesEachVersion7DatabaseToFilestream()
+        Dim current = "居宅" & Guid.NewGuid().ToString("N").Substring(0, 6), old = "旧版" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        CreateVeltaTixDatabase(current, "7.1.000")
+        CreateVeltaTixDatabase(old, "6.5.000")
+        sql.Execute("master", "EXEC sp_configure 'filestream access level', 2; RECONFIGURE")
+        Dim parameter = CreateParameter()
+        Dim command As New BinaryMigrationCommand()
+        Assert.Equal(ExecutabilityDiv.Can, command.CanExecuteAsync(parameter).Result.Div)
+
+        Dim recorder As New Recorder()
+        command.ExecuteAsync(parameter, recorder).Wait()
+
+        Assert.Equal({"5", "10", "10 データベース処理開始：" & current, "10 データベース処理終了：" & current, "100"}, recorder.Reports)
+        Assert.Equal(2, CInt(Scalar(current, "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
+        Assert.Equal(1, CInt(Scalar(current, "SELECT COUNT(*) FROM sys.database_files WHERE type = 2")))
+        Assert.Equal(0, CInt(Scalar(old, "SELECT COUNT(*) FROM sys.database_files WHERE type = 2")))
+        Assert.Equal(ExecutabilityDiv.NeedNot, command.CanExecuteAsync(parameter).Result.Div)
+    End Sub
+
+    ''' <summary>Runs the action with these environment variables and working directory, then puts them back.</summary>
+    Private Shared Sub WithEnvironment(env As IDictionary(Of String, String), directory As String, action As Action)
+        Dim saved = env.Keys.ToDictionary(Function(k) k, Function(k) Environment.GetEnvironmentVariable(k))
+        Dim cwd = Environment.CurrentDirectory
+        Try
+            For Each pair In env
+                Environment.SetEnvironmentVariable(pair.Key, pair.Value)
+            Next
+            Environment.CurrentDirectory = directory
+            action()
+        Finally
+            Environment.CurrentDirectory = cwd
+            For Each pair In saved
+                Environment.SetEnvironmentVariable(pair.Key, pair.Value)
+            Next
+        End Try
+    End Sub
+
+    ' Job 2: the bootstrap setup.exe of the installed version (Program Files is "" under Mono, so
+    ' its folder is found from the working directory) uninstalls the instance.
+    <Fact>
+    Public Sub UninstallRunsTheBootstrapSetupForTheInstance()
+        Dim parameter = CreateParameter()
+        parameter.SqlServer.NewProductVersion = New Version(16, 0)
+        Dim command As New SqlUninstallCommand()
+        Assert.Equal(ExecutabilityDiv.Can, command.CanExecuteAsync(parameter).Result.Div)
+        ' Without MONO_IOMAP the folder name holds the backslashes, while Process.Start reads them as
+        ' separators (a link gives that path too) and wants the exec bit.
+        Dim bootstrap = Path.Combine(work, "Microsoft SQL Server\150\Setup Bootstrap", "SQLServer2019")
+        Directory.CreateDirectory(bootstrap)
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Installers.exe"), Path.Combine(bootstrap, "setup.exe"))
+        Process.Start("chmod", "+x """ & Path.Combine(bootstrap, "setup.exe") & """").WaitForExit()
+        Directory.CreateDirectory(Path.Combine(work, "Microsoft SQL Server", "150"))
+        Process.Start("ln", $"-s ""{Path.GetDirectoryName(bootstrap)}"" ""{Path.Combine(work, "Microsoft SQL Server", "150", "Setup Bootstrap")}""").WaitForExit()
+        Dim log = Path.Combine(work, "installers.log")
+
+        WithEnvironment(New Dictionary(Of String, String) From {{"INSTALLERS_LOG", log}}, work,
+                        Sub() command.ExecuteAsync(parameter, New Recorder()).Wait())
+
+        Assert.Equal({$"SETUP /Q /Action=Uninstall /FEATURES=SQL /INSTANCENAME={sql.Instances(0)}"}, File.ReadAllLines(log))
+    End Sub
+
+    ' Job 3: GardeRio.exe installs the server (its setup stand-in is version 14, the running
+    ' stand-in 15, so the re-check finds the new server) and the firewall rules of both instances
+    ' are replaced through netsh; a failing setup makes GardeRio fail.
+    <Fact>
+    Public Sub InstallRunsGardeRioThenUpdatesTheFirewall()
+        Using home As New GardeRioTests.GardeRioHome()
+            Dim parameter = CreateParameter()
+            parameter.GardeRioExePath = Path.Combine(home.Dir, "GardeRio.exe")
+            parameter.NewSqlInstanceDrive = "C"
+            Dim netsh = Directory.CreateDirectory(Path.Combine(work, "bin")).FullName
+            File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "netsh.exe"), Path.Combine(netsh, "netsh"))
+            Process.Start("chmod", "+x """ & Path.Combine(netsh, "netsh") & """").WaitForExit()
+            Dim rules = Path.Combine(work, "rules.txt")
+            File.WriteAllLines(rules, {"name=SQL Server(VeltaTixV6)" & vbTab & "program=old"})
+            home.Env("PATH") = netsh & Path.PathSeparator & Environment.GetEnvironmentVariable("PATH")
+            home.Env("NETSH_RULES_FILE") = rules
+            Dim command As New SqlInstallCommand()
+
+            WithEnvironment(home.Env, home.Dir,
+                            Sub()
+                                parameter.SqlServer.FillNewAsync(parameter.ConnectionFactory, parameter.GardeRioExePath, sql.DataDirectory).Wait()
+                                command.ExecuteAsync(parameter, New Recorder()).Wait()
+                            End Sub)
+
+            Assert.Equal(New Version(14, 0, 1000, 169), parameter.SqlServer.NewProductVersion)
+            Assert.Contains($"/INSTANCENAME={sql.Instances(0)} ", home.Log.Single(Function(l) l.StartsWith("SETUP")) & " ")
+            Dim program = Path.Combine(New DirectoryInfo(sql.DataDirectory).Parent.FullName, "Binn\Sqlservr.exe")
+            Assert.Equal({$"name=SQL Server(VeltaTixV6){vbTab}dir=in{vbTab}action=allow{vbTab}program={program}{vbTab}enable=yes{vbTab}profile=private,domain",
+                          $"name=SQL Server(VeltaTixV6S){vbTab}dir=in{vbTab}action=allow{vbTab}program={program}{vbTab}enable=yes{vbTab}profile=private,domain"}, File.ReadAllLines(rules))
+            Assert.False(command.NeedToRestartOs)
+        End Using
+    End Sub
+
+    ' Job 3's failures: exit code 2 cancels; another code asks for a restart, and while the server
+    ' is still the old one the port and firewall steps wait (no netsh is on PATH here).
+    <Fact>
+    Public Sub InstallCancelsOnExitCode2AndWaitsForTheRestartOnOtherFailures()
+        Dim parameter = CreateParameter()
+        parameter.SqlServer.NewProductVersion = New Version(16, 0)
+        parameter.SqlServer.OldInstanceDataDirectory = sql.DataDirectory
+        parameter.GardeRioExePath = Path.Combine(work, "gardeRio-result.exe")
+        File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Installers.exe"), parameter.GardeRioExePath)
+        Dim env As New Dictionary(Of String, String) From {{"INSTALLERS_LOG", Path.Combine(work, "installers.log")}, {"INSTALLERS_EXIT_UNKNOWN", "2"}}
+        Dim command As New SqlInstallCommand()
+
+        WithEnvironment(env, work, Sub() Assert.Contains("キャンセル", Assert.ThrowsAny(Of Exception)(Sub() command.ExecuteAsync(parameter, New Recorder()).Wait()).InnerException.Message))
+        Assert.False(command.NeedToRestartOs)
+
+        env("INSTALLERS_EXIT_UNKNOWN") = "1"
+        WithEnvironment(env, work, Sub() command.ExecuteAsync(parameter, New Recorder()).Wait())
+        Assert.True(command.NeedToRestartOs)
+        Assert.Contains("再起動後にこのアップグレードプログラムが再度実行されます。", command.ResultMessage)
+    End Sub
+
+    ' Job 1: the program, started beside GardeRio.exe as shipped, finds both SQL Server commands
+    ' not needed (the running stand-in is 15, GardeRio's setup 14), migrates the version 7
+    ' database in its progress dialog, and stops at the first command that cannot run, showing its
+    ' message until the user clicks OK.
+    <Fact>
+    Public Sub ProgramStartRunsTheCommandsInOrderAndShowsTheirMessages()
+        Dim database = "起動" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        CreateVeltaTixDatabase(database, "7.2.000")
+        sql.Execute("master", "EXEC sp_configure 'filestream access level', 2; RECONFIGURE")
+        Using home As New GardeRioTests.GardeRioHome()
+            Dim bin = AppDomain.CurrentDomain.BaseDirectory
+            For Each f In Directory.GetFiles(bin, "*.dll").Concat({Path.Combine(bin, "FcFsMigration.exe"), Path.Combine(bin, "FcFsMigration.exe.config")})
+                If Not File.Exists(Path.Combine(home.Dir, Path.GetFileName(f))) Then File.Copy(f, Path.Combine(home.Dir, Path.GetFileName(f)))
+            Next
+            Dim config = XDocument.Load(Path.Combine(home.Dir, "FcFsMigration.exe.config"))
+            For Each setting In config.Descendants("setting")
+                Select Case setting.@name
+                    Case "SqlServerInstance" : setting.<value>.Single().Value = sql.InstanceDataSourceWithPort()
+                    Case "SqlPassword" : setting.<value>.Single().Value = sql.Password
+                End Select
+            Next
+            config.Save(Path.Combine(home.Dir, "FcFsMigration.exe.config"))
+            File.WriteAllText(Path.Combine(home.Dir, "drive.sh"),
+                """$@"" & pid=$!" & vbLf &
+                "while kill -0 $pid; do sleep 1" & vbLf &
+                "  for w in $(xdotool search --onlyvisible --name .); do xdotool getwindowname $w; done >> seen.txt" & vbLf &
+                "  for w in $(xdotool search --onlyvisible --name '^OK$'); do xdotool mousemove --window $w 5 5 click 1; done" & vbLf &
+                "done 2>/dev/null" & vbLf &
+                "wait $pid; echo $? > rc" & vbLf)
+            Dim info As New ProcessStartInfo("xvfb-run", "-a sh drive.sh mono FcFsMigration.exe") With {.UseShellExecute = False, .WorkingDirectory = home.Dir}
+            For Each pair In home.Env
+                info.EnvironmentVariables(pair.Key) = pair.Value
+            Next
+            info.EnvironmentVariables("BACKEND_SERVICES") = Path.Combine(work, "services.ini")
+            Using p = Process.Start(info)
+                If Not p.WaitForExit(120000) Then p.Kill()
+            End Using
+
+            Assert.Equal("1", File.ReadAllText(Path.Combine(home.Dir, "rc")).Trim())
+            Assert.Contains("アップデート用のクライアントプログラムが配置されていません。", File.ReadAllLines(Path.Combine(home.Dir, "seen.txt")))
+            Assert.Equal(2, CInt(Scalar(database, "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
+            Assert.Empty(home.Log)
+        End Using
+    End Sub
+
+End Class
