@@ -181,7 +181,7 @@ Public Class FcFsMigrationCommandJobTests
     ' database in its progress dialog, and stops at the first command that cannot run, showing its
     ' message until the user clicks OK.
     <Fact>
-    Public Sub ProgramStartRunsTheCommandsInOrderAndShowsTheirMessages()
+    Public Async Function ProgramStartRunsTheCommandsInOrderAndShowsTheirMessages() As Task
         Dim database = "起動" & Guid.NewGuid().ToString("N").Substring(0, 6)
         CreateVeltaTixDatabase(database, "7.2.000")
         sql.Execute("master", "EXEC sp_configure 'filestream access level', 2; RECONFIGURE")
@@ -210,8 +210,12 @@ Public Class FcFsMigrationCommandJobTests
                 info.EnvironmentVariables(pair.Key) = pair.Value
             Next
             info.EnvironmentVariables("BACKEND_SERVICES") = Path.Combine(work, "services.ini")
-            Using p = Process.Start(info)
-                If Not p.WaitForExit(120000) Then p.Kill()
+            ' Awaited, not waited for: the test holds no pool thread while the program runs.
+            Dim exited As New TaskCompletionSource(Of Boolean)
+            Using p As New Process With {.StartInfo = info, .EnableRaisingEvents = True}
+                AddHandler p.Exited, Sub() exited.TrySetResult(True)
+                p.Start()
+                If Await Task.WhenAny(exited.Task, Task.Delay(120000)) IsNot exited.Task Then p.Kill()
             End Using
 
             Assert.Equal("1", File.ReadAllText(Path.Combine(home.Dir, "rc")).Trim())
@@ -219,6 +223,6 @@ Public Class FcFsMigrationCommandJobTests
             Assert.Equal(2, CInt(Scalar(database, "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
             Assert.Empty(home.Log)
         End Using
-    End Sub
+    End Function
 
 End Class

@@ -5,6 +5,12 @@ Imports Xunit
 ' The rules the SQL Server commands decide by (CanExecuteAsync), without a server.
 <Collection("FcFsMigration")>
 Public Class FcFsMigrationCommandRuleTests
+    ' These tests block on the commands' tasks; with Mono's small pool on two cores that starved the
+    ' timers of the dialog tests running beside them (ZalteRo's ProgressDialog), so the pool starts
+    ' wider.
+    Shared Sub New()
+        Threading.ThreadPool.SetMinThreads(8, 8)
+    End Sub
 
     Private Shared Function Parameter(current As String, [new] As String, Optional oldDataDirectory As String = Nothing) As CommandParameter
         Return New CommandParameter With {
