@@ -2,6 +2,9 @@
 ' plays the role of the name it is started under:
 '   setup.exe                   SQL Server setup (its build carries a SQL Server product version);
 '                               /ACTION=Install creates <INSTANCEDIR>\MSSQL<major>.<INSTANCENAME>
+'                               and its registry key ...\SuperSocketNetLib\Tcp\IPAll (dynamic port);
+'                               /Action=Uninstall stops the instance's service (through the service
+'                               manager, so the service stand-in must lie beside it)
 '   SQLEXPR_x64_JPN.exe         the packed SQL Server setup: /x:folder lays setup.exe there
 '   NDP452-KB2901907-...        the .NET Framework 4.5.2 installer: writes the Release value
 '   VeltaTix*.exe               the VeltaTix installer
@@ -38,7 +41,11 @@ Module Installers
             Case "SETUP"
                 If exitCode = 0 AndAlso String.Equals(SwitchValue(args, "ACTION"), "Install", StringComparison.OrdinalIgnoreCase) Then
                     Dim major As String = FileVersionInfo.GetVersionInfo(self).FileMajorPart.ToString()
-                    Directory.CreateDirectory(Path.Combine(SwitchValue(args, "INSTANCEDIR"), "MSSQL" & major & "." & SwitchValue(args, "INSTANCENAME").ToUpperInvariant()))
+                    Dim instanceDirName As String = "MSSQL" & major & "." & SwitchValue(args, "INSTANCENAME").ToUpperInvariant()
+                    Directory.CreateDirectory(Path.Combine(SwitchValue(args, "INSTANCEDIR"), instanceDirName))
+                    Registry.SetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Microsoft\Microsoft SQL Server\" & instanceDirName & "\MSSQLServer\SuperSocketNetLib\Tcp\IPAll", "TcpDynamicPorts", "0")
+                ElseIf exitCode = 0 AndAlso String.Equals(SwitchValue(args, "ACTION"), "Uninstall", StringComparison.OrdinalIgnoreCase) Then
+                    StopInstance(SwitchValue(args, "INSTANCENAME"))
                 End If
             Case "EXTRACT"
                 Dim folder As String = SwitchValue(args, "x", ":"c)
@@ -66,6 +73,14 @@ Module Installers
         End Select
         Return exitCode
     End Function
+
+    ''' <summary>Stops the instance's SQL Server service, as uninstalling removes it.</summary>
+    Private Sub StopInstance(instanceName As String)
+        Dim serviceName As String = If(String.Equals(instanceName, "MSSQLSERVER", StringComparison.OrdinalIgnoreCase), instanceName, "MSSQL$" & instanceName)
+        Using service As New ServiceProcess.ServiceController(serviceName)
+            If service.Status <> ServiceProcess.ServiceControllerStatus.Stopped Then service.Stop()
+        End Using
+    End Sub
 
     ''' <summary>The value of /name=value (or /name:value), or of "/name value" when separate.</summary>
     Private Function SwitchValue(args As String(), name As String, Optional sep As Char = "="c, Optional separate As Boolean = False) As String

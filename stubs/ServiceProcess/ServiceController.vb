@@ -1,11 +1,12 @@
 ' Stand-in for the framework's System.ServiceProcess.ServiceController (the Windows service
 ' manager), which Mono does not implement. The services are the sections of the stand-ins'
 ' settings file (StandInSettings.vb): one with an address is Running while something answers on
-' that TCP address and Stopped otherwise, and Start() runs its start command. MSSQL$<INSTANCE>
+' that TCP address and Stopped otherwise; Start() runs its start command and Stop() its stop command.
+' MSSQL$<INSTANCE>
 ' without an address is found through SQL Browser (UDP 1434 on 127.0.0.1), which the SQL Server
 ' stand-in serving that instance answers, so a running stand-in's instance is Running even when
 ' the file does not name it. Any other service (e.g. MsDepSvc) keeps its state under "status" in
-' the file, and Start() writes Running there.
+' the file, and Start() writes Running there, Stop() Stopped.
 Imports System.ComponentModel
 Imports System.Diagnostics
 Imports System.Linq
@@ -55,9 +56,25 @@ Namespace System.ServiceProcess
                 Return
             End If
             If Status = ServiceControllerStatus.Running Then Return
+            RunCommand(settings, "start", ServiceControllerStatus.Running)
+        End Sub
+
+        ''' <summary>Runs the stop command and waits until the service no longer answers.</summary>
+        Public Sub [Stop]()
+            Dim settings = Find()
+            If TcpAddress(settings) Is Nothing Then
+                SetValue(_name, "status", ServiceControllerStatus.Stopped.ToString())
+                Return
+            End If
+            If Status = ServiceControllerStatus.Stopped Then Return
+            RunCommand(settings, "stop", ServiceControllerStatus.Stopped)
+        End Sub
+
+        ''' <summary>Runs the settings' start or stop command, then waits for the status it leads to.</summary>
+        Private Sub RunCommand(settings As Dictionary(Of String, String), key As String, wanted As ServiceControllerStatus)
             Dim command As String = Nothing
-            If Not settings.TryGetValue("start", command) OrElse command.Length = 0 Then
-                Throw New InvalidOperationException("Cannot start service " & _name & ": the settings file " & SettingsPath() & " gives no start command.")
+            If Not settings.TryGetValue(key, command) OrElse command.Length = 0 Then
+                Throw New InvalidOperationException("Cannot " & key & " service " & _name & ": the settings file " & SettingsPath() & " gives no " & key & " command.")
             End If
             ' The shell puts the command in the background, so the service outlives this process.
             Dim startInfo = New ProcessStartInfo("/bin/sh", "-c '(" & command.Replace("'", "'\''") & ") </dev/null >/dev/null 2>&1 &'") With {
@@ -67,9 +84,9 @@ Namespace System.ServiceProcess
                 shell.WaitForExit()
             End Using
             Dim deadline = Environment.TickCount + StartTimeoutMilliseconds
-            Do Until Status = ServiceControllerStatus.Running
+            Do Until Status = wanted
                 If Environment.TickCount - deadline > 0 Then
-                    Throw New InvalidOperationException("Cannot start service " & _name & ": it does not answer after its start command.")
+                    Throw New InvalidOperationException("Cannot " & key & " service " & _name & ": its status is not " & wanted.ToString() & " after its " & key & " command.")
                 End If
                 Thread.Sleep(200)
             Loop

@@ -5,6 +5,7 @@
 '   [MSSQL$VELTATIXV6]
 '   address = 127.0.0.1:14330          (Running while something answers on this TCP address)
 '   start = <shell command>            (what ServiceController.Start() runs)
+'   stop = <shell command>             (what ServiceController.Stop() runs)
 '   filestream_access_level = 3        (written by WMI FileStreamSettings.EnableFileStream)
 '   filestream_share_name = SQLFS_VELTATIXV6
 '   [MsDepSvc]

@@ -404,7 +404,7 @@ Friend Module Catalog
                     Dim time = File.GetLastWriteTime(source)
                     ex.WriteRows(w, done, {"BackupName", "BackupType", "Position", "DatabaseName", "ServerName", "BackupStartDate", "BackupFinishDate", "SoftwareVersionMajor", "Collation"},
                                  {"nvarchar(128)", "smallint", "smallint", "nvarchar(128)", "nvarchar(128)", "datetime", "datetime", "int", "nvarchar(128)"},
-                                 {New Object() {DBNull.Value, 1L, 1L, If(dbName, CObj(DBNull.Value)), ex.Srv.Name, time, time, 15L, "Japanese_CI_AS"}}.ToList())
+                                 {New Object() {DBNull.Value, 1L, 1L, If(dbName, CObj(DBNull.Value)), ex.Srv.Name, time, time, CLng(Server.Version.Split("."c)(0)), "Japanese_CI_AS"}}.ToList())
                     Return True
                 Case "VERIFYONLY"
                     w.Message(False, 3262, 0, "The backup set on file 1 is valid.", ex.Srv.Name)
@@ -701,7 +701,7 @@ Friend Module Catalog
     Function ServerProperty(ex As Executor, name As String) As Object
         Select Case If(name, "").ToLowerInvariant()
             Case "productversion" : Return Server.Version
-            Case "productmajorversion" : Return "15"
+            Case "productmajorversion" : Return Server.Version.Split("."c)(0)
             Case "productlevel" : Return "RTM"
             Case "edition" : Return "Express Edition (64-bit)"
             Case "engineedition" : Return 4L
@@ -714,7 +714,7 @@ Friend Module Catalog
             Case "filestreamconfiguredlevel" : Return ConfigValue(ex.Srv, "filestream access level", False)
             Case "filestreameffectivelevel" : Return ConfigValue(ex.Srv, "filestream access level", True)
             Case "filestreamsharename" : Return If(ex.Srv.Instance, "MSSQLSERVER")
-            Case "version" : Return "Microsoft SQL Server 2019 (RTM) - " & Server.Version & " (X64) " & vbLf & vbTab & "Express Edition (64-bit) on Linux (stand-in over SQLite)"
+            Case "version" : Return "Microsoft SQL Server (RTM) - " & Server.Version & " (X64) " & vbLf & vbTab & "Express Edition (64-bit) on Linux (stand-in over SQLite)"
             Case Else : Return Nothing
         End Select
     End Function

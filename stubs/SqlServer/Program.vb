@@ -23,6 +23,7 @@ Module Program
                 Case "--instance" : instances.AddRange(v.Split(","c, ";"c).Where(Function(s) s <> ""))
                 Case "--browser-registry" : registry = v
                 Case "--parent-pid" : parent = CInt(v)
+                Case "--version" : Server.Version = v
             End Select
         Next
         Encoding.RegisterProvider(CodePagesEncodingProvider.Instance)
@@ -121,7 +122,7 @@ Friend Class Browser
                     Dim sb As New StringBuilder()
                     For Each entry In Registered()
                         If wanted Is Nothing OrElse String.Equals(entry.Key, wanted, StringComparison.OrdinalIgnoreCase) Then
-                            sb.AppendFormat("ServerName;{0};InstanceName;{1};IsClustered;No;Version;15.0.2000.5;tcp;{2};;", Environment.MachineName, entry.Key, entry.Value)
+                            sb.AppendFormat("ServerName;{0};InstanceName;{1};IsClustered;No;Version;{3};tcp;{2};;", Environment.MachineName, entry.Key, entry.Value, Server.Version)
                         End If
                     Next
                     If sb.Length = 0 Then Continue Do

@@ -11,7 +11,7 @@ Friend Class Server
     Private ReadOnly password As String
     Private Shared ReadOnly Ja As CompareInfo = CultureInfo.GetCultureInfo("ja-JP").CompareInfo
     Private Const Loose As CompareOptions = CompareOptions.IgnoreCase Or CompareOptions.IgnoreKanaType Or CompareOptions.IgnoreWidth
-    Public Shared ReadOnly Version As String = "15.0.2000.5"
+    Public Shared Version As String = "15.0.2000.5" ' the product version it reports (--version)
 
     Public ReadOnly Instance As String
 

@@ -154,7 +154,8 @@ Friend Class Session
         w.EnvString(4, io.PacketSize.ToString(), io.PacketSize.ToString())
         w.Sized(&HAD, Sub(t)
                           t.B(1) : t.Raw(New Byte() {&H74, 0, 0, 4})
-                          t.BVarChar("SQL Server stand-in") : t.Raw(New Byte() {15, 0, 7, &HD0})
+                          Dim v = Version.Parse(Server.Version)
+                          t.BVarChar("SQL Server stand-in") : t.Raw(New Byte() {CByte(v.Major), CByte(v.Minor), CByte(Math.Max(v.Build, 0) >> 8), CByte(Math.Max(v.Build, 0) And &HFF)})
                       End Sub)
         w.Done(&HFD, 0, 0, 0)
     End Sub
