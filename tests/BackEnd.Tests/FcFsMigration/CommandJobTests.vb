@@ -122,15 +122,27 @@ Public Class FcFsMigrationCommandJobTests
         Assert.Equal({$"SETUP /Q /Action=Uninstall /FEATURES=SQL /INSTANCENAME={sql.Instances(0)}"}, File.ReadAllLines(log))
     End Sub
 
-    ' Job 3: GardeRio.exe installs the server (its setup stand-in is version 14, the running
-    ' stand-in 15, so the re-check finds the new server) and the firewall rules of both instances
-    ' are replaced through netsh; a failing setup makes GardeRio fail.
+    ' Job 3: GardeRio.exe installs the server (its setup stand-in is version 14; the service starts
+    ' a stand-in of version 14, so the re-check finds the new server), the saved port is restored
+    ' and the instance restarts through the service manager (stop, then start), and the firewall
+    ' rules of both instances are replaced through netsh.
     <Fact>
-    Public Sub InstallRunsGardeRioThenUpdatesTheFirewall()
+    Public Sub InstallRunsGardeRioThenRestartsTheServerAndUpdatesTheFirewall()
+        Dim instance = "R" & Process.GetCurrentProcess().Id, data = Path.Combine(work, "data"), pids = Path.Combine(work, "pids")
+        Dim port As Integer, host = Environment.GetEnvironmentVariable("DOTNET_HOST_PATH")
+        If String.IsNullOrEmpty(host) Then host = "dotnet"
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start() : port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port : probe.Stop()
+        File.AppendAllText(Path.Combine(work, "services.ini"), $"[MSSQL${instance}]{vbLf}address = 127.0.0.1:{port}{vbLf}" &
+                           $"start = ""{host}"" ""{SqlServerFixture.StandInPath()}"" --port {port} --data ""{data}"" --instance {instance} --parent-pid {Process.GetCurrentProcess().Id} --version 14.0.1000.169 & echo $! >> ""{pids}""{vbLf}" &
+                           $"stop = kill $(tail -1 ""{pids}""){vbLf}")
+        Dim ipAll = $"SOFTWARE\Microsoft\Microsoft SQL Server\MSSQL14.{instance}\MSSQLServer\SuperSocketNetLib\Tcp\IPAll"
+        Microsoft.Win32.Registry.LocalMachine.CreateSubKey(ipAll).Dispose() ' as the setup creates it
         Using home As New GardeRioTests.GardeRioHome()
-            Dim parameter = CreateParameter()
-            parameter.GardeRioExePath = Path.Combine(home.Dir, "GardeRio.exe")
-            parameter.NewSqlInstanceDrive = "C"
+            Dim factory As New ConnectionFactory($"localhost\{instance},{port}", sql.UserId, sql.Password)
+            UnityHelper.Container.RegisterInstance(factory)
+            Dim parameter As New CommandParameter With {.ConnectionFactory = factory, .SqlServer = New SqlServerProperty(), .SqlTcpPort = port,
+                                                         .GardeRioExePath = Path.Combine(home.Dir, "GardeRio.exe"), .NewSqlInstanceDrive = "C"}
             Dim netsh = Directory.CreateDirectory(Path.Combine(work, "bin")).FullName
             File.Copy(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "netsh.exe"), Path.Combine(netsh, "netsh"))
             Process.Start("chmod", "+x """ & Path.Combine(netsh, "netsh") & """").WaitForExit()
@@ -140,18 +152,25 @@ Public Class FcFsMigrationCommandJobTests
             home.Env("NETSH_RULES_FILE") = rules
             Dim command As New SqlInstallCommand()
 
-            WithEnvironment(home.Env, home.Dir,
-                            Sub()
-                                parameter.SqlServer.FillNewAsync(parameter.ConnectionFactory, parameter.GardeRioExePath, sql.DataDirectory).Wait()
-                                command.ExecuteAsync(parameter, New Recorder()).Wait()
-                            End Sub)
+            Try
+                WithEnvironment(home.Env, home.Dir,
+                                Sub()
+                                    parameter.SqlServer.FillNewAsync(parameter.ConnectionFactory, parameter.GardeRioExePath, data).Wait()
+                                    command.ExecuteAsync(parameter, New Recorder()).Wait()
+                                End Sub)
 
-            Assert.Equal(New Version(14, 0, 1000, 169), parameter.SqlServer.NewProductVersion)
-            Assert.Contains($"/INSTANCENAME={sql.Instances(0)} ", home.Log.Single(Function(l) l.StartsWith("SETUP")) & " ")
-            Dim program = Path.Combine(New DirectoryInfo(sql.DataDirectory).Parent.FullName, "Binn\Sqlservr.exe")
-            Assert.Equal({$"name=SQL Server(VeltaTixV6){vbTab}dir=in{vbTab}action=allow{vbTab}program={program}{vbTab}enable=yes{vbTab}profile=private,domain",
-                          $"name=SQL Server(VeltaTixV6S){vbTab}dir=in{vbTab}action=allow{vbTab}program={program}{vbTab}enable=yes{vbTab}profile=private,domain"}, File.ReadAllLines(rules))
-            Assert.False(command.NeedToRestartOs)
+                Assert.Equal(New Version(14, 0, 1000, 169), parameter.SqlServer.NewProductVersion)
+                Assert.Contains($"/INSTANCENAME={instance} ", home.Log.Single(Function(l) l.StartsWith("SETUP")) & " ")
+                Assert.Equal(port.ToString(), Microsoft.Win32.Registry.LocalMachine.OpenSubKey(ipAll).GetValue("TcpPort"))
+                Assert.Equal(2, File.ReadAllLines(pids).Length) ' started by the first check, then again by the restart
+                Dim program = Path.Combine(work, "Binn\Sqlservr.exe")
+                Assert.Equal({$"name=SQL Server(VeltaTixV6){vbTab}dir=in{vbTab}action=allow{vbTab}program={program}{vbTab}enable=yes{vbTab}profile=private,domain",
+                              $"name=SQL Server(VeltaTixV6S){vbTab}dir=in{vbTab}action=allow{vbTab}program={program}{vbTab}enable=yes{vbTab}profile=private,domain"}, File.ReadAllLines(rules))
+                Assert.False(command.NeedToRestartOs)
+            Finally
+                Microsoft.Win32.Registry.LocalMachine.DeleteSubKeyTree($"SOFTWARE\Microsoft\Microsoft SQL Server\MSSQL14.{instance}", False)
+                If File.Exists(pids) Then Process.GetProcessById(CInt(File.ReadAllLines(pids).Last())).Kill()
+            End Try
         End Using
     End Sub
 
