@@ -114,6 +114,14 @@ Public Class SqlServerFixture
         End Using
     End Sub
 
+    ''' <summary>Reads one value from a database, as the tests check what the code wrote.</summary>
+    Public Function Scalar(database As String, query As String) As Object
+        Using cn As New SqlConnection(ConnectionString(database)), cmd As New SqlCommand(query, cn)
+            cn.Open()
+            Return cmd.ExecuteScalar()
+        End Using
+    End Function
+
     Public Sub Dispose() Implements IDisposable.Dispose
         SqlConnection.ClearAllPools()
         Try

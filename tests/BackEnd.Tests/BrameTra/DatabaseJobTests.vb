@@ -14,10 +14,7 @@ Namespace BrameTraTests
         End Sub
 
         Private Function ReadDirect(sql As String) As Object
-            Using cn As New SqlConnection(fx.ConnectionString(BrameTraFixture.Db)), cmd As New SqlCommand(sql, cn)
-                cn.Open()
-                Return cmd.ExecuteScalar()
-            End Using
+            Return fx.Scalar(BrameTraFixture.Db, sql)
         End Function
 
         ''' <summary>Job 1: the first start writes the K_管理情報 row; the getters reuse one logged-in connection each.</summary>

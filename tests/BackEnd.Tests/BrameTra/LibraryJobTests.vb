@@ -17,7 +17,7 @@ Namespace BrameTraTests
         <Fact>
         Public Sub PropIniReadsAndWritesVeltaTixIni()
             PropIni.SetString("テスト", "キー", "値")
-            Assert.Equal("値", fc.IniFc.GetString("てすと".Replace("てすと", "テスト"), "キー"))
+            Assert.Equal("値", fc.IniFc.GetString("テスト", "キー"))
             Assert.Contains("キー=値", File.ReadAllText(fc.IniFc.FilePath, Text.Encoding.GetEncoding(932)))
             PropIni.CSV出力_実績データ_ソート1_ソート順 = en.ソート順.降順
             Assert.Equal(en.ソート順.降順, PropIni.CSV出力_実績データ_ソート1_ソート順)

@@ -42,13 +42,6 @@ Public Class FcFsMigrationCommandJobTests
         Return New CommandParameter With {.ConnectionFactory = factory, .SqlServer = sqlServer, .KeepOldBinary = True}
     End Function
 
-    Private Function Scalar(database As String, query As String) As Object
-        Using cn As New SqlConnection(sql.ConnectionString(database)), cmd As New SqlCommand(query, cn)
-            cn.Open()
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     ''' <summary>A database with a K_管理情報 row at the version and two rows in T_バイナリ.</summary>
     Private Sub CreateVeltaTixDatabase(name As String, version As String)
         sql.Execute(name, "CREATE TABLE [K_管理情報] ([更新キー] uniqueidentifier NULL, [居宅版_最新バージョン番号] nvarchar(20) NULL, [施設系_最新バージョン番号] nvarchar(20) NULL); " &
@@ -74,9 +67,9 @@ Public Class FcFsMigrationCommandJobTests
         command.ExecuteAsync(parameter, recorder).Wait()
 
         Assert.Equal({"5", "10", "10 データベース処理開始：" & current, "10 データベース処理終了：" & current, "100"}, recorder.Reports)
-        Assert.Equal(2, CInt(Scalar(current, "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
-        Assert.Equal(1, CInt(Scalar(current, "SELECT COUNT(*) FROM sys.database_files WHERE type = 2")))
-        Assert.Equal(0, CInt(Scalar(old, "SELECT COUNT(*) FROM sys.database_files WHERE type = 2")))
+        Assert.Equal(2, CInt(sql.Scalar(current, "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
+        Assert.Equal(1, CInt(sql.Scalar(current, "SELECT COUNT(*) FROM sys.database_files WHERE type = 2")))
+        Assert.Equal(0, CInt(sql.Scalar(old, "SELECT COUNT(*) FROM sys.database_files WHERE type = 2")))
         Assert.Equal(ExecutabilityDiv.NeedNot, command.CanExecuteAsync(parameter).Result.Div)
     End Sub
 
@@ -239,7 +232,7 @@ Public Class FcFsMigrationCommandJobTests
 
             Assert.Equal("1", File.ReadAllText(Path.Combine(home.Dir, "rc")).Trim())
             Assert.Contains("アップデート用のクライアントプログラムが配置されていません。", File.ReadAllLines(Path.Combine(home.Dir, "seen.txt")))
-            Assert.Equal(2, CInt(Scalar(database, "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
+            Assert.Equal(2, CInt(sql.Scalar(database, "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
             Assert.Empty(home.Log)
         End Using
     End Function

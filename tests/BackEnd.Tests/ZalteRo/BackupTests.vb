@@ -48,13 +48,6 @@ Public Class ZalteRoBackupTests
             .BackupFullPath = Path.Combine(dir, fileName), .EncryptPassword = "pass"}, recorder)
     End Function
 
-    Private Function Scalar(database As String, query As String) As Object
-        Using cn As New SqlConnection(sql.ConnectionString(database)), cmd As New SqlCommand(query, cn)
-            cn.Open()
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     ' Job 1: the backup is zipped with its metadata, encrypted to BackupFullPath, temporary files
     ' go, and the backup date is updated after packing.
     <Fact>
@@ -82,7 +75,7 @@ Public Class ZalteRoBackupTests
                 End Using
             End Using
         End Using
-        Assert.InRange(CDate(Scalar("ZbFull", "SELECT [前回標準バックアップ日時] FROM [K_管理情報]")), started, DateTime.Now)
+        Assert.InRange(CDate(sql.Scalar("ZbFull", "SELECT [前回標準バックアップ日時] FROM [K_管理情報]")), started, DateTime.Now)
     End Function
 
     ' Refusals: a wrong extension and too little free space stop before any work or file.
@@ -110,7 +103,7 @@ Public Class ZalteRoBackupTests
 
         Await backup.SaveFileToTableAsync("T_保存")
 
-        Assert.Equal("save.bkz", Scalar("ZbSave", "SELECT [ファイル名] FROM [T_保存]"))
-        Assert.Equal(bytes, DirectCast(Scalar("ZbSave", "SELECT [データ] FROM [T_保存]"), Byte()))
+        Assert.Equal("save.bkz", sql.Scalar("ZbSave", "SELECT [ファイル名] FROM [T_保存]"))
+        Assert.Equal(bytes, DirectCast(sql.Scalar("ZbSave", "SELECT [データ] FROM [T_保存]"), Byte()))
     End Function
 End Class

@@ -29,13 +29,6 @@ Public Class ZalteRoBinaryMigrationTests
         Return marker
     End Function
 
-    Private Function Scalar(database As String, query As String) As Object
-        Using cn As New SqlConnection(sql.ConnectionString(database)), cmd As New SqlCommand(query, cn)
-            cn.Open()
-            Return cmd.ExecuteScalar()
-        End Using
-    End Function
-
     ' Job 3, as FcFsMigration calls it: rows move into T_バイナリ_FS, T_バイナリ is emptied, the database
     ' is stamped 済 and the marker is left; WaitForKilledCondition waits and Dispose returns.
     <Fact>
@@ -48,10 +41,10 @@ Public Class ZalteRoBinaryMigrationTests
 
             migration.MigrateBinaryTable(keepBinary:=False)
 
-            Assert.Equal(2, CInt(Scalar("ZmMove", "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
-            Assert.Equal({4, 5}, DirectCast(Scalar("ZmMove", "SELECT [データ] FROM [T_バイナリ_FS] WHERE [キー] = N'K2'"), Byte()).Select(Function(b) CInt(b)))
-            Assert.Equal(0, CInt(Scalar("ZmMove", "SELECT COUNT(*) FROM [T_バイナリ]")))
-            Assert.StartsWith("済", CStr(Scalar("ZmMove", "SELECT [データ更新情報_バイナリ_FS移行] FROM [K_管理情報]")))
+            Assert.Equal(2, CInt(sql.Scalar("ZmMove", "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
+            Assert.Equal({4, 5}, DirectCast(sql.Scalar("ZmMove", "SELECT [データ] FROM [T_バイナリ_FS] WHERE [キー] = N'K2'"), Byte()).Select(Function(b) CInt(b)))
+            Assert.Equal(0, CInt(sql.Scalar("ZmMove", "SELECT COUNT(*) FROM [T_バイナリ]")))
+            Assert.StartsWith("済", CStr(sql.Scalar("ZmMove", "SELECT [データ更新情報_バイナリ_FS移行] FROM [K_管理情報]")))
             Assert.True(File.Exists(marker))
             Assert.True(migration.IsHealthy())
             Assert.True(migration.IsMigrated())
@@ -71,8 +64,8 @@ Public Class ZalteRoBinaryMigrationTests
             Await migration.ExecuteAsync(truncateOldTable:=False)
             Await migration.ExecuteAsync(truncateOldTable:=False)
         End Using
-        Assert.Equal(2, CInt(Scalar("ZmKeep", "SELECT COUNT(*) FROM [T_バイナリ]")))
-        Assert.Equal(2, CInt(Scalar("ZmKeep", "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
+        Assert.Equal(2, CInt(sql.Scalar("ZmKeep", "SELECT COUNT(*) FROM [T_バイナリ]")))
+        Assert.Equal(2, CInt(sql.Scalar("ZmKeep", "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
     End Function
 
     ' A failing conversion (no T_バイナリ) is rethrown to the caller, leaves no marker and no stamp.
