@@ -10,9 +10,11 @@
 '   VeltaTix*.exe               the VeltaTix installer
 '   cmd.exe (%ComSpec%)         /c command args: runs the command found beside it
 '   msiexec.exe                 /i package: exit code 1619 when the package is missing
+'   net.exe                     net start NAME: starts the service through the service manager
+'                               (the service stand-in beside it); exit code 2 when it cannot
 ' Each appends its role and arguments to the file INSTALLERS_LOG (default installers.log beside
 ' it) and exits with INSTALLERS_EXIT_<ROLE> when that is set (ROLE: SETUP, EXTRACT, DOTNET,
-' VELTATIX, CMD, MSIEXEC).
+' VELTATIX, CMD, MSIEXEC, NET).
 Imports System.IO
 Imports Microsoft.Win32
 
@@ -27,7 +29,8 @@ Module Installers
             If(name.StartsWith("ndp"), "DOTNET",
             If(name.StartsWith("veltatix"), "VELTATIX",
             If(name.StartsWith("cmd"), "CMD",
-            If(name.StartsWith("msiexec"), "MSIEXEC", "UNKNOWN"))))))
+            If(name.StartsWith("msiexec"), "MSIEXEC",
+            If(name.StartsWith("net"), "NET", "UNKNOWN")))))))
 
         Dim logPath As String = Environment.GetEnvironmentVariable("INSTALLERS_LOG")
         If String.IsNullOrEmpty(logPath) Then logPath = Path.Combine(Path.GetDirectoryName(self), "installers.log")
@@ -70,6 +73,19 @@ Module Installers
             Case "MSIEXEC"
                 ' ERROR_INSTALL_PACKAGE_OPEN_FAILED
                 If exitCode = 0 AndAlso Not File.Exists(If(SwitchValue(args, "i", separate:=True), "")) Then exitCode = 1619
+            Case "NET"
+                ' Only "net start NAME" is understood; a service that cannot be started gives 2, as on Windows.
+                If exitCode = 0 Then
+                    Try
+                        If args.Length <> 2 OrElse Not args(0).Equals("start", StringComparison.OrdinalIgnoreCase) Then Throw New ArgumentException("net " & String.Join(" ", args))
+                        Using service As New ServiceProcess.ServiceController(args(1))
+                            service.Start()
+                        End Using
+                    Catch ex As Exception
+                        Console.Error.WriteLine(ex.Message)
+                        exitCode = 2
+                    End Try
+                End If
         End Select
         Return exitCode
     End Function

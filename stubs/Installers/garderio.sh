@@ -13,6 +13,8 @@ cp "$stub" "$home/NDP452-KB2901907-x86-x64-AllOS-ENU"        # .NET 4.5.2 instal
 cp "$stub" "$home/VeltaTixSetup.exe"                         # VeltaTix installer
 cp "$stub" "$home/system32/cmd.exe"                          # %ComSpec%
 cp "$stub" "$home/system32/msiexec.exe"
+cp "$stub" "$home/system32/net.exe"                          # net start, for %ComSpec% /c net start
+cp "$root/stubs/ServiceProcess/bin/Debug/net48/System.ServiceProcess.dll" "$home/system32/"   # the service stand-in net uses
 touch "$home/MS_SQL_Server_2017/NativeClient/x64/sqlncli.msi"
 # The folder named "C:\" above stands for the native-client start's working directory.
 cd "$home"

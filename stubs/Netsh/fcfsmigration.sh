@@ -25,9 +25,11 @@ mkdir -p "$home/MS_SQL_Server_2017/NativeClient/x64" "$home/system32" "$home/C:\
 cp "$stub" "$home/NDP452-KB2901907-x86-x64-AllOS-ENU"
 cp "$stub" "$home/system32/cmd.exe"
 cp "$stub" "$home/system32/msiexec.exe"
+cp "$stub" "$home/system32/net.exe"
 touch "$home/MS_SQL_Server_2017/NativeClient/x64/sqlncli.msi"
 cp "$stub" "$bootstrap/setup.exe"                            # the installed server's bootstrap setup
 cp "$home/System.ServiceProcess.dll" "$bootstrap/"           # its uninstall stops the service
+cp "$home/System.ServiceProcess.dll" "$home/system32/"       # net start uses it
 cp "$root/stubs/Netsh/bin/Debug/net48/netsh" "$home/bin/netsh"
 chmod +x "$bootstrap/setup.exe" "$home/bin/netsh"
 cd "$home"

@@ -649,7 +649,7 @@ Friend Module Catalog
                 ElseIf id(2) = 8000 Then
                     Dim n = If(a.Length > 0, a(0), 1)
                     Dim unit = If(c.Type.StartsWith("n"), 2, 1)
-                    c.MaxBytes = If(n < 0 OrElse n * unit > 8000, -1, n * unit)
+                    c.MaxBytes = If(n < 0 OrElse n > 8000 \ unit, -1, n * unit)
                 End If
                 result.Add(c)
             Next

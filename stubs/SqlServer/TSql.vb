@@ -484,7 +484,7 @@ Friend Module TSql
         Next
     End Sub
 
-    ''' <summary>CREATE/ALTER TABLE: (max), IDENTITY, FILESTREAM, CLUSTERED, ON [PRIMARY], DEFAULT f(), string collation.</summary>
+    ''' <summary>CREATE/ALTER TABLE: (max), IDENTITY, FILESTREAM, CLUSTERED, ON [PRIMARY], DEFAULT f(), string collation (uniqueidentifier: by value, any letter case).</summary>
     Private Function RewriteDdl(t As List(Of Token), i As Integer) As Integer
         Dim k = t(i)
         If k.IsWord("max") AndAlso i > 0 AndAlso t(i - 1).Is_("(") Then
@@ -526,11 +526,11 @@ Friend Module TSql
                 Return typeAt + 3
             End If
             Return i - 1
-        ElseIf k.Kind = "W"c AndAlso (StringTypes.Contains(k.Text) OrElse DateTypes.Contains(k.Text)) AndAlso i > 0 AndAlso t(i - 1).IsName AndAlso i > 1 AndAlso (t(i - 2).Is_(",") OrElse t(i - 2).Is_("(") OrElse t(i - 2).IsWord("ADD", "COLUMN")) Then
+        ElseIf k.Kind = "W"c AndAlso (StringTypes.Contains(k.Text) OrElse DateTypes.Contains(k.Text) OrElse k.IsWord("uniqueidentifier")) AndAlso i > 0 AndAlso t(i - 1).IsName AndAlso i > 1 AndAlso (t(i - 2).Is_(",") OrElse t(i - 2).Is_("(") OrElse t(i - 2).IsWord("ADD", "COLUMN")) Then
             Dim e = i
             If i + 1 < t.Count AndAlso t(i + 1).Is_("(") Then e = Closing(t, i + 1)
             If e + 1 >= t.Count OrElse Not t(e + 1).IsWord("COLLATE") Then
-                t.InsertRange(e + 1, {New Token("W"c, "COLLATE"), New Token("W"c, If(DateTypes.Contains(k.Text), "SQLDATE", "SQLSERVER"))})
+                t.InsertRange(e + 1, {New Token("W"c, "COLLATE"), New Token("W"c, If(DateTypes.Contains(k.Text), "SQLDATE", If(k.IsWord("uniqueidentifier"), "NOCASE", "SQLSERVER")))})
             End If
         End If
         Return i

@@ -104,5 +104,46 @@ Namespace BrameTraTests
                 File.Delete(settings)
             End Try
         End Sub
+
+        ''' <summary>Job 11's start branch: a stopped SQL Server service is started through %ComSpec% /c net start (stubs/Installers, the service stand-in beside it), and the check passes.</summary>
+        <Fact>
+        Public Sub StoppedSqlServerServiceIsStartedThroughNetStart()
+            Dim dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), "netstart-" & Guid.NewGuid().ToString("N"))).FullName
+            Dim bin = AppDomain.CurrentDomain.BaseDirectory, instance = "N" & Process.GetCurrentProcess().Id
+            File.Copy(Path.Combine(bin, "Installers.exe"), Path.Combine(dir, "cmd.exe"))
+            File.Copy(Path.Combine(bin, "Installers.exe"), Path.Combine(dir, "net.exe"))
+            File.Copy(Path.Combine(bin, "System.ServiceProcess.dll"), Path.Combine(dir, "System.ServiceProcess.dll"))
+            Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+            probe.Start()
+            Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+            probe.Stop()
+            Dim host = Environment.GetEnvironmentVariable("DOTNET_HOST_PATH")
+            File.WriteAllText(Path.Combine(dir, "services.ini"), $"[MSSQL${instance}]{vbLf}address = 127.0.0.1:{port}{vbLf}" &
+                              $"start = ""{If(String.IsNullOrEmpty(host), "dotnet", host)}"" ""{SqlServerFixture.StandInPath()}"" --port {port} --data ""{dir}"" --instance {instance} --parent-pid {Process.GetCurrentProcess().Id} & echo $! > ""{dir}/pid""{vbLf}")
+            Environment.SetEnvironmentVariable("BACKEND_SERVICES", Path.Combine(dir, "services.ini"))
+            Environment.SetEnvironmentVariable("ComSpec", Path.Combine(dir, "cmd.exe"))
+            Try
+                Dim result = False
+                ' The message boxes before and after the start wait for OK: each is closed as it shows.
+                UiThread.Run(Sub()
+                                 Using timer As New Timer With {.Interval = 200}
+                                     AddHandler timer.Tick, Sub()
+                                                                For Each f In Application.OpenForms.Cast(Of Form)().ToArray()
+                                                                    f.Close()
+                                                                Next
+                                                            End Sub
+                                     timer.Start()
+                                     result = mSQLServerサービス開始確認.IsSQL_Serverサービス中("MSSQL$" & instance)
+                                 End Using
+                             End Sub)
+                Assert.True(result)
+                Assert.Equal({$"CMD /c net start MSSQL${instance}", $"NET start MSSQL${instance}"}, File.ReadAllLines(Path.Combine(dir, "installers.log")))
+            Finally
+                Environment.SetEnvironmentVariable("BACKEND_SERVICES", Nothing)
+                Environment.SetEnvironmentVariable("ComSpec", Nothing)
+                If File.Exists(Path.Combine(dir, "pid")) Then Process.GetProcessById(CInt(File.ReadAllText(Path.Combine(dir, "pid")))).Kill()
+                Directory.Delete(dir, True)
+            End Try
+        End Sub
     End Class
 End Namespace

@@ -63,6 +63,9 @@ Namespace FcPortableAsp
             Assert.StartsWith("OK" & vbTab, Write("T_日常業務_バイタル", "{""更新キー"":""" & key & """,""体温"":""37.2""}"))
             Assert.Equal("37.2", host.Scalar(select体温))
             Assert.Equal(1, CInt(host.Scalar("SELECT COUNT(*) FROM T_日常業務_バイタル WHERE FK_利用者 = N'U001'")))
+            ' The page lowercases the key; a key stored in upper case is the same uniqueidentifier.
+            Assert.StartsWith("OK", Write("T_日常業務_バイタル", "{""更新キー"":""ABCDEF00-5555-5555-5555-555555555555"",""体温"":""36.8""}"))
+            Assert.Equal("36.8", host.Scalar("SELECT 体温 FROM T_日常業務_バイタル WHERE FK_利用者 = N'U002'"))
         End Sub
 
         ' Job 4

@@ -19,6 +19,7 @@ INSERT INTO T_バイナリ (更新キー, キー, データ) VALUES ('33333333-3
 CREATE TABLE T_日常業務_食事摂取記録 (更新キー uniqueidentifier, FK_利用者 nvarchar(10), 対象年月日 datetime, 食事摂取_区分 nvarchar(20), 主食 nvarchar(10) NULL, レコード削除情報 nvarchar(50) NULL, レコード更新情報 datetime NULL, レコード作成情報 datetime NULL, 更新ユーザー情報 nvarchar(20) NULL);
 INSERT INTO T_日常業務_食事摂取記録 (更新キー, FK_利用者, 対象年月日, 食事摂取_区分, 主食) VALUES ('44444444-4444-4444-4444-444444444444', N'U001', '2026-12-14 00:00:00', N'朝食', N'5');
 CREATE TABLE T_日常業務_バイタル (更新キー uniqueidentifier, FK_利用者 nvarchar(10) NOT NULL, 記録日時 datetime, 体温 nvarchar(10) NULL, レコード削除情報 nvarchar(50) NULL, レコード更新情報 datetime NULL, レコード作成情報 datetime NULL, 更新ユーザー情報 nvarchar(20) NULL);
+INSERT INTO T_日常業務_バイタル (更新キー, FK_利用者, 体温) VALUES ('ABCDEF00-5555-5555-5555-555555555555', N'U002', N'36.0');
 CREATE TABLE M_履歴 (更新キー uniqueidentifier, 項目名 nvarchar(20), 登録Seq番号 int, 値 nvarchar(100), レコード削除情報 nvarchar(50) NULL, レコード更新情報 datetime NULL, レコード作成情報 datetime NULL, 更新ユーザー情報 nvarchar(20) NULL);
 INSERT INTO M_履歴 (項目名, 登録Seq番号, 値) VALUES (N'申し送り', 7, N'食後に服薬');
 CREATE TABLE T_日常業務_機能訓練記録01_基本 (更新キー uniqueidentifier, PK_機能訓練記録 int, FK_利用者 nvarchar(10), 記録日時 datetime NULL, 内容 nvarchar(100) NULL, レコード削除情報 nvarchar(50) NULL, レコード更新情報 datetime NULL, レコード作成情報 datetime NULL, 更新ユーザー情報 nvarchar(20) NULL);
