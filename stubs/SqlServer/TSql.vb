@@ -529,6 +529,7 @@ Friend Module TSql
         ElseIf k.Kind = "W"c AndAlso (StringTypes.Contains(k.Text) OrElse DateTypes.Contains(k.Text) OrElse k.IsWord("uniqueidentifier")) AndAlso i > 0 AndAlso t(i - 1).IsName AndAlso i > 1 AndAlso (t(i - 2).Is_(",") OrElse t(i - 2).Is_("(") OrElse t(i - 2).IsWord("ADD", "COLUMN")) Then
             Dim e = i
             If i + 1 < t.Count AndAlso t(i + 1).Is_("(") Then e = Closing(t, i + 1)
+            If e + 1 < t.Count AndAlso t(e + 1).IsWord("ROWGUIDCOL") Then e += 1 ' stays in the type name the catalog reads
             If e + 1 >= t.Count OrElse Not t(e + 1).IsWord("COLLATE") Then
                 t.InsertRange(e + 1, {New Token("W"c, "COLLATE"), New Token("W"c, If(DateTypes.Contains(k.Text), "SQLDATE", If(k.IsWord("uniqueidentifier"), "NOCASE", "SQLSERVER")))})
             End If

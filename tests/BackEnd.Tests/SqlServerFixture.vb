@@ -114,6 +114,11 @@ Public Class SqlServerFixture
         End Using
     End Sub
 
+    ''' <summary>Creates the database from the shipped script 003_BrameTra/src/Data/K_管理情報.sql (copied beside the tests), in one batch with its GO lines.</summary>
+    Public Sub CreateFromScript(database As String)
+        Execute(database, File.ReadAllText(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Data", "K_管理情報.sql")), create:=True)
+    End Sub
+
     ''' <summary>Reads one value from a database, as the tests check what the code wrote.</summary>
     Public Function Scalar(database As String, query As String) As Object
         Using cn As New SqlConnection(ConnectionString(database)), cmd As New SqlCommand(query, cn)

@@ -1,6 +1,7 @@
 -- K_管理情報 (the one-row management table the library reads through PropDB) and the master
--- tables PropDB looks up, with the columns this library uses. Run once on a new database,
--- before fc._AdoObj_ReNew writes the first row.
+-- tables PropDB looks up, with the columns this library uses; the upload tables and columns
+-- FcFsMigration's ProgramDbStoreCommand writes, and T_バイナリ, which its BinaryMigrationCommand
+-- moves to FILESTREAM. Run once on a new database, before fc._AdoObj_ReNew writes the first row.
 CREATE TABLE [K_管理情報] (
   [更新キー] nvarchar(50) NOT NULL DEFAULT (NEWID()) PRIMARY KEY,
   [登録番号] int NULL,
@@ -15,6 +16,10 @@ CREATE TABLE [K_管理情報] (
   [前回標準バックアップ日時] datetime NULL,
   [解約用新規インストール日時] datetime NULL,
   [前回バージョンアップ確認日時] datetime NULL,
+  [常駐ソフト_最新プログラムアップロード日付] datetime NULL,
+  [レコード更新情報] datetime NULL,
+  [更新ユーザー情報] nvarchar(50) NULL,
+  [プログラム更新中フラグ] nvarchar(10) NULL,
   [HA_認証番号] nvarchar(50) NULL,
   [Ver7認証番号] nvarchar(50) NULL,
   [Ver6認証番号] nvarchar(50) NULL,
@@ -25,6 +30,7 @@ CREATE TABLE [K_管理情報] (
   [居宅版_最新バージョン番号] nvarchar(50) NULL,
   [施設系_最新バージョン番号] nvarchar(50) NULL,
   [更新直前バージョン番号] nvarchar(50) NULL,
+  [常駐ソフト_最新バージョン番号] nvarchar(50) NULL,
   [クラウドID] nvarchar(100) NULL,
   [クラウドコード1] nvarchar(100) NULL,
   [クラウドコード2] nvarchar(100) NULL,
@@ -69,5 +75,36 @@ CREATE TABLE [M_登録情報_サービス事業者] (
 GO
 CREATE TABLE [M_初期値情報] (
   [自動WEBバックアップサービスフラグ] nvarchar(10) NULL
+)
+GO
+INSERT INTO [M_初期値情報] ([自動WEBバックアップサービスフラグ]) VALUES (NULL)
+GO
+CREATE TABLE [K_アップロード] (
+  [更新キー] uniqueidentifier NOT NULL,
+  [レコード作成情報] datetime NULL,
+  [レコード更新情報] datetime NULL,
+  [更新ユーザー情報] nvarchar(50) NULL,
+  [Seq番号] int NOT NULL,
+  [データ情報] nvarchar(max) NULL
+)
+GO
+CREATE TABLE [K_アップロード_常駐ソフト] (
+  [更新キー] uniqueidentifier NOT NULL,
+  [レコード作成情報] datetime NULL,
+  [レコード更新情報] datetime NULL,
+  [更新ユーザー情報] nvarchar(50) NULL,
+  [Seq番号] int NOT NULL,
+  [データ情報] nvarchar(max) NULL
+)
+GO
+CREATE TABLE [T_バイナリ] (
+  [レコード作成情報] nvarchar(255) NULL,
+  [レコード更新情報] nvarchar(255) NULL,
+  [レコード削除情報] nvarchar(255) NULL,
+  [更新キー] uniqueidentifier NOT NULL DEFAULT (NEWID()),
+  [更新ユーザー情報] nvarchar(255) NULL,
+  [ファイル名] nvarchar(255) NULL,
+  [キー] nvarchar(255) NULL,
+  [データ] varbinary(max) NULL
 )
 GO

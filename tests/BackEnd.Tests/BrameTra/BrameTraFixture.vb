@@ -34,13 +34,7 @@ Public Class BrameTraFixture
         PropIni.SetString("MSEE", "instance", Instances(0))
         PropIni.SetString("MSEE", "uid", UserId)
         PropIni.SetString("MSEE", "pwd", Password)
-        Dim schema = File.ReadAllText(Path.Combine(exeDir, "Data", "K_管理情報.sql"))
-        Dim first = True
-        For Each batch In System.Text.RegularExpressions.Regex.Split(schema, "^GO\s*$", System.Text.RegularExpressions.RegexOptions.Multiline)
-            If batch.Trim() = "" Then Continue For
-            Execute(Db, batch, first)
-            first = False
-        Next
+        CreateFromScript(Db)
         fc._AdoObj_ReNew()
     End Sub
 End Class

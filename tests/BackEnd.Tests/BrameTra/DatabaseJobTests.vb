@@ -75,6 +75,10 @@ Namespace BrameTraTests
             Assert.Equal(#1/2/2021 3:04:05 AM#, PropDB.FC_前回標準バックアップ日時)
             PropDB.Patch_記録設定_選択項目 = "済,O'Neil"
             Assert.Equal("済,O'Neil", PropDB.Patch_記録設定_選択項目)
+            ' This one lives in M_初期値情報, whose one row the script gives.
+            Assert.Equal("", PropDB.自動WEBバックアップサービスフラグ)
+            PropDB.自動WEBバックアップサービスフラグ = "1"
+            Assert.Equal("1", PropDB.自動WEBバックアップサービスフラグ)
             Assert.True(PropDB.利用者Key_最大Seq番号_設定(fc.AdoObj_Upd, 41))
             Assert.Equal(42, PropDB.利用者Key_最大Seq番号_取得(Nothing))
             PropDB.更新履歴内容 = "a,b" & vbCrLf

@@ -42,13 +42,11 @@ Public Class FcFsMigrationCommandJobTests
         Return New CommandParameter With {.ConnectionFactory = factory, .SqlServer = sqlServer, .KeepOldBinary = True}
     End Function
 
-    ''' <summary>A database with a K_管理情報 row at the version and two rows in T_バイナリ.</summary>
+    ''' <summary>A database made from the shipped script, with a K_管理情報 row at the version and two rows in T_バイナリ.</summary>
     Private Sub CreateVeltaTixDatabase(name As String, version As String)
-        sql.Execute(name, "CREATE TABLE [K_管理情報] ([更新キー] uniqueidentifier NULL, [居宅版_最新バージョン番号] nvarchar(20) NULL, [施設系_最新バージョン番号] nvarchar(20) NULL); " &
-                    $"INSERT INTO [K_管理情報] VALUES (NEWID(), N'{version}', NULL); " &
-                    "CREATE TABLE [T_バイナリ] ([レコード作成情報] nvarchar(255) NULL, [レコード更新情報] nvarchar(255) NULL, [レコード削除情報] nvarchar(255) NULL, " &
-                    "[更新キー] uniqueidentifier NULL, [更新ユーザー情報] nvarchar(255) NULL, [ファイル名] nvarchar(255) NULL, [キー] nvarchar(255) NULL, [データ] varbinary(max) NULL); " &
-                    "INSERT INTO [T_バイナリ] ([更新キー], [ファイル名], [キー], [データ]) VALUES (NEWID(), N'a.txt', N'1', 0x4142), (NEWID(), N'b.txt', N'2', 0x43)", create:=True)
+        sql.CreateFromScript(name)
+        sql.Execute(name, $"INSERT INTO [K_管理情報] ([居宅版_最新バージョン番号]) VALUES (N'{version}'); " &
+                    "INSERT INTO [T_バイナリ] ([更新キー], [ファイル名], [キー], [データ]) VALUES (NEWID(), N'a.txt', N'1', 0x4142), (NEWID(), N'b.txt', N'2', 0x43)")
     End Sub
 
     ' Job 4: FILESTREAM goes on for the instance and each database of version 7 or later that is

@@ -103,16 +103,11 @@ Namespace FcFsMigration2
 
         <Fact>
         Public Async Function ProgramDbStoreStoresTheNewerEditionInOlderDatabasesOnly() As Task
-            Dim uploadColumns = "([更新キー] nvarchar(40), [レコード作成情報] nvarchar(20), [レコード更新情報] nvarchar(20), [更新ユーザー情報] nvarchar(255), [Seq番号] int, [データ情報] ntext)"
             For Each database In {"VeltaTix_特養", "VeltaTix_居宅"}
                 Dim isSisetsu = database.EndsWith("特養")
-                sql_.Execute(database, "CREATE TABLE [K_管理情報] ([更新キー] nvarchar(40), [インストール日時] datetime NULL, [事業所番号] nvarchar(10), [Ver7認証番号] nvarchar(20), " &
-                    "[居宅版_最新バージョン番号] nvarchar(20), [施設系_最新バージョン番号] nvarchar(20), [常駐ソフト_最新バージョン番号] nvarchar(20), [バージョンアップ更新履歴] ntext, [更新直前バージョン番号] nvarchar(20), " &
-                    "[レコード更新情報] nvarchar(20), [更新ユーザー情報] nvarchar(255), [プログラム更新中フラグ] nvarchar(10), [プログラムアップロード日付] datetime NULL, " &
-                    "[居宅版_最新プログラムアップロード日付] datetime NULL, [施設系_最新プログラムアップロード日付] datetime NULL, [常駐ソフト_最新プログラムアップロード日付] datetime NULL); " &
-                    $"INSERT INTO [K_管理情報] ([事業所番号], [Ver7認証番号], [{If(isSisetsu, "施設系", "居宅版")}_最新バージョン番号], [プログラム更新中フラグ]) VALUES (N'1234567890', N'A1', N'{If(isSisetsu, "7.1.000", "7.2.000")}', N'-'); " &
-                    $"CREATE TABLE [K_アップロード] {uploadColumns}; CREATE TABLE [K_アップロード_常駐ソフト] {uploadColumns}; " &
-                    "INSERT INTO [K_アップロード] ([Seq番号], [データ情報]) VALUES (1, N'old')", create:=True)
+                sql_.CreateFromScript(database)
+                sql_.Execute(database, $"INSERT INTO [K_管理情報] ([事業所番号], [Ver7認証番号], [{If(isSisetsu, "施設系", "居宅版")}_最新バージョン番号], [プログラム更新中フラグ]) VALUES (N'1234567890', N'A1', N'{If(isSisetsu, "7.1.000", "7.2.000")}', N'-'); " &
+                    "INSERT INTO [K_アップロード] ([更新キー], [Seq番号], [データ情報]) VALUES (NEWID(), 1, N'old')")
             Next
             Dim command = New ProgramDbStoreCommand()
             Dim parameter = New CommandParameter With {.ConnectionFactory = New ConnectionFactory(sql_.DataSource, sql_.UserId, sql_.Password)}
@@ -149,8 +144,8 @@ Namespace FcFsMigration2
             Assert.Equal(ExecutabilityDiv.CanNot, (Await command.CanExecuteAsync(parameter)).Div)
 
             ' A version-6 database (so that no other job here takes it), migrated to FILESTREAM.
-            sql_.Execute("VeltaTix_移行済", "CREATE TABLE [K_管理情報] ([居宅版_最新バージョン番号] nvarchar(20), [データ更新情報_バイナリ_FS移行] nvarchar(40)); " &
-                         "INSERT INTO [K_管理情報] VALUES (N'6.0.000', NULL)", create:=True)
+            sql_.CreateFromScript("VeltaTix_移行済")
+            sql_.Execute("VeltaTix_移行済", "INSERT INTO [K_管理情報] ([居宅版_最新バージョン番号]) VALUES (N'6.0.000')")
             ZalteRo.My.MySettings.Default("SqlUserId") = sql_.UserId
             ZalteRo.My.MySettings.Default("SqlPassword") = sql_.Password
             parameter.ConnectionFactory = New ConnectionFactory(sql_.DataSource, sql_.UserId, sql_.Password)

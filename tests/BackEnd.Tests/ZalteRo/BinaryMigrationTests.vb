@@ -14,15 +14,15 @@ Public Class ZalteRoBinaryMigrationTests
         ZalteRo.My.MySettings.Default("SqlPassword") = sql.Password
     End Sub
 
-    ''' <summary>A database with K_管理情報 and, when asked, T_バイナリ holding two rows; no marker file.</summary>
+    ''' <summary>A database made from the shipped script with its K_管理情報 row and T_バイナリ holding two rows, or without T_バイナリ; no marker file.</summary>
     Private Function NewDatabase(database As String, withOldTable As Boolean) As String
-        sql.Execute(database, "CREATE TABLE [K_管理情報] ([更新キー] uniqueidentifier NULL); INSERT INTO [K_管理情報] VALUES (NEWID())", create:=True)
+        sql.CreateFromScript(database)
+        sql.Execute(database, "INSERT INTO [K_管理情報] ([更新キー]) VALUES (NEWID())")
         If withOldTable Then
-            sql.Execute(database, "CREATE TABLE [T_バイナリ] ([レコード作成情報] nvarchar(255) NULL, [レコード更新情報] nvarchar(255) NULL, " &
-                        "[レコード削除情報] nvarchar(255) NULL, [更新キー] uniqueidentifier NOT NULL, [更新ユーザー情報] nvarchar(255) NULL, " &
-                        "[ファイル名] nvarchar(255) NULL, [キー] nvarchar(255) NULL, [データ] varbinary(max) NULL); " &
-                        "INSERT INTO [T_バイナリ] VALUES (NULL, NULL, NULL, NEWID(), N'u', N'a.jpg', N'K1', 0x010203); " &
+            sql.Execute(database, "INSERT INTO [T_バイナリ] VALUES (NULL, NULL, NULL, NEWID(), N'u', N'a.jpg', N'K1', 0x010203); " &
                         "INSERT INTO [T_バイナリ] VALUES (NULL, NULL, NULL, NEWID(), N'u', N'b.jpg', N'K2', 0x0405)")
+        Else
+            sql.Execute(database, "DROP TABLE [T_バイナリ]")
         End If
         Dim marker = Path.Combine(Path.GetDirectoryName(GetType(BinaryMigration).Assembly.Location), "Migration", database & ".json")
         File.Delete(marker)
