@@ -186,53 +186,123 @@ Public Class FcFsMigrationCommandJobTests
         Assert.Contains("再起動後にこのアップグレードプログラムが再度実行されます。", command.ResultMessage)
     End Sub
 
-    ' Job 1: the program, started beside GardeRio.exe as shipped, finds both SQL Server commands
-    ' not needed (the running stand-in is 15, GardeRio's setup 14), migrates the version 7
-    ' database in its progress dialog, and stops at the first command that cannot run, showing its
-    ' message until the user clicks OK.
+    ''' <summary>
+    ''' Starts the tool as stubs/Netsh/fcfsmigration.sh lays it (beside GardeRio.exe and the
+    ''' stand-ins) in home, pointed at the fixture's instance, on a private X display where every
+    ''' second each window's name is noted and OK is clicked. HOME is home too (the RunOnce key, user
+    ''' settings and log stay there). Returns the exit code and the window names seen.
+    ''' </summary>
+    Private Async Function RunStartScript(home As String, env As IDictionary(Of String, String), Optional instance As String = Nothing) As Task(Of (ExitCode As String, Seen As String()))
+        Dim config = XDocument.Load(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FcFsMigration.exe.config"))
+        For Each setting In config.Descendants("setting")
+            Select Case setting.@name
+                Case "SqlServerInstance" : setting.<value>.Single().Value = If(instance, sql.InstanceDataSourceWithPort())
+                Case "SqlPassword" : setting.<value>.Single().Value = sql.Password
+            End Select
+        Next
+        config.Save(Path.Combine(home, "FcFsMigration.exe.config"))
+        File.WriteAllText(Path.Combine(home, "drive.sh"),
+            """$@"" & pid=$!" & vbLf &
+            "while kill -0 $pid; do sleep 1" & vbLf &
+            "  for w in $(xdotool search --onlyvisible --name .); do xdotool getwindowname $w; done >> seen.txt" & vbLf &
+            "  for w in $(xdotool search --onlyvisible --name '^OK$'); do xdotool mousemove --window $w 5 5 click 1; done" & vbLf &
+            "done 2>/dev/null" & vbLf &
+            "wait $pid; echo $? > rc" & vbLf)
+        Dim script = AppDomain.CurrentDomain.BaseDirectory
+        While Not File.Exists(Path.Combine(script, "stubs/Netsh/fcfsmigration.sh"))
+            script = Path.GetDirectoryName(script)
+        End While
+        Dim info As New ProcessStartInfo("xvfb-run", $"-a sh drive.sh sh ""{Path.Combine(script, "stubs/Netsh/fcfsmigration.sh")}""") With {.UseShellExecute = False, .WorkingDirectory = home}
+        info.EnvironmentVariables("FCFS_HOME") = home
+        info.EnvironmentVariables("HOME") = home
+        info.EnvironmentVariables("BACKEND_SERVICES") = Path.Combine(work, "services.ini")
+        For Each pair In env
+            info.EnvironmentVariables(pair.Key) = pair.Value
+        Next
+        ' Awaited, not waited for: the test holds no pool thread while the program runs.
+        Dim exited As New TaskCompletionSource(Of Boolean)
+        Using p As New Process With {.StartInfo = info, .EnableRaisingEvents = True}
+            AddHandler p.Exited, Sub() exited.TrySetResult(True)
+            p.Start()
+            If Await Task.WhenAny(exited.Task, Task.Delay(120000)) IsNot exited.Task Then p.Kill()
+        End Using
+        Return (File.ReadAllText(Path.Combine(home, "rc")).Trim(), File.ReadAllLines(Path.Combine(home, "seen.txt")))
+    End Function
+
+    ' Job 1: the program, started by its script, finds both SQL Server commands not needed (the
+    ' running stand-in is 15, GardeRio's setup 14), migrates the version 7 database in its progress
+    ' dialog, and stops at the first command that cannot run (no bundle), showing its message
+    ' until the user clicks OK.
     <Fact>
     Public Async Function ProgramStartRunsTheCommandsInOrderAndShowsTheirMessages() As Task
         Dim database = "起動" & Guid.NewGuid().ToString("N").Substring(0, 6)
         CreateVeltaTixDatabase(database, "7.2.000")
         sql.Execute("master", "EXEC sp_configure 'filestream access level', 2; RECONFIGURE")
-        Using home As New GardeRioTests.GardeRioHome()
-            Dim bin = AppDomain.CurrentDomain.BaseDirectory
-            For Each f In Directory.GetFiles(bin, "*.dll").Concat({Path.Combine(bin, "FcFsMigration.exe"), Path.Combine(bin, "FcFsMigration.exe.config")})
-                If Not File.Exists(Path.Combine(home.Dir, Path.GetFileName(f))) Then File.Copy(f, Path.Combine(home.Dir, Path.GetFileName(f)))
-            Next
-            Dim config = XDocument.Load(Path.Combine(home.Dir, "FcFsMigration.exe.config"))
-            For Each setting In config.Descendants("setting")
-                Select Case setting.@name
-                    Case "SqlServerInstance" : setting.<value>.Single().Value = sql.InstanceDataSourceWithPort()
-                    Case "SqlPassword" : setting.<value>.Single().Value = sql.Password
-                End Select
-            Next
-            config.Save(Path.Combine(home.Dir, "FcFsMigration.exe.config"))
-            File.WriteAllText(Path.Combine(home.Dir, "drive.sh"),
-                """$@"" & pid=$!" & vbLf &
-                "while kill -0 $pid; do sleep 1" & vbLf &
-                "  for w in $(xdotool search --onlyvisible --name .); do xdotool getwindowname $w; done >> seen.txt" & vbLf &
-                "  for w in $(xdotool search --onlyvisible --name '^OK$'); do xdotool mousemove --window $w 5 5 click 1; done" & vbLf &
-                "done 2>/dev/null" & vbLf &
-                "wait $pid; echo $? > rc" & vbLf)
-            Dim info As New ProcessStartInfo("xvfb-run", "-a sh drive.sh mono FcFsMigration.exe") With {.UseShellExecute = False, .WorkingDirectory = home.Dir}
-            For Each pair In home.Env
-                info.EnvironmentVariables(pair.Key) = pair.Value
-            Next
-            info.EnvironmentVariables("BACKEND_SERVICES") = Path.Combine(work, "services.ini")
-            ' Awaited, not waited for: the test holds no pool thread while the program runs.
-            Dim exited As New TaskCompletionSource(Of Boolean)
-            Using p As New Process With {.StartInfo = info, .EnableRaisingEvents = True}
-                AddHandler p.Exited, Sub() exited.TrySetResult(True)
-                p.Start()
-                If Await Task.WhenAny(exited.Task, Task.Delay(120000)) IsNot exited.Task Then p.Kill()
-            End Using
+        Dim home = Directory.CreateDirectory(Path.Combine(work, "home")).FullName
 
-            Assert.Equal("1", File.ReadAllText(Path.Combine(home.Dir, "rc")).Trim())
-            Assert.Contains("アップデート用のクライアントプログラムが配置されていません。", File.ReadAllLines(Path.Combine(home.Dir, "seen.txt")))
-            Assert.Equal(2, CInt(sql.Scalar(database, "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
-            Assert.Empty(home.Log)
-        End Using
+        Dim run = Await RunStartScript(home, New Dictionary(Of String, String))
+
+        Assert.Equal("1", run.ExitCode)
+        Assert.Contains("アップデート用のクライアントプログラムが配置されていません。", run.Seen)
+        Assert.Equal(2, CInt(sql.Scalar(database, "SELECT COUNT(*) FROM [T_バイナリ_FS]")))
+        Assert.False(File.Exists(Path.Combine(home, "installers.log")))
+    End Function
+
+    ' Job 1 to its end: with a bundle, a client folder in "C:\" and IIS laid as the README says, the
+    ' script's run goes through all six commands: the client zip is copied and stored, the web
+    ' application synced, and the tool ends with its completion message.
+    <Fact>
+    Public Async Function StartScriptRunsAllSixCommandsToTheEnd() As Task
+        Dim database = "全件" & Guid.NewGuid().ToString("N").Substring(0, 6)
+        CreateVeltaTixDatabase(database, "7.1.000")
+        sql.Execute("master", "EXEC sp_configure 'filestream access level', 2; RECONFIGURE")
+        Dim home = Directory.CreateDirectory(Path.Combine(work, "home")).FullName
+        Dim client = Directory.CreateDirectory(Path.Combine(home, "C:\", "VeltaTixVer7_A")).FullName, site = Directory.CreateDirectory(Path.Combine(work, "site")).FullName
+        File.WriteAllText(Path.Combine(client, "VeltaTixV7.exe"), "")
+        Dim bundle = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "FcFsMigration2", "TestData", "Bundle")
+        Directory.CreateDirectory(Path.Combine(home, "Bundle"))
+        For Each f In Directory.GetFiles(bundle)
+            File.Copy(f, Path.Combine(home, "Bundle", Path.GetFileName(f)))
+        Next
+        Dim inetStp = Directory.CreateDirectory(Path.Combine(home, "registry/LocalMachine/software/microsoft/inetstp")).FullName
+        File.WriteAllText(Path.Combine(inetStp, "values.xml"), "<values><value name=""MajorVersion"" type=""int"">10</value></values>")
+        File.WriteAllText(Path.Combine(work, "iis.ini"), "Default Web Site/fcportable_asp_v2 = " & site)
+
+        Dim run = Await RunStartScript(home, New Dictionary(Of String, String) From {{"BACKEND_IIS", Path.Combine(work, "iis.ini")}})
+
+        Assert.Equal("0", run.ExitCode)
+        Assert.Contains("アップグレードが完了しました。", run.Seen)
+        Assert.True(File.Exists(Path.Combine(client, "VeltaTixKyotakuEx.zip")))
+        Assert.Equal("7.2.000", sql.Scalar(database, "SELECT [居宅版_最新バージョン番号] FROM [K_管理情報]"))
+        Assert.True(File.Exists(Path.Combine(site, "Web.config")))
+    End Function
+
+    ' Job 1's restart path: against an old server (12.0, uninstalled first) GardeRio fails (its
+    ' extractor), so the tool registers itself under RunOnce, in the key the script lays as Windows
+    ' has it, and ends with the restart message.
+    <Fact>
+    Public Async Function StartScriptRegistersARestartWhenGardeRioFails() As Task
+        Dim instance = "O" & Process.GetCurrentProcess().Id, data = Path.Combine(work, "data"), pid = Path.Combine(work, "pid")
+        Dim host = Environment.GetEnvironmentVariable("DOTNET_HOST_PATH")
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        File.AppendAllText(Path.Combine(work, "services.ini"), $"[MSSQL${instance}]{vbLf}address = 127.0.0.1:{port}{vbLf}" &
+                           $"start = ""{If(String.IsNullOrEmpty(host), "dotnet", host)}"" ""{SqlServerFixture.StandInPath()}"" --port {port} --data ""{data}"" --instance {instance} --parent-pid {Process.GetCurrentProcess().Id} --version 12.0.2000.8 & echo $! > ""{pid}""{vbLf}" &
+                           $"stop = kill $(cat ""{pid}""){vbLf}")
+        Dim home = Directory.CreateDirectory(Path.Combine(work, "home")).FullName
+        ' The old server's database file (an empty SQLite file to the stand-in); the tool starts the service itself.
+        File.WriteAllBytes(Path.Combine(Directory.CreateDirectory(data).FullName, "旧.mdf"), {})
+        Try
+            Dim run = Await RunStartScript(home, New Dictionary(Of String, String) From {{"FCFS_SQL_VERSION", "12.0"}, {"INSTALLERS_EXIT_EXTRACT", "1"}}, $"localhost\{instance},{port}")
+
+            Assert.Equal("0", run.ExitCode)
+            Assert.Contains("SQL Server のインストールが完了していません。", run.Seen)
+            Assert.Contains(Path.Combine(home, "FcFsMigration.exe"), File.ReadAllText(Path.Combine(home, ".mono/registry/CurrentUser/software/microsoft/windows/currentversion/runonce/values.xml")))
+        Finally
+            If File.Exists(pid) Then Process.Start("sh", $"-c ""kill $(cat '{pid}')""").WaitForExit()
+        End Try
     End Function
 
 End Class
