@@ -1419,7 +1419,7 @@ Public Class fcp_sql_access
                 Dim sdr As SqlClient.SqlDataReader = sqlUpdate.ExecuteReader()
 
                 sdr.Read()
-                Dim MaxKey As Integer = CInt(sdr("MaxKey")) + 1
+                Dim MaxKey As Integer = If(IsDBNull(sdr("MaxKey")), 0, CInt(sdr("MaxKey"))) + 1
 
                 sdr.Close()
 

@@ -144,6 +144,15 @@ Namespace FcPortableAsp
         End Sub
 
         <Fact>
+        Public Sub Write_History_IntoAnEmptyM_履歴_StoresTheFirstValueAs1()
+            Const emptyDb As String = "FcpTest履歴空"
+            host.Execute(emptyDb, "CREATE TABLE M_履歴 (更新キー uniqueidentifier, 項目名 nvarchar(20), 登録Seq番号 int, 値 nvarchar(100), レコード削除情報 nvarchar(50) NULL, レコード更新情報 datetime NULL, レコード作成情報 datetime NULL, 更新ユーザー情報 nvarchar(20) NULL)", create:=True)
+            Dim answer = host.Post("type=write&databasename=" & emptyDb, "{""TBL"":{""M_履歴"":[{""項目名"":""申し送り"",""値"":""散歩""}]}}")
+            Assert.StartsWith("OK", answer)
+            Assert.Equal(1, CInt(host.Scalar("SELECT 登録Seq番号 FROM M_履歴 WHERE 値 = N'散歩'", emptyDb)))
+        End Sub
+
+        <Fact>
         Public Sub Write_FailingRecord_RollsBackTheWholeBody_AndAnswersNG()
             Dim answer = Write("T_日常業務_バイタル", "{""FK_利用者"":""U009"",""体温"":""36.0""},{""体温"":""36.1""}")
             Assert.StartsWith("NG：SQLsever更新に失敗：", answer)
