@@ -103,6 +103,7 @@ Namespace BrameTraTests
             Assert.Equal("A,FF,", fc.To16進数文字列FromByteArray({10, 255}))
             Assert.Equal(New Byte() {10, 255, 16, 0}, fc.ToByteArrayFrom16進数文字列("A,FF,10,0,"))
             Assert.Equal(2, fc.Getよみインデックス("カ"))
+            Assert.Equal(2, fc.Getよみインデックス("ｶ"))
             Assert.Equal(11, fc.Getよみインデックス("A"))
             With fc.s文字関係
                 Dim s = "a,b" & vbCrLf & "x'""y" & vbCr
@@ -113,6 +114,7 @@ Namespace BrameTraTests
                 Assert.Equal("0", .Checkチェックディジット計算_モジュラス10方式("1231"))
                 Assert.Equal("", .Checkチェックディジット計算_モジュラス10方式("1230"))
                 Assert.Equal("1.50KB", .LongToバイト単位文字列(1536))
+                Assert.Equal("かき", .To全角ひらがな("ｶｷ"))
             End With
         End Sub
 
