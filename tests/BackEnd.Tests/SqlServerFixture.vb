@@ -75,6 +75,26 @@ Public Class SqlServerFixture
         Throw New FileNotFoundException("Build stubs/SqlServer first (dotnet build BackEnd.sln).")
     End Function
 
+    Public Shared Function FreePort() As Integer
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Return port
+    End Function
+
+    ''' <summary>
+    ''' A section of the service stand-in's settings (BACKEND_SERVICES) for MSSQL$instance served on
+    ''' port: its start command runs a SQL Server stand-in of this version with its data in
+    ''' dataDirectory and adds its process id to the file pids; its stop command kills the last one.
+    ''' </summary>
+    Public Shared Function ServiceSection(instance As String, port As Integer, dataDirectory As String, pids As String, version As String) As String
+        Dim host = Environment.GetEnvironmentVariable("DOTNET_HOST_PATH")
+        Return $"[MSSQL${instance}]{vbLf}address = 127.0.0.1:{port}{vbLf}" &
+               $"start = ""{If(String.IsNullOrEmpty(host), "dotnet", host)}"" ""{StandInPath()}"" --port {port} --data ""{dataDirectory}"" --instance {instance} --parent-pid {Process.GetCurrentProcess().Id} --version {version} & echo $! >> ""{pids}""{vbLf}" &
+               $"stop = kill $(tail -1 ""{pids}""){vbLf}"
+    End Function
+
     ''' <summary>"127.0.0.1,port": reaches the stand-in without SQL Browser.</summary>
     Public ReadOnly Property DataSource As String
         Get

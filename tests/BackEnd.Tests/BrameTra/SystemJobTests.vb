@@ -113,13 +113,8 @@ Namespace BrameTraTests
             File.Copy(Path.Combine(bin, "Installers.exe"), Path.Combine(dir, "cmd.exe"))
             File.Copy(Path.Combine(bin, "Installers.exe"), Path.Combine(dir, "net.exe"))
             File.Copy(Path.Combine(bin, "System.ServiceProcess.dll"), Path.Combine(dir, "System.ServiceProcess.dll"))
-            Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-            probe.Start()
-            Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-            probe.Stop()
-            Dim host = Environment.GetEnvironmentVariable("DOTNET_HOST_PATH")
-            File.WriteAllText(Path.Combine(dir, "services.ini"), $"[MSSQL${instance}]{vbLf}address = 127.0.0.1:{port}{vbLf}" &
-                              $"start = ""{If(String.IsNullOrEmpty(host), "dotnet", host)}"" ""{SqlServerFixture.StandInPath()}"" --port {port} --data ""{dir}"" --instance {instance} --parent-pid {Process.GetCurrentProcess().Id} & echo $! > ""{dir}/pid""{vbLf}")
+            Dim pids = Path.Combine(dir, "pids")
+            File.WriteAllText(Path.Combine(dir, "services.ini"), SqlServerFixture.ServiceSection(instance, SqlServerFixture.FreePort(), dir, pids, "15.0.2000.5"))
             Environment.SetEnvironmentVariable("BACKEND_SERVICES", Path.Combine(dir, "services.ini"))
             Environment.SetEnvironmentVariable("ComSpec", Path.Combine(dir, "cmd.exe"))
             Try
@@ -141,7 +136,7 @@ Namespace BrameTraTests
             Finally
                 Environment.SetEnvironmentVariable("BACKEND_SERVICES", Nothing)
                 Environment.SetEnvironmentVariable("ComSpec", Nothing)
-                If File.Exists(Path.Combine(dir, "pid")) Then Process.GetProcessById(CInt(File.ReadAllText(Path.Combine(dir, "pid")))).Kill()
+                If File.Exists(pids) Then Process.GetProcessById(CInt(File.ReadAllLines(pids).Last())).Kill()
                 Directory.Delete(dir, True)
             End Try
         End Sub

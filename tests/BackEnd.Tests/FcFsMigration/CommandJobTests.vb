@@ -120,13 +120,8 @@ Public Class FcFsMigrationCommandJobTests
     <Fact>
     Public Sub InstallRunsGardeRioThenRestartsTheServerAndUpdatesTheFirewall()
         Dim instance = "R" & Process.GetCurrentProcess().Id, data = Path.Combine(work, "data"), pids = Path.Combine(work, "pids")
-        Dim port As Integer, host = Environment.GetEnvironmentVariable("DOTNET_HOST_PATH")
-        If String.IsNullOrEmpty(host) Then host = "dotnet"
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start() : port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port : probe.Stop()
-        File.AppendAllText(Path.Combine(work, "services.ini"), $"[MSSQL${instance}]{vbLf}address = 127.0.0.1:{port}{vbLf}" &
-                           $"start = ""{host}"" ""{SqlServerFixture.StandInPath()}"" --port {port} --data ""{data}"" --instance {instance} --parent-pid {Process.GetCurrentProcess().Id} --version 14.0.1000.169 & echo $! >> ""{pids}""{vbLf}" &
-                           $"stop = kill $(tail -1 ""{pids}""){vbLf}")
+        Dim port = SqlServerFixture.FreePort()
+        File.AppendAllText(Path.Combine(work, "services.ini"), SqlServerFixture.ServiceSection(instance, port, data, pids, "14.0.1000.169"))
         Dim ipAll = $"SOFTWARE\Microsoft\Microsoft SQL Server\MSSQL14.{instance}\MSSQLServer\SuperSocketNetLib\Tcp\IPAll"
         Microsoft.Win32.Registry.LocalMachine.CreateSubKey(ipAll).Dispose() ' as the setup creates it
         Using home As New GardeRioTests.GardeRioHome()
@@ -282,15 +277,8 @@ Public Class FcFsMigrationCommandJobTests
     ' has it, and ends with the restart message.
     <Fact>
     Public Async Function StartScriptRegistersARestartWhenGardeRioFails() As Task
-        Dim instance = "O" & Process.GetCurrentProcess().Id, data = Path.Combine(work, "data"), pid = Path.Combine(work, "pid")
-        Dim host = Environment.GetEnvironmentVariable("DOTNET_HOST_PATH")
-        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
-        probe.Stop()
-        File.AppendAllText(Path.Combine(work, "services.ini"), $"[MSSQL${instance}]{vbLf}address = 127.0.0.1:{port}{vbLf}" &
-                           $"start = ""{If(String.IsNullOrEmpty(host), "dotnet", host)}"" ""{SqlServerFixture.StandInPath()}"" --port {port} --data ""{data}"" --instance {instance} --parent-pid {Process.GetCurrentProcess().Id} --version 12.0.2000.8 & echo $! > ""{pid}""{vbLf}" &
-                           $"stop = kill $(cat ""{pid}""){vbLf}")
+        Dim instance = "O" & Process.GetCurrentProcess().Id, data = Path.Combine(work, "data"), pids = Path.Combine(work, "pids"), port = SqlServerFixture.FreePort()
+        File.AppendAllText(Path.Combine(work, "services.ini"), SqlServerFixture.ServiceSection(instance, port, data, pids, "12.0.2000.8"))
         Dim home = Directory.CreateDirectory(Path.Combine(work, "home")).FullName
         ' The old server's database file (an empty SQLite file to the stand-in); the tool starts the service itself.
         File.WriteAllBytes(Path.Combine(Directory.CreateDirectory(data).FullName, "旧.mdf"), {})
@@ -301,7 +289,7 @@ Public Class FcFsMigrationCommandJobTests
             Assert.Contains("SQL Server のインストールが完了していません。", run.Seen)
             Assert.Contains(Path.Combine(home, "FcFsMigration.exe"), File.ReadAllText(Path.Combine(home, ".mono/registry/CurrentUser/software/microsoft/windows/currentversion/runonce/values.xml")))
         Finally
-            If File.Exists(pid) Then Process.Start("sh", $"-c ""kill $(cat '{pid}')""").WaitForExit()
+            If File.Exists(pids) Then Process.GetProcessById(CInt(File.ReadAllLines(pids).Last())).Kill()
         End Try
     End Function
 
