@@ -75,6 +75,7 @@ Public Class SqlServerFixture
         Throw New FileNotFoundException("Build stubs/SqlServer first (dotnet build BackEnd.sln).")
     End Function
 
+    ''' <summary>A TCP port on 127.0.0.1 that is free now.</summary>
     Public Shared Function FreePort() As Integer
         Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
         probe.Start()
