@@ -371,18 +371,15 @@ Public MustInherit Class SqlAccessProvider
         con = New System.Data.SqlClient.SqlConnection
 
         Dim conString As String = ""
-        If (DbName.Length > 10 AndAlso DbName.Substring(0, 11).ToUpper = "VELTATIXV5") Then
-            Dim builder As New System.Data.SqlClient.SqlConnectionStringBuilder()
+        If (DbName.Length > 10 AndAlso DbName.Substring(0, 10).ToUpper = "VELTATIXV5") Then
+            Dim builder As New System.Data.SqlClient.SqlConnectionStringBuilder(System.Configuration.ConfigurationManager.ConnectionStrings("FCApplicationServicesV5").ConnectionString)
             builder.DataSource = String.Format("{0}\{1}", serverName, "VELTATIXV3")
             builder.InitialCatalog = DbName
-            builder.UserID = "sa"
-            builder.Password = "YOUR_SA_PASSWORD"
             builder.ConnectTimeout = 10
             conString = builder.ConnectionString
         Else
             Dim connectionStringSettings As System.Configuration.ConnectionStringSettings = System.Configuration.ConfigurationManager.ConnectionStrings("FCApplicationServices")
             Dim builder As New System.Data.SqlClient.SqlConnectionStringBuilder(connectionStringSettings.ConnectionString)
-            builder.Password = "YOUR_DB_PASSWORD"
             builder.InitialCatalog = DbName
             builder.ConnectTimeout = 10
             conString = builder.ConnectionString
@@ -428,6 +425,8 @@ Public Class SqlCreateUpdateDeleteProvider
             ret = cmd.ExecuteNonQuery()
 
             tran.Commit()
+            tran.Dispose()
+            cmd.Dispose()
 
             If con.State <> ConnectionState.Closed Then con.Close()
             con.Dispose()

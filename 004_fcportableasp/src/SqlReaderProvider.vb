@@ -31,7 +31,7 @@ Public Class SqlReaderProvider
                 & ex.StackTrace, Nothing)
 
             sqlcmd.Dispose()
-            sqlcon.Close()
+            If sqlcon IsNot Nothing Then sqlcon.Close()
 
             Return "NG" & Chr(9) & ex.Message & vbCrLf & ex.StackTrace
         End Try

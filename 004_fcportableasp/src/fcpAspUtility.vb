@@ -7,7 +7,6 @@ Imports System.Text
 ''' SELECT and FROM, so every table named here must also be joined in the calling query.
 ''' </summary>
 Public Class fcpAspUtility
-    Public Const SQLServer_Password_V6 As String = "<V6 password>"
     'T_予定管理_居宅週間テーブルのフィールドをすべて取得
     Public Shared Function makeField居宅週間スケジュール() As String
         Dim work As New StringBuilder
@@ -88,9 +87,9 @@ Public Class fcpAspUtility
 
     'SQLサービスの名前を取得
     Public Shared Function getSQLserviceName(dbName As String) As String
-        ' The length test keeps Substring(0, 11) from throwing on names shorter than eleven
-        ' characters. The prefix match ignores case.
-        If dbName.Length > 10 AndAlso dbName.Substring(0, 11).ToUpper = "VELTATIXV5" Then
+        ' The length test keeps Substring(0, 10) from throwing on short names. The prefix match
+        ' ignores case.
+        If dbName.Length > 10 AndAlso dbName.Substring(0, 10).ToUpper = "VELTATIXV5" Then
             Return "MSSQL$VELTATIXV3"
         End If
         Dim setting As ConnectionStringSettings = _
@@ -121,18 +120,18 @@ Public Class fcpAspUtility
     Public Shared Function GetConnectionString(databaseName As String) As String
         Dim retStr As String = ""
 
-        ' Uses the same prefix rule as getSQLserviceName. Here the database name also serves as
-        ' the server host, and the instance name is fixed.
-        If databaseName.Length > 10 AndAlso databaseName.Substring(0, 11).ToUpper = "VELTATIXV5" Then
-            retStr = String.Format("data source={0}\{1};Initial Catalog={2};user id={3};password={4};connection timeout={5}", _
-                    databaseName, "VELTATIXV3", databaseName, "sa", "<V5 password>", 10)
+        ' Uses the same prefix rule as getSQLserviceName: the VELTATIXV3 instance of this computer,
+        ' with the login of the FCApplicationServicesV5 connection string.
+        If databaseName.Length > 10 AndAlso databaseName.Substring(0, 10).ToUpper = "VELTATIXV5" Then
+            retStr = ConfigurationManager.ConnectionStrings("FCApplicationServicesV5").ConnectionString & String.Format("data source={0}\{1};Initial Catalog={2};connection timeout={3}", _
+                    "localhost", "VELTATIXV3", databaseName, 10)
         Else
             Dim setting As ConnectionStringSettings = _
                 ConfigurationManager.ConnectionStrings("FCApplicationServices")
-            ' The configured string is appended to directly, so it must end with a semicolon for
-            ' these keys to parse.
-            retStr = setting.ConnectionString & String.Format("password={0};Initial Catalog={1};connection timeout={2}", _
-                    SQLServer_Password_V6, databaseName, 10)
+            ' The configured string (with its login) is appended to directly, so it must end with
+            ' a semicolon for these keys to parse.
+            retStr = setting.ConnectionString & String.Format("Initial Catalog={0};connection timeout={1}", _
+                    databaseName, 10)
         End If
         Return retStr
     End Function

@@ -139,6 +139,7 @@ Public Class fcp_sql_access
             LogWriter.writeDebuggingLog("■■■ASPスクリプト終了■■■")
             blnInstallComplete = True
         End If
+        sqlService.Dispose()
 
         Return blnInstallComplete
     End Function
@@ -1314,6 +1315,7 @@ Public Class fcp_sql_access
                 Else
 
                     Response.Write("NG：JSONの内容がありません。")
+                    Return
                 End If
 
 
@@ -1600,6 +1602,7 @@ Public Class fcp_sql_access
 
                 invaluekey = invaluekey & "レコード作成情報,レコード更新情報"
                 fkValue = fkValue & String.Format("'{0}','{1}'", fcpAspUtility.convertレコード更新_作成情報日付(Now), fcpAspUtility.convertレコード更新_作成情報日付(Now))
+                new更新キー = System.Guid.NewGuid().ToString()
 
                 sqlUpdate.CommandText = String.Format("Insert Into {0} (更新キー, {1} ) values ('{2}', {3} )", StrTableName, invaluekey, new更新キー, fkValue)
 
@@ -1651,6 +1654,7 @@ Public Class fcp_sql_access
             Dim ユーザー As String = ""
 
             sqlUpdate.CommandText = ""
+            sqlUpdate.Parameters.Clear()
 
             For i = 0 To record.Count - 1
 
@@ -1745,6 +1749,7 @@ Public Class fcp_sql_access
 
                 invaluekey = invaluekey & "レコード作成情報,レコード更新情報"
                 fkValue = fkValue & String.Format("'{0}','{1}'", fcpAspUtility.convertレコード更新_作成情報日付(Now), fcpAspUtility.convertレコード更新_作成情報日付(Now))
+                new更新キー = System.Guid.NewGuid().ToString()
 
                 sqlUpdate.CommandText = String.Format("Insert Into {0} (更新キー, {1} ) values ('{2}', {3} )", QuoteSqlIdentifier(StrTableName),
                                                       invaluekey, new更新キー, fkValue)
@@ -1833,7 +1838,9 @@ Public Class fcp_sql_access
 
         LogWriter.writeDebuggingLog(String.Format("更新：経過記録 VeltaTixのリスト更新SQL 最新作成日：{0}", sqlUpdate.CommandText))
         updateSql = sqlUpdate.CommandText
-        Return CDate(sqlUpdate.ExecuteScalar())
+        ' No record left (the last one was deleted) gives Nothing, which is stored as NULL.
+        Dim lastupdatetime As Object = sqlUpdate.ExecuteScalar()
+        Return If(IsDBNull(lastupdatetime), Nothing, CDate(lastupdatetime))
 
     End Function
 
@@ -1848,13 +1855,14 @@ Public Class fcp_sql_access
                                                    ByVal UpdateUser As String, ByVal count As Integer, ByVal lastupdatetime As DateTime)
 
         sqlUpdate.CommandText = String.Format("UPDATE M_利用者_個人 set ", StrTableName)
+        Dim lastupdate As String = If(lastupdatetime = Nothing, "NULL", String.Format("'{0}'", lastupdatetime))
 
         If StrTableName = "T_経過記録" Then
-            sqlUpdate.CommandText &= String.Format("サービス計画書_支援経過_最終更新日 = '{0}' ", lastupdatetime)
+            sqlUpdate.CommandText &= String.Format("サービス計画書_支援経過_最終更新日 = {0} ", lastupdate)
             sqlUpdate.CommandText &= " , "
             sqlUpdate.CommandText &= String.Format("サービス計画書_支援経過_回数 = '{0}' ", count)
         ElseIf StrTableName = "T_サービス計画_介護支援経過" Then
-            sqlUpdate.CommandText &= String.Format("提供_支援経過_最終更新日 = '{0}' ", lastupdatetime)
+            sqlUpdate.CommandText &= String.Format("提供_支援経過_最終更新日 = {0} ", lastupdate)
             sqlUpdate.CommandText &= " , "
             sqlUpdate.CommandText &= String.Format("提供_支援経過_回数 = '{0}' ", count)
         End If
@@ -2080,6 +2088,7 @@ Public Class fcp_sql_access
         Else
             new更新キー = sqlUpdate.ExecuteScalar() + 1
         End If
+        Dim isInserted As Boolean = False
 
         For Each record As Hashtable In records
 
@@ -2126,6 +2135,9 @@ Public Class fcp_sql_access
 
             If whereCommand = "" Then
                 sqlUpdate.CommandText = ""
+                ' Each new record takes the next PK after the one inserted before it.
+                If isInserted Then new更新キー = CInt(new更新キー) + 1
+                isInserted = True
 
                 Dim invaluekey As String = ""
                 Dim fkValue As String = ""

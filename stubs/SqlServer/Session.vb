@@ -184,6 +184,11 @@ Friend Class Session
         End If
         Dim params As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
         For i = 2 To values.Count - 1
+            If params.ContainsKey(values(i).Key) Then
+                w.Message(True, 134, 15, String.Format("The variable name '{0}' has already been declared. Variable names must be unique within a query batch or stored procedure.", values(i).Key), srv.Name)
+                w.Done(&HFE, 2, 0, 0)
+                Return
+            End If
             params(values(i).Key) = values(i).Value
         Next
         Dim ok = db.Execute(CStr(values(0).Value), params, w, &HFF)

@@ -82,6 +82,7 @@ Namespace FcPortableAsp
         Public Sub Errors_NoDatabaseName_NoType_UnknownCase_StoppedService()
             Assert.Equal("NG:databasename:データベース名が送られていません。", host.Post("type=system"))
             Assert.Equal("NG:POST「type」が送られていません。", host.Post(Db))
+            Assert.Equal("NG：JSONの内容がありません。", host.Post("type=write&" & Db))
             Assert.Equal("NG:「case」が渡されていないかパラメータがありません。【xyz】", host.Post("type=read&case=xyz&" & Db))
             Dim listener As New TcpListener(IPAddress.Loopback, 0)
             listener.Start()
@@ -90,6 +91,10 @@ Namespace FcPortableAsp
             host.WriteServices(closedPort)
             Try
                 Assert.Equal("NG:サーバーのデータベース" & vbTab & "サービスが停止しています。", host.Post("type=system&" & Db))
+                ' A VELTATIXV5 database is served by the VELTATIXV3 instance.
+                host.WriteServices(host.Port)
+                File.AppendAllText(host.ServicesFile, "[MSSQL$VELTATIXV3]" & vbLf & "address = 127.0.0.1:" & closedPort & vbLf)
+                Assert.Equal("NG:サーバーのデータベース" & vbTab & "サービスが停止しています。", host.Post("type=system&databasename=VELTATIXV5試験"))
             Finally
                 host.WriteServices(host.Port)
             End Try
@@ -135,15 +140,22 @@ Namespace FcPortableAsp
             ' 食事摂取: without 更新キー the row of that 利用者, day and 区分 is updated, else one is added.
             Dim meal = "{""FK_利用者"":""U001"",""対象年月日"":""2026-12-14 00:00:00"",""食事摂取_区分"":""{0}"",""主食"":""8""}"
             Assert.StartsWith("OK", Write("T_日常業務_食事摂取記録", meal.Replace("{0}", "朝食")))
-            Dim answer = Write("T_日常業務_食事摂取記録", meal.Replace("{0}", "昼食"))
+            Dim answer = Write("T_日常業務_食事摂取記録", meal.Replace("{0}", "夕食") & "," & meal.Replace("{0}", "昼食"))
             Assert.Equal("8", host.Scalar("SELECT 主食 FROM T_日常業務_食事摂取記録 WHERE 更新キー = '44444444-4444-4444-4444-444444444444'"))
             Assert.Equal("昼食", host.Scalar("SELECT 食事摂取_区分 FROM T_日常業務_食事摂取記録 WHERE 更新キー = '" & answer.Substring(3) & "'"))
+            Assert.Equal(2, CInt(host.Scalar("SELECT COUNT(DISTINCT 更新キー) FROM T_日常業務_食事摂取記録 WHERE 食事摂取_区分 IN (N'夕食', N'昼食')")))
             ' 機能訓練記録: a record without its PK gets the largest one plus one, which the answer gives.
             Assert.Equal("OK" & vbTab & "42", Write("T_日常業務_機能訓練記録01_基本", "{""FK_利用者"":""U002"",""内容"":""立ち上がり""}"))
             Assert.Equal("立ち上がり", host.Scalar("SELECT 内容 FROM T_日常業務_機能訓練記録01_基本 WHERE PK_機能訓練記録 = 42"))
-            ' バイナリ: the hex text goes in as bytes.
-            Assert.StartsWith("OK", Write("T_バイナリ", "{""キー"":""写真U002"",""データ"":""0a0b0c""}"))
+            Assert.Equal("OK" & vbTab & "44", Write("T_日常業務_機能訓練記録01_基本", "{""FK_利用者"":""U002"",""内容"":""歩行""},{""FK_利用者"":""U002"",""内容"":""体操""}"))
+            Assert.Equal("歩行", host.Scalar("SELECT 内容 FROM T_日常業務_機能訓練記録01_基本 WHERE PK_機能訓練記録 = 43"))
+            ' バイナリ: the hex text goes in as bytes; each new record gets its own 更新キー.
+            Assert.StartsWith("OK", Write("T_バイナリ", "{""キー"":""写真U002"",""データ"":""0a0b0c""},{""キー"":""写真U003"",""データ"":""0d""}"))
             Assert.Equal(New Byte() {10, 11, 12}, host.Scalar("SELECT データ FROM T_バイナリ WHERE キー = N'写真U002'"))
+            Dim keys = {"写真U002", "写真U003"}.Select(Function(k) host.Scalar("SELECT 更新キー FROM T_バイナリ WHERE キー = N'" & k & "'").ToString()).ToArray()
+            Assert.NotEqual(keys(0), keys(1))
+            Assert.StartsWith("OK", Write("T_バイナリ", "{""更新キー"":""" & keys(0) & """,""データ"":""01""},{""更新キー"":""" & keys(1) & """,""データ"":""02""}"))
+            Assert.Equal(New Byte() {1}, host.Scalar("SELECT データ FROM T_バイナリ WHERE キー = N'写真U002'"))
         End Sub
 
         <Fact>
@@ -168,6 +180,11 @@ Namespace FcPortableAsp
             Assert.Equal(2, CInt(host.Scalar("SELECT サービス計画書_支援経過_回数 FROM M_利用者_個人 WHERE PK_利用者 = N'U001'")))
             Assert.Equal(New DateTime(2026, 12, 12), CDate(host.Scalar("SELECT サービス計画書_支援経過_最終更新日 FROM M_利用者_個人 WHERE PK_利用者 = N'U001'")))
             Assert.True(CDate(host.Scalar("SELECT 利用者_基本_更新日 FROM K_管理情報")) > New DateTime(2020, 1, 1))
+            ' Deleting the only record of U002 leaves no count and no last date.
+            Dim answer = Write("T_経過記録", "{""FK_利用者"":""U002"",""年月日"":""2026-12-12 00:00:00"",""内容"":""散歩""}")
+            Assert.StartsWith("OK", Write("T_経過記録", "{""更新キー"":""" & answer.Substring(3) & """,""FK_利用者"":""U002"",""レコード削除情報"":""削除""}"))
+            Assert.Equal(0, CInt(host.Scalar("SELECT サービス計画書_支援経過_回数 FROM M_利用者_個人 WHERE PK_利用者 = N'U002'")))
+            Assert.IsType(Of DBNull)(host.Scalar("SELECT サービス計画書_支援経過_最終更新日 FROM M_利用者_個人 WHERE PK_利用者 = N'U002'"))
         End Sub
     End Class
 End Namespace
