@@ -129,6 +129,7 @@ Public Class ProgressDialog
             p.DashStyle = Drawing2D.DashStyle.Solid 'DashStyle.Dot 点線にする
             e.Graphics.DrawPath(p, gp)
         End Using
+        gp.Dispose()
     End Sub
 
     Private Sub cancelBackupButton_Click(sender As Object, e As EventArgs) Handles cancelBackupButton.Click

@@ -13,7 +13,7 @@ Partial Class Restore
 			' Dispose and MaxPoolSize has no effect.
 			Dim builder = New SqlConnectionStringBuilder With {
 				.DataSource = bakupParameter_.SQLServer,
-				.InitialCatalog = ".",
+				.InitialCatalog = "master",
 				.IntegratedSecurity = True,
 				.Pooling = False,
 				.MaxPoolSize = 512
