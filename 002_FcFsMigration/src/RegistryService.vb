@@ -29,10 +29,10 @@ Friend Class RegistryService
       Dim path = String.Format("SOFTWARE\Microsoft\Microsoft SQL Server\{0}\MSSQLServer\SuperSocketNetLib\Tcp\IPAll", instanceName)
       Using subKey = key.OpenSubKey(path, False)
         Dim port As Int32
-        If Int32.TryParse(DirectCast(subKey.GetValue("TcpPort"), String), port) Then
+        If subKey IsNot Nothing AndAlso Int32.TryParse(DirectCast(subKey.GetValue("TcpPort"), String), port) Then
           Return port
         Else
-          ' Nothing becomes 0 for Int32, so a missing or non-numeric port reads as 0.
+          ' Nothing becomes 0 for Int32, so a missing key or a missing or non-numeric port reads as 0.
           Return Nothing
         End If
       End Using

@@ -24,6 +24,7 @@ Public Class SystemManagementService
       If resultParams IsNot Nothing Then
         returnValue = CUInt(resultParams.GetPropertyValue("ReturnValue"))
       End If
+      If returnValue <> 0 Then Throw New Exception($"FILESTREAM を有効にできませんでした。（{returnValue}）")
     Next
   End Sub
 End Class

@@ -33,6 +33,13 @@ Public Class WindowsInstallerService
       Runtime.InteropServices.Marshal.ReleaseComObject(installer)
     End Try
     Dim record As WindowsInstaller.Record = view.Fetch()
-    Return record(1)
+    Runtime.InteropServices.Marshal.ReleaseComObject(view)
+    ' No row for the property: Nothing.
+    If record Is Nothing Then Return Nothing
+    Try
+      Return record(1)
+    Finally
+      Runtime.InteropServices.Marshal.ReleaseComObject(record)
+    End Try
   End Function
 End Class
