@@ -11,6 +11,7 @@ Public Structure aシステム関係_DATA
 
     Private Declare Function OpenProcess Lib "kernel32" (ByVal dwDesiredAccess As Integer, ByVal bInheritHandle As Integer, ByVal dwProcessId As Integer) As Integer
     Private Declare Function WaitForSingleObject Lib "kernel32" (ByVal hHandle As Integer, ByVal dwMilliseconds As Integer) As Integer
+    Private Declare Function CloseHandle Lib "kernel32" (ByVal hObject As Integer) As Integer
 
     Public Function GetDriveType(ByVal drive As String) As en.DriveType
         Try
@@ -149,9 +150,10 @@ Public Structure aシステム関係_DATA
 #Region "サーバーバージョン番号の取得：ファイル版"
     Public Function GetIntegerVersionNumber(ByVal serverVersion As String) As Integer
         If serverVersion = "" Then Return 0
-        ' Removing the dots turns "2.1.005" into 21005, so numbers compare correctly only when
-        ' both strings use the same padding; text that is not numeric throws.
-        Dim intVer As Integer = CInt(serverVersion.Replace(".", ""))
+        ' Major, minor and build take three digits each: "2.1.005" gives 2001005, so "7.10.000"
+        ' orders before "8.1.000"; text that is not a version throws.
+        Dim ver As New Version(serverVersion)
+        Dim intVer As Integer = ver.Major * 1000000 + ver.Minor * 1000 + ver.Build
         Return intVer
     End Function
 
@@ -174,6 +176,7 @@ Public Structure aシステム関係_DATA
                     handle = WaitForSingleObject(hProcess, 500)
                     _DoEvents()
                 Loop While handle = WAIT_TIMEOUT
+                CloseHandle(hProcess)
 
             Else
                 Shell(プログラム名_フルパス, 起動後のウィンドウスタイル, False)

@@ -965,6 +965,9 @@ J1:
     End Function
 
     Public Function Get略元号(d As Date) As String
+        If isNullDate(d) Then
+            Return ""
+        End If
         Return Get元号(d).Substring(0, 1)
     End Function
     Public Function Get英略元号() As String

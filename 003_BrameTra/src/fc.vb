@@ -372,6 +372,7 @@ Public Module fc
             End If
 
             'READ用
+            mAdoObj_Seq.CloseAll()
             mAdoObj_Seq = New cAdo(False)
             mAdoObj_Seq.OpenAdo(ds, db)
             '読みだしテストを追加

@@ -31,11 +31,11 @@ Public Module mSQLServerサービス開始確認
                 Case ServiceControllerStatus.Running
                     Return True
                 Case ServiceControllerStatus.Stopped
-                    MsgBox(メッセージ)
+                    If Not is開始メッセージ抑止 Then MsgBox(メッセージ)
                     ServiceStart(serviceName, service.Status)
                     ret = "開始"
                 Case ServiceControllerStatus.Paused
-                    MsgBox(メッセージ)
+                    If Not is開始メッセージ抑止 Then MsgBox(メッセージ)
                     ServiceStart(serviceName, service.Status)
                     ret = "再開"
             End Select
@@ -44,7 +44,7 @@ Public Module mSQLServerサービス開始確認
             ' to read the state after the net command.
             service = New ServiceController(serviceName)
             If service.Status = ServiceControllerStatus.Running Then
-                MsgBox("サービス[ " & serviceName & " ]を、" & ret & "しました")
+                If Not is開始メッセージ抑止 Then MsgBox("サービス[ " & serviceName & " ]を、" & ret & "しました")
                 Return True
             Else
                 ' Thrown only to reach the Catch block, so a service still not running shows the

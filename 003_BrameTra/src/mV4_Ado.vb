@@ -168,7 +168,7 @@ Public Module mV4_Ado
         ' Matches a record whose start or end lies in the range, or whose span contains the range
         ' start. For example, a range of 10:00-12:00 matches records running 09:00-11:00,
         ' 11:00-13:00 and 09:00-13:00.
-        Return String.Format("(([{0}] Between '{2}' And '{3}') Or ([{1}] Between '{2}' And '{3}') Or ('{2}' Between [{0}] And [{1}]))", iフィールド名_開始日時, iフィールド名_終了日時, salkey, fc.d日付関係.西暦YMDHM(saekey))
+        Return String.Format("(([{0}] Between '{2}' And '{3}') Or ([{1}] Between '{2}' And '{3}') Or ('{2}' Between [{0}] And [{1}]))", iフィールド名_開始日時, iフィールド名_終了日時, salkey, fc.d日付関係.西暦YMDHMS(saekey))
     End Function
     ''' <summary>
     ''' 指定されているフィールドの日時部分を、指定されている年月日のデータを検索する

@@ -322,20 +322,21 @@ Public Structure s文字関係_DATA
         Dim a(11) As String, i As Integer
         a(0) = ""
         a(1) = ""
-        a(2) = "ｱｲｳｴｵ"
+        a(2) = "ｱｲｳｴｵｧｨｩｪｫ"
         a(3) = "ｶｷｸｹｺ"
         a(4) = "ｻｼｽｾｿ"
-        a(5) = "ﾀﾁﾂﾃﾄ"
+        a(5) = "ﾀﾁﾂﾃﾄｯ"
         a(6) = "ﾅﾆﾇﾈﾉ"
         a(7) = "ﾊﾋﾌﾍﾎ"
         a(8) = "ﾏﾐﾑﾒﾓ"
-        a(9) = "ﾔﾕﾖ"
+        a(9) = "ﾔﾕﾖｬｭｮ"
         a(10) = "ﾗﾘﾙﾚﾛ"
         a(11) = "ﾜｦﾝ"
         ' Rows start at index 2, and a(0) and a(1) are never searched. 1 is returned when no row
-        ' holds the first character after half-width conversion.
+        ' holds the first character after half-width conversion (a voiced kana narrows to its
+        ' base character plus a mark, a small kana to its small form).
         For i = 2 To a.Length - 1
-            If InStr(a(i), To半角カタカナ(Mid(かな文字列, 1, 1))) > 0 Then
+            If InStr(a(i), Mid(To半角カタカナ(かな文字列), 1, 1)) > 0 Then
                 Return i
             End If
         Next
@@ -462,6 +463,7 @@ Public Structure s文字関係_DATA
                         iio_buf.Append(",")    'c 
                     Else
                         iio_buf.Append("&")
+                        iio_buf.Append(iac_acs)
                         iio_buf.Append(by1)
                     End If
                     iac_flg = False

@@ -76,6 +76,8 @@ Namespace BrameTraTests
             With fc.d日付関係
                 Assert.Equal("令和", .Get元号(#5/1/2019#))
                 Assert.Equal("H", .Get英略元号(#4/30/2019#))
+                Assert.Equal("令", .Get略元号(#5/1/2019#))
+                Assert.Equal("", .Get略元号(xConst.NULL_DATE))
                 Assert.Equal(#5/1/2019#, .GetJapaneseEraFirstDate("令和").Value)
                 Assert.Equal(#4/30/2019#, .GetJapaneseEraLastDate("平成").Value)
                 Assert.Equal(1, .GetJapaneseEraYearAsNumber(#5/1/2019#))
@@ -108,6 +110,9 @@ Namespace BrameTraTests
             With fc.s文字関係
                 Dim s = "a,b" & vbCrLf & "x'""y" & vbCr
                 Assert.Equal(s, .DecodeChar(.EncodeChar(s)))
+                Assert.Equal("R&D_1", .DecodeChar("R&D_1"))
+                Assert.Equal(3, .よみIndex("ガッコウ"))
+                Assert.Equal(5, .よみIndex("ッ"))
                 Assert.True(.Is数値(" -12 "))
                 Assert.False(.Is数値("1-2"))
                 Assert.Equal("a\", .AddTail("a"))

@@ -30,7 +30,8 @@ Namespace BrameTraTests
             With fc.aシステム関係
                 Dim v = .バージョン番号_簡易()
                 Assert.Matches("^\d+\.\d+\.\d{3}$", v)
-                Assert.Equal(CInt(v.Replace(".", "")), .GetIntegerVersionNumber(v))
+                Assert.Equal(2001005, .GetIntegerVersionNumber("2.1.005"))
+                Assert.True(.GetIntegerVersionNumber("7.10.000") < .GetIntegerVersionNumber("8.1.000"))
                 Assert.Equal(.実行時のEXEパス() & "\data\a.txt", .実行時のEXEパスを追加した完全パスを作成("data\a.txt"))
                 Assert.Equal(.実行時のEXEパス() & "\a.txt", .実行時のEXEパスを追加した完全パスを作成("\a.txt"))
                 Assert.Equal(en.DriveType.Fixed, .GetDriveType("/"))
@@ -118,21 +119,33 @@ Namespace BrameTraTests
             Environment.SetEnvironmentVariable("BACKEND_SERVICES", Path.Combine(dir, "services.ini"))
             Environment.SetEnvironmentVariable("ComSpec", Path.Combine(dir, "cmd.exe"))
             Try
-                Dim result = False
+                Dim result = False, boxes = 0
                 ' The message boxes before and after the start wait for OK: each is closed as it shows.
-                UiThread.Run(Sub()
-                                 Using timer As New Timer With {.Interval = 200}
-                                     AddHandler timer.Tick, Sub()
-                                                                For Each f In Application.OpenForms.Cast(Of Form)().ToArray()
-                                                                    f.Close()
-                                                                Next
-                                                            End Sub
-                                     timer.Start()
-                                     result = mSQLServerサービス開始確認.IsSQL_Serverサービス中("MSSQL$" & instance)
-                                 End Using
-                             End Sub)
+                Dim check = Sub(suppress As Boolean)
+                                UiThread.Run(Sub()
+                                                 Using timer As New Timer With {.Interval = 200}
+                                                     AddHandler timer.Tick, Sub()
+                                                                                For Each f In Application.OpenForms.Cast(Of Form)().ToArray()
+                                                                                    f.Close()
+                                                                                    boxes += 1
+                                                                                Next
+                                                                            End Sub
+                                                     timer.Start()
+                                                     result = mSQLServerサービス開始確認.IsSQL_Serverサービス中("MSSQL$" & instance, suppress)
+                                                 End Using
+                                             End Sub)
+                            End Sub
+                check(False)
                 Assert.True(result)
                 Assert.Equal({$"CMD /c net start MSSQL${instance}", $"NET start MSSQL${instance}"}, File.ReadAllLines(Path.Combine(dir, "installers.log")))
+                ' Stopped again, it is started with no message box when they are suppressed.
+                Process.GetProcessById(CInt(File.ReadAllLines(pids).Last())).Kill()
+                Threading.Thread.Sleep(1000)
+                boxes = 0
+                check(True)
+                Assert.True(result)
+                Assert.Equal(0, boxes)
+                Assert.Equal(4, File.ReadAllLines(Path.Combine(dir, "installers.log")).Length)
             Finally
                 Environment.SetEnvironmentVariable("BACKEND_SERVICES", Nothing)
                 Environment.SetEnvironmentVariable("ComSpec", Nothing)
