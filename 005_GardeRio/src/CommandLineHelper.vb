@@ -3,8 +3,8 @@ Imports System.Windows.Forms
 
 Module CommandLineHelper
     Function ParseCommandLineArg(ByVal arg As String, ByVal name As String) As String
-        ' Case-sensitive match; returns "", unlike Nothing, which means another switch.
-        If arg.Equals("/" & name) Then
+        ' Ignores case, as "/name=" below; returns "", unlike Nothing, which means another switch.
+        If arg.Equals("/" & name, StringComparison.OrdinalIgnoreCase) Then
             Return ""
         End If
 

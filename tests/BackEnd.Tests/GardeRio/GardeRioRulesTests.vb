@@ -6,9 +6,9 @@ Namespace GardeRioTests
     ''' <summary>The rules GardeRio's jobs rest on, called in this process.</summary>
     Public Class GardeRioRulesTests
         <Fact>
-        Public Sub ParseCommandLineArgMatchesBareSwitchExactlyAndValueSwitchIgnoringCase()
+        Public Sub ParseCommandLineArgMatchesBareAndValueSwitchesIgnoringCase()
             Assert.Equal("", CommandLineHelper.ParseCommandLineArg("/auto_start", "auto_start"))
-            Assert.Null(CommandLineHelper.ParseCommandLineArg("/AUTO_START", "auto_start"))
+            Assert.Equal("", CommandLineHelper.ParseCommandLineArg("/AUTO_START", "auto_start"))
             Assert.Equal("Server", CommandLineHelper.ParseCommandLineArg("/EDITION=Server", "edition"))
             Assert.Equal("", CommandLineHelper.ParseCommandLineArg("/edition=", "edition"))
             Assert.Null(CommandLineHelper.ParseCommandLineArg("/editions=server", "edition"))
