@@ -66,7 +66,7 @@ Public Class FormStart
 
         ' Exit code 1 is kept because btnOk_Click sets it on any failure. Every other close
         ' without OK, including the window's close box, reports Cancel (2).
-        If Not (DialogResult = DialogResult.OK OrElse Environment.ExitCode = 1) Then
+        If Not (DialogResult = DialogResult.OK OrElse Environment.ExitCode = GardeRioExitCode.[Error]) Then
             'キャンセル
             Environment.ExitCode = GardeRioExitCode.Cancel
         End If
