@@ -320,9 +320,8 @@ Public Class FormStart
                 startInfo.UseShellExecute = False
                 startInfo.WindowStyle = ProcessWindowStyle.Hidden
 
-                Dim zipUnziper As ProcessStartInfo = startInfo
-                My.Application.Log.WriteEntry("セットアップファイルを解凍します。（" & zipUnziper.FileName & "）")
-                Using p As Process = Process.Start(zipUnziper)
+                My.Application.Log.WriteEntry("セットアップファイルを解凍します。（" & startInfo.FileName & "）")
+                Using p As Process = Process.Start(startInfo)
                     p.WaitForExit()
                     If p.ExitCode <> 0 Then
                         My.Application.Log.WriteException(New Exception("セットアップファイルの解凍時にエラーが発生しました。"))
