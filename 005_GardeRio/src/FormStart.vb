@@ -299,13 +299,13 @@ Public Class FormStart
         Return toReturn
     End Function
 
-    Private Function executeInstallSQLserver(isCilent As Boolean) As Integer
+    Private Function executeInstallSQLserver(isClient As Boolean) As Integer
         My.Application.Log.WriteEntry("executeInstallSQLserver：開始")
 
         Try
             ' The client edition installs only the native client driver, never the server.
-            If isCilent Then
-                Return installWin8Client()
+            If isClient Then
+                Return installSqlNativeClient()
             End If
 
             Dim sqlServerSetupDir As String = Library.GetSqlServerSetupDir()
@@ -332,22 +332,22 @@ Public Class FormStart
                 End Using
             End If
 
-            Dim startInfo1 = New ProcessStartInfo()
-            startInfo1.FileName = sqlSetupExe
-            startInfo1.CreateNoWindow = True
-            startInfo1.UseShellExecute = True
-            startInfo1.ErrorDialog = True
-            startInfo1.ErrorDialogParentHandle = Me.Handle
+            Dim setupStartInfo = New ProcessStartInfo()
+            setupStartInfo.FileName = sqlSetupExe
+            setupStartInfo.CreateNoWindow = True
+            setupStartInfo.UseShellExecute = True
+            setupStartInfo.ErrorDialog = True
+            setupStartInfo.ErrorDialogParentHandle = Me.Handle
             ' The instance name comes from settings unless db_instance_name replaced it. The
             ' instance directory follows the selected drive.
-            startInfo1.Arguments = String.Format(" /QS /IACCEPTSQLSERVERLICENSETERMS /SkipRules=FusionRebootCheck /ACTION=Install /FEATURES={0} /INSTANCENAME={1} /AGTSVCACCOUNT=""NT AUTHORITY\Network Service"" /SQLSVCACCOUNT=""NT AUTHORITY\Network Service"" /SQLSYSADMINACCOUNTS=""BUILTIN\ADMINISTRATORS"" /SECURITYMODE=SQL /SAPWD={2}  /INSTANCEDIR=""{3}"" /NPENABLED=1 /TCPENABLED=1 /FILESTREAMLEVEL=3 /FILESTREAMSHARENAME=""SQLFS_VELTATIXV6"" ", "SQL", sqlInstanceName, dbPassword, getDbInstallPath())
-            My.Application.Log.WriteEntry("SQL Server をインストールします。（" & startInfo1.FileName & "）")
-            Using p1 As Process = Process.Start(startInfo1)
-                p1.WaitForExit()
-                If p1.ExitCode <> 0 Then
+            setupStartInfo.Arguments = String.Format(" /QS /IACCEPTSQLSERVERLICENSETERMS /SkipRules=FusionRebootCheck /ACTION=Install /FEATURES={0} /INSTANCENAME={1} /AGTSVCACCOUNT=""NT AUTHORITY\Network Service"" /SQLSVCACCOUNT=""NT AUTHORITY\Network Service"" /SQLSYSADMINACCOUNTS=""BUILTIN\ADMINISTRATORS"" /SECURITYMODE=SQL /SAPWD={2}  /INSTANCEDIR=""{3}"" /NPENABLED=1 /TCPENABLED=1 /FILESTREAMLEVEL=3 /FILESTREAMSHARENAME=""SQLFS_VELTATIXV6"" ", "SQL", sqlInstanceName, dbPassword, getDbInstallPath())
+            My.Application.Log.WriteEntry("SQL Server をインストールします。（" & setupStartInfo.FileName & "）")
+            Using setupProcess As Process = Process.Start(setupStartInfo)
+                setupProcess.WaitForExit()
+                If setupProcess.ExitCode <> 0 Then
                     My.Application.Log.WriteException(New Exception("SQL Server のインストール時にエラーが発生しました。"))
                 End If
-                Return p1.ExitCode
+                Return setupProcess.ExitCode
             End Using
         Finally
             My.Application.Log.WriteEntry("executeInstallSQLserver：終了")
@@ -361,7 +361,7 @@ Public Class FormStart
         Return Path.Combine(CType(IIf(drive.Name <> "", drive.Name, "C"), String), My.Settings.dataFolder)
     End Function
 
-    Private Function installWin8Client() As Integer
+    Private Function installSqlNativeClient() As Integer
         Dim sqlMsiPath As String = Path.Combine(Library.GetSqlNativeClientSetupDir(), "sqlncli.msi")
         Dim startInfo = New ProcessStartInfo()
 
