@@ -26,14 +26,13 @@ Public Class ProgressDialog
 
         Dim desktopHeight = Screen.GetWorkingArea(Me).Height           ' スクリーンの高さ
         Dim desktopWidth = Screen.GetWorkingArea(Me).Width             ' スクリーンの幅
-        ' thisWidth holds the form height and thisHeight the width, and the location below uses
-        ' them accordingly. With a 398x77 form the balloon sits 5 px inside the right and bottom
-        ' edges of the working area.
-        Dim thisWidth = Me.Size.Height
-        Dim thisHeight = Me.Size.Width
+        ' With a 398x77 form the balloon sits 5 px inside the right and bottom edges of the
+        ' working area.
+        Dim thisHeight = Me.Size.Height
+        Dim thisWidth = Me.Size.Width
 
         ' フォームの表示位置を指定
-        Me.SetDesktopLocation(desktopWidth - thisHeight - 5, desktopHeight - thisWidth - 5)
+        Me.SetDesktopLocation(desktopWidth - thisWidth - 5, desktopHeight - thisHeight - 5)
 
         ' 吹き出し型の輪郭にする
         Using gp As Drawing2D.GraphicsPath =
