@@ -118,7 +118,7 @@ Public Class ProgressDialog
 
     ' 枠線
     Private Sub pnlWhole_Paint(sender As Object, e As PaintEventArgs) Handles pnlWhole.Paint
-        Dim line_px As Integer = CInt(1)  ' 線の幅
+        Dim line_px As Integer = 1  ' 線の幅
 
         Dim gp As Drawing2D.GraphicsPath =
            Make吹き出し輪郭_線(0, 0,
