@@ -9,20 +9,20 @@ Partial Class Backup
 
 	Public Async Function ExecuteAsync() As Task
 		'バックアップ指定ファイル名の拡張子チェック
-		If Not BackupStorage.ValidateFileExtension(bakupParameter_.BackupFullPath) Then
-			Dim errMessage = String.Format("バックアップファイルの拡張子が不正です。（{0}）", bakupParameter_.BackupFullPath)
+		If Not BackupStorage.ValidateFileExtension(backupParameter_.BackupFullPath) Then
+			Dim errMessage = String.Format("バックアップファイルの拡張子が不正です。（{0}）", backupParameter_.BackupFullPath)
 			LoggerHelper.WriteError(errMessage)
 			Throw New BackupException(errMessage)
 		End If
 
 		'バックアップ先ファイルのドライブの空き容量を呼び出し元から受け取る
-		Dim benchmarkDrive As String = bakupParameter_.BackupDirectory.Substring(0, 1)
+		Dim benchmarkDrive As String = backupParameter_.BackupDirectory.Substring(0, 1)
 		' The drive is the first character of BackupDirectory, so the path must start with a drive
 		' letter, e.g. "D:\Backup".
 		Dim diskFreeMegabytes As Decimal = FileService.GetDriveAvailableFreeMegabytes(benchmarkDrive)
 
 		'DBサイズ（MB単位）
-		Dim dBMegabytes As Decimal = Await BackupRestoreDao.GetReservedSpaceKilobytesAsync(bakupParameter_.DatabaseName).ConfigureAwait(False) / 1024
+		Dim dBMegabytes As Decimal = Await BackupRestoreDao.GetReservedSpaceKilobytesAsync(backupParameter_.DatabaseName).ConfigureAwait(False) / 1024
 
 		' Reserved space comes in KB, e.g. 2,048,000 KB / 1024 = 2,000 MB must be free.
 		If diskFreeMegabytes < dBMegabytes Then
@@ -43,8 +43,8 @@ Partial Class Backup
 		progress_.Report(New BackupProgressReport With {.TotalCount = 100, .ProcessedCount = 50, .Text = "データをバックアップしています..."})
 		' The raw backup goes to a .tmp file beside the target and is deleted even if packing
 		' fails.
-		Dim tempBackupFilePath = Path.ChangeExtension(bakupParameter_.BackupFullPath, "tmp")
-		Await Me.BackupRestoreDao.BackupDatabaseAsync(Me.bakupParameter_.DatabaseName, tempBackupFilePath).ConfigureAwait(False)
+		Dim tempBackupFilePath = Path.ChangeExtension(backupParameter_.BackupFullPath, "tmp")
+		Await Me.BackupRestoreDao.BackupDatabaseAsync(Me.backupParameter_.DatabaseName, tempBackupFilePath).ConfigureAwait(False)
 		Try
 			progress_.Report(New BackupProgressReport With {.TotalCount = 100, .ProcessedCount = 80, .Text = "バックアップファイルを圧縮しています..."})
 			Await CompressFile(tempBackupFilePath).ConfigureAwait(False)
@@ -54,7 +54,7 @@ Partial Class Backup
 
 		progress_.Report(New BackupProgressReport With {.TotalCount = 100, .ProcessedCount = 90, .Text = "バックアップ日時を更新しています..."})
 		' Runs after packing, so the metadata inside the file holds the earlier backup date.
-		metaInfo_.BackupDateTime = KKanriDao.UpdateBackupDateTime(bakupParameter_.DatabaseName)
+		metaInfo_.BackupDateTime = KKanriDao.UpdateBackupDateTime(backupParameter_.DatabaseName)
 
 		LoggerHelper.WriteInfo("バックアップが終了しました。")
 		progress_.Report(New BackupProgressReport With {.TotalCount = 100, .ProcessedCount = 100, .Text = "バックアップが終了しました。"})
@@ -68,7 +68,7 @@ Partial Class Backup
 	''' バックアップファイルをテーブルに保存します。
 	''' </summary>
 	Public Async Function SaveFileToTableAsync(tableName As String) As Task
-		Await BackupRestoreDao.SaveFileToTableAsync(bakupParameter_.BackupFullPath, tableName).ConfigureAwait(False)
+		Await BackupRestoreDao.SaveFileToTableAsync(backupParameter_.BackupFullPath, tableName).ConfigureAwait(False)
 	End Function
 
 	#End Region
@@ -87,7 +87,7 @@ Partial Class Backup
 				' leaveOpen keeps zipFileStream usable after the archive is disposed, which must
 				' happen first so the zip is complete before encryption.
 				Using Archive As New ZipArchive(zipFileStream, ZipArchiveMode.Create, True)
-					Dim entry As ZipArchiveEntry = Archive.CreateEntry(IO.Path.GetFileName(IO.Path.ChangeExtension(bakupParameter_.BackupFullPath, BackupStorage.SqlBackupFileExtension)))
+					Dim entry As ZipArchiveEntry = Archive.CreateEntry(IO.Path.GetFileName(IO.Path.ChangeExtension(backupParameter_.BackupFullPath, BackupStorage.SqlBackupFileExtension)))
 					Using entryStream As Stream = entry.Open()
 						Using readFileStream As New FileStream(backupFilePath, FileMode.Open, FileAccess.Read)
 							readFileStream.Position = 0
@@ -107,7 +107,7 @@ Partial Class Backup
 
 				' Rewind so encryption reads the whole zip from the start.
 				zipFileStream.Position = 0
-				Await Encryption.EncryptToFileAsync(zipFileStream, bakupParameter_.BackupFullPath, bakupParameter_.EncryptPassword).ConfigureAwait(False)
+				Await Encryption.EncryptToFileAsync(zipFileStream, backupParameter_.BackupFullPath, backupParameter_.EncryptPassword).ConfigureAwait(False)
 			End Using
 		Finally
 			' The unencrypted zip is removed even if encryption fails.

@@ -4,7 +4,7 @@ Imports System.Data.SqlClient
 ''' Backs a database up into an encrypted file (see ExecuteAsync).
 ''' </summary>
 Public Class Backup
-	Private bakupParameter_ As BackupParameter
+	Private backupParameter_ As BackupParameter
 	Private progress_ As IProgress(Of BackupProgressReport)
 	Private metaInfo_ As New BackupMetaInfo()
 
@@ -14,7 +14,7 @@ Public Class Backup
 	Friend Property FileService As New FileService()
 
 	Public Sub New(parameter As BackupParameter, progress As IProgress(Of BackupProgressReport))
-		bakupParameter_ = parameter
+		backupParameter_ = parameter
 		progress_ = progress
 		Dim connectionString = DaoFactory.CreateConnectionString(parameter.SQLServer, parameter.DatabaseName)
 		BackupRestoreDao = New BackupRestoreDao(connectionString)
@@ -32,7 +32,7 @@ Public Class Backup
 	''' K_管理情報の管理項目をメタ情報に読み込みます。
 	''' </summary>
 	Private Sub GetKanriFields()
-		metaInfo_.DatabaseName = bakupParameter_.DatabaseName
-		metaInfo_.BackupDateTime = KKanriDao.GetBackupDateTime(bakupParameter_.DatabaseName)
+		metaInfo_.DatabaseName = backupParameter_.DatabaseName
+		metaInfo_.BackupDateTime = KKanriDao.GetBackupDateTime(backupParameter_.DatabaseName)
 	End Sub
 End Class

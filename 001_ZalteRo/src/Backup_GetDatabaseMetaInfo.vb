@@ -9,7 +9,7 @@ Partial Class Backup
 	''' </summary>
 	Private Async Function GetDatabaseMetaInfo() As Task
 		' Must run before CompressFile, which serializes metaInfo_ into the archive.
-		metaInfo_.DataFilePaths = Await BackupRestoreDao.GetDataFilePathsAsync(bakupParameter_.DatabaseName).ConfigureAwait(False)
+		metaInfo_.DataFilePaths = Await BackupRestoreDao.GetDataFilePathsAsync(backupParameter_.DatabaseName).ConfigureAwait(False)
 	End Function
 
 	#End Region

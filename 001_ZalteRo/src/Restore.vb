@@ -6,7 +6,7 @@ Partial Class Restore
 	Implements IDisposable
 
 #Region "インターフェース定義"
-	Private bakupParameter_ As BackupParameter
+	Private backupParameter_ As BackupParameter
 	Private LoggerHelper As LoggerHelper
 	Private fileService As FileService
 	Private backupRestoreDao As BackupRestoreDao

@@ -12,7 +12,7 @@ Partial Class Restore
 			' Uses Windows authentication; with Pooling off, each connection really closes on
 			' Dispose and MaxPoolSize has no effect.
 			Dim builder = New SqlConnectionStringBuilder With {
-				.DataSource = bakupParameter_.SQLServer,
+				.DataSource = backupParameter_.SQLServer,
 				.InitialCatalog = "master",
 				.IntegratedSecurity = True,
 				.Pooling = False,
