@@ -840,7 +840,7 @@ Public Class fcp_sql_access
 
         strLists = String.Format("Select * From {0} Where {0}.[レコード削除情報] Is null ", T_サービス計画_提供_機能訓練計画書02_詳細)
 
-        strLists &= maleFrequencyKeyWhereString("fk_exercise", "FK_計画基準")
+        strLists &= makeRequestKeyWhereString("fk_exercise", "FK_計画基準")
 
         Return strLists
     End Function
@@ -880,7 +880,7 @@ Public Class fcp_sql_access
         strLists = String.Format("Select * From {0} Where {0}.[レコード削除情報] Is null", T_日常業務_機能訓練記録02_詳細)
 
         ' [外部キー] [機能訓練記録]
-        strLists &= maleFrequencyKeyWhereString("fk_exercise", "FK_機能訓練記録")
+        strLists &= makeRequestKeyWhereString("fk_exercise", "FK_機能訓練記録")
 
 
         Return strLists
@@ -1294,7 +1294,7 @@ Public Class fcp_sql_access
                             ' [2017-02-07]
                             ' [日常業務]　食事摂取記録、入浴記録
                             new更新キー = System.Guid.NewGuid().ToString()
-                            Upadate食事摂取And入浴記録(cn, Tran, sqlUpdate, StrTableName, recordsArray)
+                            Update食事摂取And入浴記録(cn, Tran, sqlUpdate, StrTableName, recordsArray)
 
                         Case T_日常業務_機能訓練記録01_基本, T_日常業務_機能訓練記録02_詳細
                             ' [2017-02-07]
@@ -1464,7 +1464,7 @@ Public Class fcp_sql_access
     ''' <param name="StrTableName"></param>
     ''' <param name="records"></param>
     ''' <remarks></remarks>
-    Private Sub Upadate食事摂取And入浴記録(cn As SqlClient.SqlConnection, Tran As SqlClient.SqlTransaction, _
+    Private Sub Update食事摂取And入浴記録(cn As SqlClient.SqlConnection, Tran As SqlClient.SqlTransaction, _
         sqlUpdate As SqlClient.SqlCommand, StrTableName As String, _
         records As ArrayList)
 
@@ -1472,7 +1472,7 @@ Public Class fcp_sql_access
         Dim upn As Integer
         ' 登録の何件目
 
-        Dim dt As DataTable = getColumnsIngTable(StrTableName, sqlUpdate)
+        Dim dt As DataTable = getColumnsInTable(StrTableName, sqlUpdate)
 
 
         For Each record As Hashtable In records
@@ -1642,7 +1642,7 @@ Public Class fcp_sql_access
         ' [2017-02-07]
         Dim upn As Integer '登録の何件目
 
-        Dim columnsTable As DataTable = getColumnsIngTable(StrTableName, sqlUpdate)
+        Dim columnsTable As DataTable = getColumnsInTable(StrTableName, sqlUpdate)
 
         For Each record As Hashtable In records
 
@@ -2027,7 +2027,7 @@ Public Class fcp_sql_access
 
     End Function
 
-    Private Function maleFrequencyKeyWhereString(query As String, FieldString As String) As String
+    Private Function makeRequestKeyWhereString(query As String, FieldString As String) As String
 
         Dim keys() As String
         keys = Split(RequestStringByContentType(query), ",")
@@ -2202,7 +2202,7 @@ Public Class fcp_sql_access
     ''' <remarks>
     ''' [2016-02-16]
     ''' </remarks>
-    Private Function getColumnsIngTable(tableName As String, sqlCmd As SqlCommand) As DataTable
+    Private Function getColumnsInTable(tableName As String, sqlCmd As SqlCommand) As DataTable
 
         ' [2017-02-07]
         Dim sdr As SqlClient.SqlDataReader
