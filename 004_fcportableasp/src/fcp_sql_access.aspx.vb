@@ -91,18 +91,18 @@ Public Class fcp_sql_access
             ' SQL Server修復サービス　使用中
 
             If Me.IsSQLserverDatabaseName(RequestStringByContentType("databasename")) Then
-                Dim strLowerCaseType As String = RequestStringByContentType("type").ToString().Trim()
+                Dim strType As String = RequestStringByContentType("type").ToString().Trim()
 
-                If strLowerCaseType = mStrRead Then
+                If strType = mStrRead Then
                     FromDataToJson()
-                ElseIf strLowerCaseType = mStrWrite Then
+                ElseIf strType = mStrWrite Then
                     FromJsonToData()
-                ElseIf strLowerCaseType = "system" Then
+                ElseIf strType = "system" Then
                     Response.Write(String.Format("OK: {0}", My.Application.Info.Version.ToString))
-                ElseIf strLowerCaseType = "sqlcud" Then
+                ElseIf strType = "sqlcud" Then
                     Dim sc As New SqlCreateUpdateDeleteProvider(mIsMigratedToFilestream)
                     Response.Write(sc.execute(SQLServer_ServerName, RequestStringByContentType("databasename"), sc.readHttpBodyStream(Request.InputStream)))
-                ElseIf strLowerCaseType = "sqlread" Then
+                ElseIf strType = "sqlread" Then
                     Dim sc As New SqlReaderProvider(mIsMigratedToFilestream)
                     Response.Write(sc.execute(SQLServer_ServerName, RequestStringByContentType("databasename"), sc.readHttpBodyStream(Request.InputStream)))
                 Else
@@ -127,7 +127,7 @@ Public Class fcp_sql_access
 
     Public Function IsSQLserverサービス停止() As Boolean
 
-        Dim blnInstallComplete As Boolean = False
+        Dim blnサービス停止 As Boolean = False
 
         ' [2017-02-07]
         ' SQL Server修復サービス　停止中
@@ -137,11 +137,11 @@ Public Class fcp_sql_access
             Response.Write("NG:サーバーのデータベース" & vbTab & "サービスが停止しています。")
             LogWriter.writeDebuggingLog("NG:サーバーのデータベースサービスが停止しています。")
             LogWriter.writeDebuggingLog("■■■ASPスクリプト終了■■■")
-            blnInstallComplete = True
+            blnサービス停止 = True
         End If
         sqlService.Dispose()
 
-        Return blnInstallComplete
+        Return blnサービス停止
     End Function
 
     ''' <summary>
@@ -219,19 +219,19 @@ Public Class fcp_sql_access
     ''' [2017-02-07]
     ''' 居宅版のデータベースかどうか確認
     ''' </summary>
-    ''' <param name="DataBaeName"></param>
+    ''' <param name="databaseName"></param>
     ''' <returns></returns>
-    Private Function Is居宅版(DataBaeName As String) As Boolean
+    Private Function Is居宅版(databaseName As String) As Boolean
 
         Dim bln居宅 As Boolean = False
 
-        If InStr(DataBaeName, "特養") = 0 And _
-            InStr(DataBaeName, "小特") = 0 And _
-            InStr(DataBaeName, "老健") = 0 And _
-            InStr(DataBaeName, "生活介護") = 0 And _
-            InStr(UCase(DataBaeName), "GH") = 0 And _
-            InStr(DataBaeName, "特定") = 0 And _
-            InStr(DataBaeName, "地特") = 0 Then
+        If InStr(databaseName, "特養") = 0 And _
+            InStr(databaseName, "小特") = 0 And _
+            InStr(databaseName, "老健") = 0 And _
+            InStr(databaseName, "生活介護") = 0 And _
+            InStr(UCase(databaseName), "GH") = 0 And _
+            InStr(databaseName, "特定") = 0 And _
+            InStr(databaseName, "地特") = 0 Then
 
             bln居宅 = True
         End If
@@ -1435,9 +1435,9 @@ Public Class fcp_sql_access
 
                     LogWriter.writeDebuggingLog(String.Format("登録：SQL Insert Into 実行直前:{0}", sqlUpdate.CommandText))
                     updateSql = sqlUpdate.CommandText
-                    Dim dbictasu As Integer = sqlUpdate.ExecuteNonQuery()
+                    Dim insertedCount As Integer = sqlUpdate.ExecuteNonQuery()
 
-                    LogWriter.writeDebuggingLog(String.Format("登録：SQL Insert Into 実行直後:{0}件のデータを更登録しました。", dbictasu))
+                    LogWriter.writeDebuggingLog(String.Format("登録：SQL Insert Into 実行直後:{0}件のデータを更登録しました。", insertedCount))
 
                 End If
 
@@ -1577,12 +1577,12 @@ Public Class fcp_sql_access
 
                 sqlUpdate.CommandText = ""
                 Dim invaluekey As String = ""
-                Dim fkValue As String = ""
+                Dim invalue As String = ""
 
 
-                For itax = 0 To record.Count - 1
+                For keyIndex = 0 To record.Count - 1
 
-                    Dim incomingKey As String = CStr(record.Keys(itax))
+                    Dim incomingKey As String = CStr(record.Keys(keyIndex))
                     Dim incomingValue As String = Replace改行コード(CStr(record(incomingKey)))
 
                     If existColumnName(dt, incomingKey) = False Then
@@ -1593,7 +1593,7 @@ Public Class fcp_sql_access
                     If incomingKey <> "更新キー" And incomingValue <> "(null)" And incomingValue <> "" Then
 
                         invaluekey = invaluekey & incomingKey & ","
-                        fkValue = fkValue & "'" & SqlEscape(incomingValue) & "',"
+                        invalue = invalue & "'" & SqlEscape(incomingValue) & "',"
 
                     End If
 
@@ -1601,15 +1601,15 @@ Public Class fcp_sql_access
                 Next
 
                 invaluekey = invaluekey & "レコード作成情報,レコード更新情報"
-                fkValue = fkValue & String.Format("'{0}','{1}'", fcpAspUtility.convertレコード更新_作成情報日付(Now), fcpAspUtility.convertレコード更新_作成情報日付(Now))
+                invalue = invalue & String.Format("'{0}','{1}'", fcpAspUtility.convertレコード更新_作成情報日付(Now), fcpAspUtility.convertレコード更新_作成情報日付(Now))
                 new更新キー = System.Guid.NewGuid().ToString()
 
-                sqlUpdate.CommandText = String.Format("Insert Into {0} (更新キー, {1} ) values ('{2}', {3} )", StrTableName, invaluekey, new更新キー, fkValue)
+                sqlUpdate.CommandText = String.Format("Insert Into {0} (更新キー, {1} ) values ('{2}', {3} )", StrTableName, invaluekey, new更新キー, invalue)
 
                 LogWriter.writeDebuggingLog(String.Format("登録：SQL Insert Into 実行直前:{0}", sqlUpdate.CommandText))
                 updateSql = sqlUpdate.CommandText
-                Dim dbiction As Integer = sqlUpdate.ExecuteNonQuery()
-                LogWriter.writeDebuggingLog(String.Format("登録：SQL Insert Into 実行直後:{0}件のデータを登録しました。", dbiction))
+                Dim insertedCount As Integer = sqlUpdate.ExecuteNonQuery()
+                LogWriter.writeDebuggingLog(String.Format("登録：SQL Insert Into 実行直後:{0}件のデータを登録しました。", insertedCount))
 
             Else
 
@@ -1684,10 +1684,10 @@ Public Class fcp_sql_access
 
                 Else
                     If columnInfoRow("typename") = "varbinary" Then
-                        Dim strByteValue As Byte() = BinarySerializer.FcStringToBytes(DirectCast(keyValue, String))
+                        Dim byteValue As Byte() = BinarySerializer.FcStringToBytes(DirectCast(keyValue, String))
                         Dim parameter As String = "@" + changeKey
                         sqlUpdate.CommandText &= String.Format("{0} = {1}", changeKey, parameter)
-                        sqlUpdate.Parameters.Add(parameter, SqlDbType.Binary).Value = strByteValue
+                        sqlUpdate.Parameters.Add(parameter, SqlDbType.Binary).Value = byteValue
                     ElseIf keyValue = "" Or keyValue = "(null)" Then
                         sqlUpdate.CommandText &= String.Format("{0} = NULL", changeKey)
                     Else
@@ -1710,12 +1710,12 @@ Public Class fcp_sql_access
                 sqlUpdate.CommandText = ""
                 sqlUpdate.Parameters.Clear()
                 Dim invaluekey As String = ""
-                Dim fkValue As String = ""
+                Dim invalue As String = ""
 
 
-                For itax = 0 To record.Count - 1
+                For keyIndex = 0 To record.Count - 1
 
-                    Dim incomingKey As String = CStr(record.Keys(itax))
+                    Dim incomingKey As String = CStr(record.Keys(keyIndex))
                     Dim incomingValue As Object = record(incomingKey)
                     Dim columnInfoRow As DataRow
 
@@ -1735,24 +1735,24 @@ Public Class fcp_sql_access
                     If incomingValue = "(null)" Then incomingValue = ""
 
                     If columnInfoRow("typename") = "varbinary" Then
-                        Dim strByteValue As Byte() = BinarySerializer.FcStringToBytes(DirectCast(incomingValue, String))
+                        Dim byteValue As Byte() = BinarySerializer.FcStringToBytes(DirectCast(incomingValue, String))
                         Dim parameter As String = "@" + incomingKey
                         invaluekey &= incomingKey & ","
-                        fkValue &= parameter & ","
-                        sqlUpdate.Parameters.Add(parameter, SqlDbType.Binary).Value = strByteValue
+                        invalue &= parameter & ","
+                        sqlUpdate.Parameters.Add(parameter, SqlDbType.Binary).Value = byteValue
                     ElseIf incomingKey <> "更新キー" And incomingValue <> "" Then
                         invaluekey = invaluekey & incomingKey & ","
-                        fkValue &= "'" & SqlEscape(incomingValue) & "',"
+                        invalue &= "'" & SqlEscape(incomingValue) & "',"
                     End If
 
                 Next
 
                 invaluekey = invaluekey & "レコード作成情報,レコード更新情報"
-                fkValue = fkValue & String.Format("'{0}','{1}'", fcpAspUtility.convertレコード更新_作成情報日付(Now), fcpAspUtility.convertレコード更新_作成情報日付(Now))
+                invalue = invalue & String.Format("'{0}','{1}'", fcpAspUtility.convertレコード更新_作成情報日付(Now), fcpAspUtility.convertレコード更新_作成情報日付(Now))
                 new更新キー = System.Guid.NewGuid().ToString()
 
                 sqlUpdate.CommandText = String.Format("Insert Into {0} (更新キー, {1} ) values ('{2}', {3} )", QuoteSqlIdentifier(StrTableName),
-                                                      invaluekey, new更新キー, fkValue)
+                                                      invaluekey, new更新キー, invalue)
 
                 LogWriter.writeDebuggingLog("登録：SQL Insert Into 実行直前:" + sqlUpdate.CommandText)
                 updateSql = sqlUpdate.CommandText
@@ -1869,15 +1869,15 @@ Public Class fcp_sql_access
 
         sqlUpdate.CommandText &= String.Format(",更新ユーザー情報 = '{0}'", SqlEscape(UpdateUser))
 
-        Dim nowtime As New Globalization.CultureInfo("en-US")
+        Dim dtFormat As New Globalization.CultureInfo("en-US")
 
-        sqlUpdate.CommandText &= String.Format(",レコード更新情報 = '{0}'", Now.ToString("yyyy-MM-dd HH:mm:ss", nowtime))
+        sqlUpdate.CommandText &= String.Format(",レコード更新情報 = '{0}'", Now.ToString("yyyy-MM-dd HH:mm:ss", dtFormat))
         sqlUpdate.CommandText &= String.Format(" Where PK_利用者 = '{0}'", SqlEscape(FK_Key))
 
         LogWriter.writeDebuggingLog(String.Format("更新：経過記録 VeltaTixのリスト更新 M_利用者_個人：{0}", sqlUpdate.CommandText))
         updateSql = sqlUpdate.CommandText
-        Dim ictasu As Integer = sqlUpdate.ExecuteNonQuery()
-        LogWriter.writeDebuggingLog(String.Format("更新：経過記録 VeltaTixのリスト更新 M_利用者_個人　件数：{0}", ictasu))
+        Dim updatedCount As Integer = sqlUpdate.ExecuteNonQuery()
+        LogWriter.writeDebuggingLog(String.Format("更新：経過記録 VeltaTixのリスト更新 M_利用者_個人　件数：{0}", updatedCount))
 
     End Sub
     ''' <summary>
@@ -1885,18 +1885,18 @@ Public Class fcp_sql_access
     ''' </summary>
     ''' <remarks></remarks>
     Private Sub sqlUpdateVeltaTix管理情報テーブル(ByVal sqlUpdate As SqlClient.SqlCommand)
-        Dim nowtime As New Globalization.CultureInfo("en-US")
+        Dim dtFormat As New Globalization.CultureInfo("en-US")
 
         '経過記録が更新された日より前のレコードを更新する必要がある為、更新時刻を1秒戻す
         Dim oldNow As Date = DateAdd(DateInterval.Second, -1, Now)
-        Dim ollNowTime As String = oldNow.ToString("yyyy-MM-dd HH:mm:ss", nowtime)
+        Dim oldNowTime As String = oldNow.ToString("yyyy-MM-dd HH:mm:ss", dtFormat)
 
         sqlUpdate.CommandText = String.Format("UPDATE K_管理情報 set 利用者_基本_更新日 = '{0}'", oldNow)
         LogWriter.writeDebuggingLog(String.Format("更新：経過記録 VeltaTixのリスト更新 管理情報テーブル：{0}", sqlUpdate.CommandText))
 
         updateSql = sqlUpdate.CommandText
-        Dim ictasu As Integer = sqlUpdate.ExecuteNonQuery()
-        LogWriter.writeDebuggingLog(String.Format("更新：経過記録 VeltaTixのリスト更新 管理情報テーブル　件数：{0}", ictasu))
+        Dim updatedCount As Integer = sqlUpdate.ExecuteNonQuery()
+        LogWriter.writeDebuggingLog(String.Format("更新：経過記録 VeltaTixのリスト更新 管理情報テーブル　件数：{0}", updatedCount))
 
     End Sub
 
@@ -2096,13 +2096,13 @@ Public Class fcp_sql_access
             Dim whereCommand As String = ""
             Dim UpdateUser As String = ""
             Dim 利用者 As String = ""
-            Dim incomingkey As String = "" ' PK
+            Dim pkField As String = "" ' PK
 
             For i = 0 To record.Count - 1
 
-                Dim incomingkey_i As String = record.Keys(i)
+                Dim changeKey As String = record.Keys(i)
 
-                Dim newvalue As Object = record(incomingkey_i)
+                Dim newvalue As Object = record(changeKey)
 
 
                 If InStr(CStr(newvalue), vbLf) > 0 Then
@@ -2112,16 +2112,16 @@ Public Class fcp_sql_access
                     newvalue = newvalue.Replace(vbLf, ControlChars.VerticalTab)
                 End If
 
-                If incomingkey_i = PK_日常業務_機能訓練記録01_基本 OrElse incomingkey_i = PK_日常業務_機能訓練記録02_詳細 Then
+                If changeKey = PK_日常業務_機能訓練記録01_基本 OrElse changeKey = PK_日常業務_機能訓練記録02_詳細 Then
                     ' PKが渡されていれば更新
-                    incomingkey = incomingkey_i
-                    whereCommand = String.Format("{0} = '{1}'", incomingkey, SqlEscape(newvalue))
+                    pkField = changeKey
+                    whereCommand = String.Format("{0} = '{1}'", pkField, SqlEscape(newvalue))
                 End If
 
                 If newvalue = "" Or newvalue = "(null)" Then
-                    sqlUpdate.CommandText &= String.Format("{0} = NULL", QuoteSqlIdentifier(incomingkey_i))
+                    sqlUpdate.CommandText &= String.Format("{0} = NULL", QuoteSqlIdentifier(changeKey))
                 Else
-                    sqlUpdate.CommandText &= String.Format("{0} = '{1}'", QuoteSqlIdentifier(incomingkey_i), SqlEscape(newvalue))
+                    sqlUpdate.CommandText &= String.Format("{0} = '{1}'", QuoteSqlIdentifier(changeKey), SqlEscape(newvalue))
                 End If
 
                 sqlUpdate.CommandText &= ", "
@@ -2140,13 +2140,13 @@ Public Class fcp_sql_access
                 isInserted = True
 
                 Dim invaluekey As String = ""
-                Dim fkValue As String = ""
+                Dim invalue As String = ""
 
 
-                For itax = 0 To record.Count - 1
+                For keyIndex = 0 To record.Count - 1
 
-                    Dim incomingkeys As String = record.Keys(itax)
-                    Dim incomingValue As Object = record(incomingkeys)
+                    Dim incomingKey As String = record.Keys(keyIndex)
+                    Dim incomingValue As Object = record(incomingKey)
 
                     If InStr(CStr(incomingValue), vbLf) > 0 Then
 
@@ -2159,17 +2159,17 @@ Public Class fcp_sql_access
                     If incomingValue = "(null)" Then incomingValue = ""
 
 
-                    If incomingkeys <> "更新キー" And incomingkeys <> incomingkey And incomingValue <> "" Then
-                        invaluekey = invaluekey & QuoteSqlIdentifier(incomingkeys) & ","
-                        fkValue = fkValue & "'" & SqlEscape(incomingValue) & "',"
+                    If incomingKey <> "更新キー" And incomingKey <> pkField And incomingValue <> "" Then
+                        invaluekey = invaluekey & QuoteSqlIdentifier(incomingKey) & ","
+                        invalue = invalue & "'" & SqlEscape(incomingValue) & "',"
                     End If
 
                 Next
 
                 invaluekey = invaluekey & "レコード作成情報,レコード更新情報"
-                fkValue = fkValue & String.Format("'{0}','{1}'", fcpAspUtility.convertレコード更新_作成情報日付(Now), fcpAspUtility.convertレコード更新_作成情報日付(Now))
+                invalue = invalue & String.Format("'{0}','{1}'", fcpAspUtility.convertレコード更新_作成情報日付(Now), fcpAspUtility.convertレコード更新_作成情報日付(Now))
 
-                sqlUpdate.CommandText = String.Format("Insert Into {0} (更新キー, {1}, {2} ) values ('{3}', '{4}' , {5} )", StrTableName, get_機能訓練記録_pk_field(StrTableName), invaluekey, Guid.NewGuid().ToString, new更新キー, fkValue)
+                sqlUpdate.CommandText = String.Format("Insert Into {0} (更新キー, {1}, {2} ) values ('{3}', '{4}' , {5} )", StrTableName, get_機能訓練記録_pk_field(StrTableName), invaluekey, Guid.NewGuid().ToString, new更新キー, invalue)
                 LogWriter.writeDebuggingLog("登録：SQL Insert Into 実行直前:" + sqlUpdate.CommandText)
                 updateSql = sqlUpdate.CommandText
                 Dim upn As Integer = sqlUpdate.ExecuteNonQuery()
