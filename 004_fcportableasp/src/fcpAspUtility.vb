@@ -10,30 +10,30 @@ Public Class fcpAspUtility
     'T_予定管理_居宅週間テーブルのフィールドをすべて取得
     Public Shared Function makeField居宅週間スケジュール() As String
         Dim work As New StringBuilder
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅週間, "FK_利用者"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅週間, "対象_曜日"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅週間, "サービス開始日時"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅週間, "サービス終了日時"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅週間, "FK_プラン_メイン"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅週間, "レコード更新情報"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅週間, "更新キー"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅週間, "更新ユーザー情報"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅週間, "レコード作成情報"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅週間, "FK_利用者"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅週間, "対象_曜日"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅週間, "サービス開始日時"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅週間, "サービス終了日時"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅週間, "FK_プラン_メイン"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅週間, "レコード更新情報"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅週間, "更新キー"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅週間, "更新ユーザー情報"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅週間, "レコード作成情報"))
 
         '必要な月単位情報のカラムを指定
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_月単位情報, "PK_プラン_メイン"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_月単位情報, "ケアプラン_対象年月"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_月単位情報, "ケアプラン_担当者コード"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_月単位情報, "ケアプラン_専門員番号"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_月単位情報, "ケアプラン_担当者名"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_月単位情報, "ケアプラン_状態"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_月単位情報, "PK_プラン_メイン"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_月単位情報, "ケアプラン_対象年月"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_月単位情報, "ケアプラン_担当者コード"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_月単位情報, "ケアプラン_専門員番号"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_月単位情報, "ケアプラン_担当者名"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_月単位情報, "ケアプラン_状態"))
 
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_月単位情報, "対象_14_退院日"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_月単位情報, "対象_16_退院日"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_月単位情報, "対象_64_退院日"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_月単位情報, "対象_14_退院日"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_月単位情報, "対象_16_退院日"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_月単位情報, "対象_64_退院日"))
         ' The last column passes False so the list ends without a trailing comma. A column added
         ' after it must take over the False, or the SQL breaks.
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_月単位情報, "最終確定日時", False))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_月単位情報, "最終確定日時", False))
 
         Return work.ToString
     End Function
@@ -41,14 +41,14 @@ Public Class fcpAspUtility
     '居宅月間スケジュール
     Public Shared Function makeField居宅月間スケジュール() As String
         Dim work As New StringBuilder
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅月間, "FK_利用者"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅月間, "利用者名"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅月間, "サービス開始日時"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅月間, "サービス終了日時"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅月間, "対象_個別項目01"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅月間, "対象_個別項目02"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅月間, "対象_個別項目03"))
-        work.Append(makeFieldWithTableAndColon(tblName予定管理_居宅月間, "対象_個別項目04", False))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅月間, "FK_利用者"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅月間, "利用者名"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅月間, "サービス開始日時"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅月間, "サービス終了日時"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅月間, "対象_個別項目01"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅月間, "対象_個別項目02"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅月間, "対象_個別項目03"))
+        work.Append(makeFieldWithTableAndComma(tblName予定管理_居宅月間, "対象_個別項目04", False))
 
         Return work.ToString
     End Function
@@ -57,15 +57,15 @@ Public Class fcpAspUtility
     Public Shared Function makeField居宅月間実績() As String
         Dim work As New StringBuilder
         '利用者月間データのフィールド取得
-        work.Append(makeFieldWithTableAndColon(tblName実績管理_居宅月間, "レコード削除情報"))
-        work.Append(makeFieldWithTableAndColon(tblName実績管理_居宅月間, "レコード更新情報"))
-        work.Append(makeFieldWithTableAndColon(tblName実績管理_居宅月間, "更新キー"))
-        work.Append(makeFieldWithTableAndColon(tblName実績管理_居宅月間, "PK_実績_居宅月間"))
-        work.Append(makeFieldWithTableAndColon(tblName実績管理_居宅月間, "FK_実績_メイン"))
-        work.Append(makeFieldWithTableAndColon(tblName実績管理_居宅月間, "FK_サービス事業所"))
-        work.Append(makeFieldWithTableAndColon(tblName実績管理_居宅月間, "FK_利用者"))
-        work.Append(makeFieldWithTableAndColon(tblName実績管理_居宅月間, "サービス開始日時"))
-        work.Append(makeFieldWithTableAndColon(tblName実績管理_居宅月間, "サービス終了日時", False))
+        work.Append(makeFieldWithTableAndComma(tblName実績管理_居宅月間, "レコード削除情報"))
+        work.Append(makeFieldWithTableAndComma(tblName実績管理_居宅月間, "レコード更新情報"))
+        work.Append(makeFieldWithTableAndComma(tblName実績管理_居宅月間, "更新キー"))
+        work.Append(makeFieldWithTableAndComma(tblName実績管理_居宅月間, "PK_実績_居宅月間"))
+        work.Append(makeFieldWithTableAndComma(tblName実績管理_居宅月間, "FK_実績_メイン"))
+        work.Append(makeFieldWithTableAndComma(tblName実績管理_居宅月間, "FK_サービス事業所"))
+        work.Append(makeFieldWithTableAndComma(tblName実績管理_居宅月間, "FK_利用者"))
+        work.Append(makeFieldWithTableAndComma(tblName実績管理_居宅月間, "サービス開始日時"))
+        work.Append(makeFieldWithTableAndComma(tblName実績管理_居宅月間, "サービス終了日時", False))
 
         Return work.ToString
     End Function
@@ -81,8 +81,8 @@ Public Class fcpAspUtility
     ''' Spaces on both sides let fragments be joined with no extra separator. For example,
     ''' ("T_予定管理_居宅週間", "FK_利用者") gives " T_予定管理_居宅週間.FK_利用者 , ".
     ''' </summary>
-    Private Shared Function makeFieldWithTableAndColon(tblName As String, Field As String, Optional colon As Boolean = True) As String
-        Return String.Format(" {0}.{1} {2} ", tblName, Field, IIf(colon, ",", ""))
+    Private Shared Function makeFieldWithTableAndComma(tblName As String, Field As String, Optional comma As Boolean = True) As String
+        Return String.Format(" {0}.{1} {2} ", tblName, Field, IIf(comma, ",", ""))
     End Function
 
     'SQLサービスの名前を取得
