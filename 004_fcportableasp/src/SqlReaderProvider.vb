@@ -86,10 +86,10 @@ Public Class SqlReaderProvider
 
     Private Function GetJsonDictionary(
         recordDataTable As DataTable, tableNameDataTable As DataTable,
-        tableName As String, addedTabbleName As String, rowIndex As Integer
+        tableName As String, addedTableName As String, rowIndex As Integer
     ) As Dictionary(Of String, Object)
         Dim jsonDic As New Dictionary(Of String, Object)
-        Dim tableNameStr As New Text.StringBuilder(addedTabbleName)
+        Dim tableNameStr As New Text.StringBuilder(addedTableName)
         Dim subTableName As String = ""
         Dim cIndex As Integer = 0
         Dim hasSubTable As Boolean = False
