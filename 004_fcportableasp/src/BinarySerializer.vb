@@ -59,13 +59,12 @@ Public Module BinarySerializer
         Dim byteData() As Byte = New Byte(2047) {}
         Dim index As Integer
         index = -1
-        Dim tempString As String = fcString
         ' The array holds only whole pairs. An empty string gives an empty array, and an
         ' odd-length string throws on its last character.
-        ReDim byteData(CInt(Fix(tempString.Length / 2)) - 1)
-        For i = 0 To tempString.Length - 1 Step 2
+        ReDim byteData(CInt(Fix(fcString.Length / 2)) - 1)
+        For i = 0 To fcString.Length - 1 Step 2
             index += 1
-            byteData(index) = Convert.ToByte(Mid(tempString, i + 1, 2), 16)
+            byteData(index) = Convert.ToByte(Mid(fcString, i + 1, 2), 16)
         Next
         Return byteData
     End Function

@@ -49,7 +49,7 @@ Public MustInherit Class RepositoryBase(Of TContext As DbContext, TEntity As Cla
             ' 同時実行制御用プロパティの ConcurrencyMode 設定値を確認する
             Dim facet = concurrencyProp.TypeUsage.Facets.SingleOrDefault(Function(f) f.Name = "ConcurrencyMode")
             If facet Is Nothing OrElse CType(facet.Value, ConcurrencyMode) <> ConcurrencyMode.Fixed Then
-                Throw New Exception(Convert.ToString("同時実行制御を正しく動作させるために、[") & concurrencyPropertyName & "] プロパティの ConcurrencyMode を Fixed に設定してください。")
+                Throw New Exception("同時実行制御を正しく動作させるために、[" & concurrencyPropertyName & "] プロパティの ConcurrencyMode を Fixed に設定してください。")
             End If
         End If
     End Sub
@@ -239,7 +239,7 @@ Public MustInherit Class RepositoryBase(Of TContext As DbContext, TEntity As Cla
             Throw New DbEntityValidationException(message.ToString(), ex)
         Catch ex2 As OptimisticConcurrencyException
             ' ObjectContextをリフレッシュする。
-            CType(Me.Context, IObjectContextAdapter).ObjectContext.Refresh(RefreshMode.StoreWins, DirectCast(ex2, UpdateException).StateEntries(0).Entity)
+            CType(Me.Context, IObjectContextAdapter).ObjectContext.Refresh(RefreshMode.StoreWins, ex2.StateEntries(0).Entity)
             Throw
         Catch ex3 As DbUpdateConcurrencyException
             ' ObjectContextをリフレッシュする。
@@ -294,7 +294,7 @@ Public MustInherit Class RepositoryBase(Of TContext As DbContext, TEntity As Cla
         If String.IsNullOrWhiteSpace(sort) Then
             Return sort
         End If
-        Return String.Join(",", sort.Split(","c).[Select](Function(s) String.Format("{0}.{1}", qualifier, s.TrimStart(New Char(-1) {}))).ToArray())
+        Return String.Join(",", sort.Split(","c).[Select](Function(s) String.Format("{0}.{1}", qualifier, s.TrimStart())).ToArray())
     End Function
     ''' <summary>
     ''' DbContext生成後に実行します。
@@ -368,7 +368,6 @@ Public MustInherit Class SqlAccessProvider
     End Sub
     Protected Function SQLcon(ByVal serverName As String, DbName As String) As System.Data.SqlClient.SqlConnection
         Dim con As New System.Data.SqlClient.SqlConnection
-        con = New System.Data.SqlClient.SqlConnection
 
         Dim conString As String = ""
         If (DbName.Length > 10 AndAlso DbName.Substring(0, 10).ToUpper = "VELTATIXV5") Then

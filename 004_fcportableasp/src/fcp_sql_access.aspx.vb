@@ -1508,13 +1508,12 @@ Public Class fcp_sql_access
 
                 ' [2015-05-11]
 
-                Dim strCommadLine As String = changeKey
-                Dim answerValue As String = Replace改行コード(CStr(record(strCommadLine)))
+                Dim answerValue As String = Replace改行コード(CStr(record(changeKey)))
 
                 If answerValue = "" Or answerValue = "(null)" Then
-                    sqlUpdate.CommandText &= String.Format("{0} = NULL", strCommadLine)
+                    sqlUpdate.CommandText &= String.Format("{0} = NULL", changeKey)
                 Else
-                    sqlUpdate.CommandText &= String.Format("{0} = '{1}'", strCommadLine, SqlEscape(answerValue))
+                    sqlUpdate.CommandText &= String.Format("{0} = '{1}'", changeKey, SqlEscape(answerValue))
                 End If
                 sqlUpdate.CommandText &= ", "
 
