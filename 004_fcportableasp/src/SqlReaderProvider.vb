@@ -33,7 +33,7 @@ Public Class SqlReaderProvider
             sqlcmd.Dispose()
             If sqlcon IsNot Nothing Then sqlcon.Close()
 
-            Return "NG" & Chr(9) & ex.Message & vbCrLf & ex.StackTrace
+            Return "NG" & vbTab & ex.Message & vbCrLf & ex.StackTrace
         End Try
         Return returnVal
     End Function
