@@ -78,41 +78,41 @@ Class ProgramDbStoreCommand
     ''' <param name="progress">進捗状況を通知するインスタンス。</param>
     Public Async Function ExecuteAsync(parameter As CommandParameter, progress As IProgress(Of ProgressReport)) As Task Implements IMigrationCommand.ExecuteAsync
 
-        Progress.Report(New ProgressReport With {.ProcessedPercent = 5})
+        progress.Report(New ProgressReport With {.ProcessedPercent = 5})
 
         Dim currentUpdaterContext = Await UpdaterContextService.CreateUpdaterContextAsync().ConfigureAwait(False)
         Dim majorVersion = UpdaterContextService.GetMajorVersion(currentUpdaterContext)
 
-        Progress.Report(New ProgressReport With {.ProcessedPercent = 10})
+        progress.Report(New ProgressReport With {.ProcessedPercent = 10})
 
-        Dim databaseNames = EnumerateDatabaseNamesToStore(Await DataAccessService.EnumerateVeltaTixDatabaseNamesAsync(Parameter.ConnectionFactory).ConfigureAwait(False)).ToArray()
+        Dim databaseNames = EnumerateDatabaseNamesToStore(Await DataAccessService.EnumerateVeltaTixDatabaseNamesAsync(parameter.ConnectionFactory).ConfigureAwait(False)).ToArray()
         Dim databaseContexts = New List(Of DatabaseContext)
         For Each databaseName In databaseNames
-            Dim context = GetDatabaseContext(Parameter.ConnectionFactory, databaseName, majorVersion)
+            Dim context = GetDatabaseContext(parameter.ConnectionFactory, databaseName, majorVersion)
             databaseContexts.Add(context)
         Next
 
-        Progress.Report(New ProgressReport With {.ProcessedPercent = 15})
+        progress.Report(New ProgressReport With {.ProcessedPercent = 15})
 
         Dim startPercent = 20
-        Progress.Report(New ProgressReport With {.ProcessedPercent = startPercent})
+        progress.Report(New ProgressReport With {.ProcessedPercent = startPercent})
 
         Dim count = 0
         For Each targetContext In databaseContexts
             count += 1
             ' Progress is reported before each database is processed. For example, with 4
             ' databases the reports are 40, 60, 80 and 100.
-            Progress.Report(New ProgressReport With {.ProcessedPercent = startPercent + CInt(Fix((100 - startPercent) * (count / databaseNames.Length))), .Message = targetContext.DatabaseName})
+            progress.Report(New ProgressReport With {.ProcessedPercent = startPercent + CInt(Fix((100 - startPercent) * (count / databaseNames.Length))), .Message = targetContext.DatabaseName})
 
-            Dim programSaved = Await SaveProgramsAsync(Parameter.ConnectionFactory, currentUpdaterContext, targetContext).ConfigureAwait(False)
+            Dim programSaved = Await SaveProgramsAsync(parameter.ConnectionFactory, currentUpdaterContext, targetContext).ConfigureAwait(False)
             ' Resident tools are stored only when the program itself was stored in this run. A
             ' database already at or above the edition version gets neither.
             If programSaved Then
-                Await SaveWebToolsAsync(Parameter.ConnectionFactory, currentUpdaterContext, targetContext).ConfigureAwait(False)
+                Await SaveWebToolsAsync(parameter.ConnectionFactory, currentUpdaterContext, targetContext).ConfigureAwait(False)
             End If
         Next
 
-        Progress.Report(New ProgressReport With {.ProcessedPercent = 100})
+        progress.Report(New ProgressReport With {.ProcessedPercent = 100})
 
     End Function
 
@@ -141,13 +141,13 @@ Class ProgramDbStoreCommand
         databaseContext As DatabaseContext
     ) As Task(Of Boolean)
 
-        Dim targetEditionInfo = If(DatabaseContext.IsSisetsu, UpdaterContext.SisetsuEditionInfo, UpdaterContext.KyotakuEditionInfo)
+        Dim targetEditionInfo = If(databaseContext.IsSisetsu, updaterContext.SisetsuEditionInfo, updaterContext.KyotakuEditionInfo)
         ' The update history text written below is built from these message lines.
         If targetEditionInfo.MessageLines Is Nothing Then Throw New Exception(String.Format("{0}のメッセージテキストが取得できません。", targetEditionInfo.EditionText))
 
-        Dim maintenanceRow = DataAccessService.GetMaintenanceRow(ConnectionFactory, DatabaseContext.DatabaseName)
+        Dim maintenanceRow = DataAccessService.GetMaintenanceRow(connectionFactory, databaseContext.DatabaseName)
 
-        Dim versionColumn = If(DatabaseContext.IsSisetsu, "施設系_最新バージョン番号", "居宅版_最新バージョン番号")
+        Dim versionColumn = If(databaseContext.IsSisetsu, "施設系_最新バージョン番号", "居宅版_最新バージョン番号")
 
         Dim databaseVersion As Version = Nothing
         databaseVersion = If(Version.TryParse(maintenanceRow.Item(versionColumn).ToString(), databaseVersion), databaseVersion, Nothing)
@@ -160,7 +160,7 @@ Class ProgramDbStoreCommand
             Return False
         End If
 
-        Dim executeDate = Await DataAccessService.GetCurrentDateTimeAsync(ConnectionFactory).ConfigureAwait(False)
+        Dim executeDate = Await DataAccessService.GetCurrentDateTimeAsync(connectionFactory).ConfigureAwait(False)
 
         '----------------------------------------------------------------------
         '>> プログラム反映開始時の処理
@@ -176,24 +176,24 @@ Class ProgramDbStoreCommand
             .AppendFormat("  [レコード更新情報] = '{0}',", 西暦YMDHMS(executeDate)).AppendLine()
             .AppendFormat("  [更新ユーザー情報] = '{0}'", updateUser_).AppendLine()
         End With
-        Await DataAccessService.ExecuteNonQueryAsync(ConnectionFactory, DatabaseContext.DatabaseName, maintenanceSQLBuilder.ToString).ConfigureAwait(False)
+        Await DataAccessService.ExecuteNonQueryAsync(connectionFactory, databaseContext.DatabaseName, maintenanceSQLBuilder.ToString).ConfigureAwait(False)
 
         ' The flag is set to '更新中' before the table is emptied. It only goes back to '完' in
         ' UpdateUploadFieldsAsync, together with the new version. An interrupted run therefore
         ' leaves the old version number, and the next run stores the program again.
-        Await DataAccessService.ExecuteNonQueryAsync(ConnectionFactory, DatabaseContext.DatabaseName, "UPDATE [K_管理情報] SET [プログラム更新中フラグ] = '更新中'").ConfigureAwait(False)
-        Await DataAccessService.ExecuteNonQueryAsync(ConnectionFactory, DatabaseContext.DatabaseName, "TRUNCATE TABLE [K_アップロード]").ConfigureAwait(False)
+        Await DataAccessService.ExecuteNonQueryAsync(connectionFactory, databaseContext.DatabaseName, "UPDATE [K_管理情報] SET [プログラム更新中フラグ] = '更新中'").ConfigureAwait(False)
+        Await DataAccessService.ExecuteNonQueryAsync(connectionFactory, databaseContext.DatabaseName, "TRUNCATE TABLE [K_アップロード]").ConfigureAwait(False)
 
         '>> デフォルト圧縮用DLLの読み込みと反映
-        Await InsertCompressedDataAsync(ConnectionFactory, DatabaseContext.DatabaseName, "K_アップロード", targetEditionInfo.ProgramCompressedPath).ConfigureAwait(False)
+        Await InsertCompressedDataAsync(connectionFactory, databaseContext.DatabaseName, "K_アップロード", targetEditionInfo.ProgramCompressedPath).ConfigureAwait(False)
 
         '----------------------------------------------------------------------
         '>> 管理情報更新
         '----------------------------------------------------------------------
-        Dim environmentUpdateFieldName = {"プログラムアップロード日付", If(DatabaseContext.IsSisetsu, "施設系_最新プログラムアップロード日付", "居宅版_最新プログラムアップロード日付")}
+        Dim environmentUpdateFieldName = {"プログラムアップロード日付", If(databaseContext.IsSisetsu, "施設系_最新プログラムアップロード日付", "居宅版_最新プログラムアップロード日付")}
         ' This runs only after every chunk is committed, so the version column never claims a
         ' package that was not fully stored.
-        Await UpdateUploadFieldsAsync(ConnectionFactory, DatabaseContext.DatabaseName, environmentUpdateFieldName, versionColumn, targetEditionInfo.VeltaTixVersion).ConfigureAwait(False)
+        Await UpdateUploadFieldsAsync(connectionFactory, databaseContext.DatabaseName, environmentUpdateFieldName, versionColumn, targetEditionInfo.VeltaTixVersion).ConfigureAwait(False)
 
         Return True
     End Function
@@ -214,14 +214,14 @@ Class ProgramDbStoreCommand
         versionString As String
     ) As Task
 
-        Dim currentDate = Await DataAccessService.GetCurrentDateTimeAsync(ConnectionFactory).ConfigureAwait(False)
+        Dim currentDate = Await DataAccessService.GetCurrentDateTimeAsync(connectionFactory).ConfigureAwait(False)
 
         With New StringBuilder
             .AppendLine("UPDATE")
             .AppendLine("  [K_管理情報]")
             .AppendLine("SET")
             ' Each date line ends with a comma and the version line comes last without one. The
-            ' statement stays valid even when UploadDateFields is empty.
+            ' statement stays valid even when dateColumnNames is empty.
             .AppendLine("  [プログラム更新中フラグ] = '完',")
             For Each uploadDateField In dateColumnNames
                 .AppendFormat("  [{0}] = '{1:yyyy-MM-dd HH:mm:ss}',", uploadDateField, currentDate).AppendLine()
@@ -247,17 +247,17 @@ Class ProgramDbStoreCommand
 
         ' Without a resident tool version there is nothing to record, so the flag and the table
         ' stay untouched.
-        If UpdaterContext.WebToolsVersion Is Nothing Then Return False
+        If updaterContext.WebToolsVersion Is Nothing Then Return False
 
         '----------------------------------------------------------------------
         '>> 常駐バージョンアップ反映開始時の処理
         '----------------------------------------------------------------------
-        Await DataAccessService.ExecuteNonQueryAsync(ConnectionFactory, DatabaseContext.DatabaseName, "UPDATE [K_管理情報] SET [プログラム更新中フラグ] = '更新中'").ConfigureAwait(False)
-        Await DataAccessService.ExecuteNonQueryAsync(ConnectionFactory, DatabaseContext.DatabaseName, "TRUNCATE TABLE [K_アップロード_常駐ソフト]").ConfigureAwait(False)
+        Await DataAccessService.ExecuteNonQueryAsync(connectionFactory, databaseContext.DatabaseName, "UPDATE [K_管理情報] SET [プログラム更新中フラグ] = '更新中'").ConfigureAwait(False)
+        Await DataAccessService.ExecuteNonQueryAsync(connectionFactory, databaseContext.DatabaseName, "TRUNCATE TABLE [K_アップロード_常駐ソフト]").ConfigureAwait(False)
 
         '>> デフォルト圧縮用DLLの読み込みと反映
-        Await InsertCompressedDataAsync(ConnectionFactory, DatabaseContext.DatabaseName, "K_アップロード_常駐ソフト", UpdaterContext.ResidentToolsCompressedPath).ConfigureAwait(False)
-        Await UpdateUploadFieldsAsync(ConnectionFactory, DatabaseContext.DatabaseName, {"常駐ソフト_最新プログラムアップロード日付"}, "常駐ソフト_最新バージョン番号", UpdaterContext.WebToolsVersion).ConfigureAwait(False)
+        Await InsertCompressedDataAsync(connectionFactory, databaseContext.DatabaseName, "K_アップロード_常駐ソフト", updaterContext.ResidentToolsCompressedPath).ConfigureAwait(False)
+        Await UpdateUploadFieldsAsync(connectionFactory, databaseContext.DatabaseName, {"常駐ソフト_最新プログラムアップロード日付"}, "常駐ソフト_最新バージョン番号", updaterContext.WebToolsVersion).ConfigureAwait(False)
 
         Return True
     End Function
@@ -309,9 +309,9 @@ Class ProgramDbStoreCommand
     Protected Overridable Async Function InsertCompressedDataAsync(connectionFactory As ConnectionFactory, databaseName As String, tableName As String, programZipPath As String) As Task
 
         ' All chunks of one file share this single timestamp.
-        Dim currentDate = Await DataAccessService.GetCurrentDateTimeAsync(ConnectionFactory).ConfigureAwait(False)
+        Dim currentDate = Await DataAccessService.GetCurrentDateTimeAsync(connectionFactory).ConfigureAwait(False)
 
-        Using connection = ConnectionFactory.Create(DatabaseName)
+        Using connection = connectionFactory.Create(databaseName)
             connection.Open()
             Using transaction = connection.BeginTransaction()
                 Dim seq = 0
@@ -339,7 +339,7 @@ Class ProgramDbStoreCommand
                                     ' ConvertByte2String, so Seq番号 runs 1..N in file order for the
                                     ' whole file.
                                     seq += 1
-                                    Await InsertCompressedDataChunkAsync(transaction, TableName, seq, chunk, currentDate).ConfigureAwait(False)
+                                    Await InsertCompressedDataChunkAsync(transaction, tableName, seq, chunk, currentDate).ConfigureAwait(False)
                                 Next
                             End If
                         End While
@@ -366,7 +366,7 @@ Class ProgramDbStoreCommand
         Dim sqlBuilder = New StringBuilder
         With sqlBuilder
             .AppendLine("INSERT INTO")
-            .AppendFormat("  [{0}]", TableName).AppendLine()
+            .AppendFormat("  [{0}]", tableName).AppendLine()
             .AppendLine("(")
             .AppendLine("  [更新キー],")
             .AppendLine("  [レコード作成情報],")
@@ -381,7 +381,7 @@ Class ProgramDbStoreCommand
             .AppendFormat("  '{0}',", 西暦YMDHMS(timestamp)).AppendLine()
             .AppendFormat("  '{0}',", 西暦YMDHMS(timestamp)).AppendLine()
             .AppendFormat("  '{0}',", updateUser_).AppendLine()
-            .AppendFormat("  {0},", Seq).AppendLine()
+            .AppendFormat("  {0},", seq).AppendLine()
             .AppendLine("  @data")
             .AppendLine(")")
         End With
@@ -391,7 +391,7 @@ Class ProgramDbStoreCommand
         ' the statement.
         parameters.Add(New SqlParameter("@data", SqlDbType.Text) With {.Value = chunkString})
 
-        Await DataAccessService.ExecuteNonQueryAsync(Transaction.Connection, Transaction, sqlBuilder.ToString(), parameters.ToArray()).ConfigureAwait(False)
+        Await DataAccessService.ExecuteNonQueryAsync(transaction.Connection, transaction, sqlBuilder.ToString(), parameters.ToArray()).ConfigureAwait(False)
 
     End Function
 
