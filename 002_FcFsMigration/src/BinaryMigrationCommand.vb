@@ -1,7 +1,7 @@
 Imports Microsoft.Practices.Unity
 Imports System.Threading.Tasks
 
-Partial Friend Class BinaryMigrationCommand
+Friend Class BinaryMigrationCommand
     Implements IMigrationCommand
 
     Friend DiContainer As IUnityContainer

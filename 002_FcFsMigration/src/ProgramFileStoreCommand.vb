@@ -1,7 +1,7 @@
 Imports ZalteRo
 Imports Microsoft.Practices.Unity
 
-Partial Class ProgramFileStoreCommand
+Class ProgramFileStoreCommand
 
     Implements IMigrationCommand
 

@@ -1,7 +1,7 @@
 Imports System.Text
 Imports Microsoft.Practices.Unity
 
-Partial Class SqlInstallCommand
+Class SqlInstallCommand
 
     Implements IMigrationCommand
 

@@ -1,7 +1,7 @@
 Imports System.IO
 Imports Microsoft.Practices.Unity
 
-Partial Class SqlUninstallCommand
+Class SqlUninstallCommand
 
     Implements IMigrationCommand
 
