@@ -1,6 +1,5 @@
 Imports System.Text
 Imports System.Collections.Concurrent
-Imports FcFsMigration.Contracts
 Imports System.IO
 Imports System.ServiceProcess
 Imports Microsoft.Web.Administration
