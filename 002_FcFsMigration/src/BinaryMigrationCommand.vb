@@ -1,4 +1,4 @@
-Imports Microsoft.Practices.Unity
+Imports Unity
 Imports System.Threading.Tasks
 
 Friend Class BinaryMigrationCommand

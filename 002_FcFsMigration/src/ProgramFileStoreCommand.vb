@@ -1,5 +1,5 @@
 Imports ZalteRo
-Imports Microsoft.Practices.Unity
+Imports Unity
 
 Class ProgramFileStoreCommand
 

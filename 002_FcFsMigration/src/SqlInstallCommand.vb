@@ -1,5 +1,5 @@
 Imports System.Text
-Imports Microsoft.Practices.Unity
+Imports Unity
 
 Class SqlInstallCommand
 

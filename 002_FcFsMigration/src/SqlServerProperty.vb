@@ -1,7 +1,7 @@
 Imports System.Data.SqlClient
 Imports System.Text
 Imports System.Text.RegularExpressions
-Imports Microsoft.Practices.Unity
+Imports Unity
 
 Class SqlServerProperty
 

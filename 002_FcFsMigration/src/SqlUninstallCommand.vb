@@ -1,5 +1,5 @@
 Imports System.IO
-Imports Microsoft.Practices.Unity
+Imports Unity
 
 Class SqlUninstallCommand
 
