@@ -6,10 +6,10 @@ Public Class SystemManagementService
     ' Backslashes and quotes are escaped so the name stays inside the WQL string literal.
     Dim escapedInstanceName = If(instanceName, String.Empty).Replace("\", "\\").Replace("'", "\'")
     Dim queryString = String.Format("SELECT * FROM FileStreamSettings WHERE InstanceName='{0}'", escapedInstanceName)
-    Dim fileStreamAccessLevel As Int32 = If(Environment.Is64BitOperatingSystem, 64, 32)
+    Dim providerArchitecture As Int32 = If(Environment.Is64BitOperatingSystem, 64, 32)
     Dim scope = New ManagementScope(scopePath)
     ' Picks the WMI provider matching the OS bitness rather than this process's.
-    scope.Options.Context.Add("__ProviderArchitecture", fileStreamAccessLevel)
+    scope.Options.Context.Add("__ProviderArchitecture", providerArchitecture)
     scope.Connect()
     Dim query = New WqlObjectQuery(queryString)
     Dim searcher = New ManagementObjectSearcher(scope, query)
