@@ -80,7 +80,7 @@ Friend Class BinaryMigrationCommand
 
         ' Where is lazy, so each database is checked just before its own migration, after the
         ' earlier ones have finished.
-        Return veltaTixDatabaseNames.Where(Function(d) NeedToMigrated(connectionFactory, d))
+        Return veltaTixDatabaseNames.Where(Function(d) NeedToMigrate(connectionFactory, d))
     End Function
 
     Protected Async Function MigrateBinaryTableAsync(serverInstance As String, databaseName As String, keepBinary As Boolean) As Task(Of Boolean)
@@ -108,7 +108,7 @@ Friend Class BinaryMigrationCommand
         Return New ZalteRo.BinaryMigration(serverInstanceName, databaseName)
     End Function
 
-    Private Function NeedToMigrated(connectionFactory As ConnectionFactory, databaseName As String) As Boolean
+    Private Function NeedToMigrate(connectionFactory As ConnectionFactory, databaseName As String) As Boolean
         ' 1. should be version 7 or later
         If DataAccessService.FcVersionIsUnder7(databaseName) Then Return False
 
@@ -122,8 +122,8 @@ Friend Class BinaryMigrationCommand
     ''' <summary>
     ''' Returns False without doing any work when the tables are already migrated.
     ''' </summary>
-    Friend Async Function MigrateToFilestreamAsync(factory As ConnectionFactory, batchName As String, [readOnly] As Boolean) As Task(Of Boolean)
-        Dim migration = CreateBinaryMigration(factory.ServerInstance, batchName)
+    Friend Async Function MigrateToFilestreamAsync(factory As ConnectionFactory, databaseName As String, [readOnly] As Boolean) As Task(Of Boolean)
+        Dim migration = CreateBinaryMigration(factory.ServerInstance, databaseName)
         If migration.IsMigrated Then
             Return False
         End If
