@@ -97,7 +97,7 @@ Friend Class BinaryMigrationCommand
                                needToAbort = True
                                ' The exception is logged and swallowed, so one failing database
                                ' never stops the loop; the returned flag is its only trace.
-                               DirectCast(DiContainer.Resolve(Of ILogger), ILogger).Exception($".. {databaseName}: Failed to migrate. Next Database", ex)
+                               DiContainer.Resolve(Of ILogger)().Exception($".. {databaseName}: Failed to migrate. Next Database", ex)
                            End Try
                        End Sub)
 
