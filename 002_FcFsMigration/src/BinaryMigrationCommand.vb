@@ -12,7 +12,7 @@ Friend Class BinaryMigrationCommand
     Protected Property DataAccessService As DataAccessService
 
     Public Sub New()
-        DiContainer = UnityHelper.GetPropertInjectionContainer(Me)
+        DiContainer = UnityHelper.GetPropertyInjectionContainer(Me)
     End Sub
 
     Public Async Function CanExecuteAsync(parameter As CommandParameter) As Task(Of CommandExecutability) Implements IMigrationCommand.CanExecuteAsync

@@ -12,7 +12,7 @@ Imports System.Threading.Tasks
 Class FcpAspUpgradeCommand
     Implements IMigrationCommand
 
-    Friend DiContainer As Unity.IUnityContainer = UnityHelper.GetPropertInjectionContainer(Of FcpAspUpgradeCommand)(Me)
+    Friend DiContainer As Unity.IUnityContainer = UnityHelper.GetPropertyInjectionContainer(Of FcpAspUpgradeCommand)(Me)
 
     Const WebDeployMsiName86 As String = "WebDeploy_x86_ja-JP.msi"
     Const WebDeployMsiName64 As String = "WebDeploy_amd64_ja-JP.msi"

@@ -17,7 +17,7 @@ Class ProgramDbStoreCommand
     ''' <summary>
     ''' Built in a field initializer that passes Me, so it exists before the constructor body runs.
     ''' </summary>
-    Friend DiContainer As Unity.IUnityContainer = UnityHelper.GetPropertInjectionContainer(Of ProgramDbStoreCommand)(Me)
+    Friend DiContainer As Unity.IUnityContainer = UnityHelper.GetPropertyInjectionContainer(Of ProgramDbStoreCommand)(Me)
 
     ''' <summary>
     ''' 実行完了時にコマンドが設定する、結果に関するメッセージ。

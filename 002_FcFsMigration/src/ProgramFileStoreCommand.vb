@@ -20,7 +20,7 @@ Class ProgramFileStoreCommand
     Public Sub New()
         ' The <Dependency> properties come from this container. CanExecuteAsync reads FileService
         ' without a null check.
-        DiContainer = UnityHelper.GetPropertInjectionContainer(Me)
+        DiContainer = UnityHelper.GetPropertyInjectionContainer(Me)
     End Sub
 
     Public Function CanExecuteAsync(parameter As CommandParameter) As Task(Of CommandExecutability) Implements IMigrationCommand.CanExecuteAsync

@@ -24,7 +24,7 @@ Class SqlInstallCommand
     Protected Property DataAccessService As DataAccessService
 
     Public Sub New()
-        DiContainer = UnityHelper.GetPropertInjectionContainer(Me)
+        DiContainer = UnityHelper.GetPropertyInjectionContainer(Me)
     End Sub
 
     Public Function CanExecuteAsync(parameter As CommandParameter) As Task(Of CommandExecutability) Implements IMigrationCommand.CanExecuteAsync

@@ -56,7 +56,7 @@ Class SqlServerProperty
     Protected Property ProcessService As ProcessService
 
     Public Sub New()
-        DiContainer = UnityHelper.GetPropertInjectionContainer(Me)
+        DiContainer = UnityHelper.GetPropertyInjectionContainer(Me)
     End Sub
 
     Public Async Function FillNewAsync(connectionFactory As ConnectionFactory, gardeRioExePath As String, oldInstanceDataDirectory As String) As Task

@@ -21,7 +21,7 @@ Class SqlUninstallCommand
     Protected Property EnvironmentService As EnvironmentService
 
     Public Sub New()
-        DiContainer = UnityHelper.GetPropertInjectionContainer(Me)
+        DiContainer = UnityHelper.GetPropertyInjectionContainer(Me)
     End Sub
 
     Public Function CanExecuteAsync(parameter As CommandParameter) As Task(Of CommandExecutability) Implements IMigrationCommand.CanExecuteAsync

@@ -11,7 +11,7 @@ Friend Class UnityHelper
     ''' </summary>
     Public Shared ReadOnly Property Container As IUnityContainer = New UnityContainer().RegisterType(Of ILogger, Logger)()
 
-    Public Shared Function GetPropertInjectionContainer(Of T)(instance As T) As IUnityContainer
+    Public Shared Function GetPropertyInjectionContainer(Of T)(instance As T) As IUnityContainer
         Dim child = Container.CreateChildContainer()
         FillDependencies(child, instance)
         Return child
