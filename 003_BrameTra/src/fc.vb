@@ -501,9 +501,9 @@ Public Module fc
                 End If
             ElseIf 0 < InStr(UCase(s), "以降同様") Then
                 '"--|'K_請求基本情報','K_請求基本情報'以降同様"
-                Dim tmp As String = Mid(s, InStrRev(s, " ") + 1)
+                Dim sourceTableName As String = Mid(s, InStrRev(s, " ") + 1)
                 Dim ary As List(Of String) = Nothing
-                create_table_dic.TryGetValue(tmp, ary)
+                create_table_dic.TryGetValue(sourceTableName, ary)
                 If ary IsNot Nothing Then
                     For Each 一行 As String In ary
                         ret &= 一行 & vbCrLf
