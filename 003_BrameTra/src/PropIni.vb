@@ -57,7 +57,6 @@ Public Module PropIni
     End Function
     Public Function GetInt(section As String, keyword As String, Optional ByVal iniPath As String = IniFileName) As Integer
         Dim iniFullPath As String = fc.s文字関係.AddTail(fc.aシステム関係.実行時のEXEパス(), "\") & iniPath
-        Dim ret As String = ""
         If iniPath = IniFileName Then
             Return IniFc.GetInt(section, keyword)
         Else
@@ -66,7 +65,6 @@ Public Module PropIni
     End Function
     Public Function GetLong(section As String, keyword As String, Optional ByVal iniPath As String = IniFileName) As Long
         Dim iniFullPath As String = fc.s文字関係.AddTail(fc.aシステム関係.実行時のEXEパス(), "\") & iniPath
-        Dim ret As String = ""
         If iniPath = IniFileName Then
             Return IniFc.GetInt(section, keyword)
         Else
@@ -2017,7 +2015,6 @@ Public Module PropIni
 
         End Get
         Set(value As Date)
-            Dim s As String = ""
             m訪問看護_報告書_報告日 = value
         End Set
     End Property

@@ -36,7 +36,7 @@ Public Structure aシステム関係_DATA
         Try
             Dim str As String
             str = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\HARDWARE\DESCRIPTION\System\CentralProcessor\0", "ProcessorNameString", "不明")
-            Return CStr(str)
+            Return str
         Catch
         End Try
         Return "不明"
@@ -106,8 +106,6 @@ Public Structure aシステム関係_DATA
     End Sub
 
     Public Function バージョン番号() As String
-        Dim version As Version
-        version = My.Application.Info.Version
         Return バージョン番号_簡易()
     End Function
 

@@ -68,7 +68,7 @@ Public Module mLock
         sb.AppendLine("INSERT INTO")
         sb.AppendFormat("  [{0}]", LockTableName).AppendLine()
         ' Single quotes are doubled so the computer name stays a valid SQL literal.
-        sb.AppendFormat("SELECT '{0}', GETDATE();", CStr(fc.nネットワーク関係.コンピュータ名()).Replace("'", "''"))
+        sb.AppendFormat("SELECT '{0}', GETDATE();", fc.nネットワーク関係.コンピュータ名().Replace("'", "''"))
         sb.AppendLine()
 
         fc.AdoObj_Upd.ExecCmd(sb, False)

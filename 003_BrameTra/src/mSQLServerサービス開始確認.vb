@@ -19,8 +19,6 @@ Public Module mSQLServerサービス開始確認
     End Function
 
     Private Function isInService(serviceName As String, is開始メッセージ抑止 As Boolean) As Boolean
-        Dim IsHfh = True
-        Dim result As Boolean
         Dim ret = ""
         Dim メッセージ As String = "サービス[ " & serviceName & " ]を開始します" & vbCr & "　※ ファーストケアでは、このサービスが開始されている必要があります"
         Try
