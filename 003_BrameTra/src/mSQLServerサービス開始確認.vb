@@ -69,10 +69,10 @@ Public Module mSQLServerサービス開始確認
     End Function
 
     ''' <summary>
-    ''' status is compared as an Integer; ServiceControllerStatus.Stopped is 1, so any other value,
+    ''' status is compared as an Integer, so any value other than ServiceControllerStatus.Stopped,
     ''' such as Paused, runs net continue.
     ''' </summary>
-    Private Function ServiceStart(ByVal serviceName As String, Optional status As Integer = 1) As Boolean
+    Private Function ServiceStart(ByVal serviceName As String, Optional status As Integer = ServiceControllerStatus.Stopped) As Boolean
         Try
             Dim startInfo = New ProcessStartInfo
             startInfo.FileName = Environment.GetEnvironmentVariable("ComSpec")
@@ -87,7 +87,7 @@ Public Module mSQLServerサービス開始確認
                 Call PropLog.SqlLogPut("エラー詳細(ServiceStart)：" & serviceName, True)
                 Return False
             End If
-            If status = 1 Then
+            If status = ServiceControllerStatus.Stopped Then
                 ' 停止状態
                 startInfo.Arguments = "/c " & 開始 & " """ & serviceName & """"
             Else
