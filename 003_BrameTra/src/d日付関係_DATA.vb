@@ -109,8 +109,8 @@ Structure d日付関係_DATA
     Public Function 当日(Optional ByVal is制度改正開始日以降の日付とする As Boolean = False) As Date
         Dim wRet As Date = DateAdd(DateInterval.Minute, PropIni.時間調整_分数(), Now)
         If is制度改正開始日以降の日付とする Then
-            If #4/1/2018# > wRet Then
-                Return #4/1/2018#
+            If Const制度改正_開始日 > wRet Then
+                Return Const制度改正_開始日
             End If
         End If
         Return wRet
@@ -354,7 +354,7 @@ Structure d日付関係_DATA
 
     Public Function 和暦YMD_無期限対応(d As Date, Optional ByVal IsNull時空白 As Boolean = False) As String
 
-        If #12/31/2099# = d OrElse Nothing = d Then
+        If MAX_DATE = d OrElse Nothing = d Then
             If Not IsNull時空白 Then
                 Return const無期限_Msg
             End If
@@ -405,7 +405,7 @@ Structure d日付関係_DATA
 
     Public Function __和暦YMD_MyDate内部用_無期限対応(d As Date, Optional ByVal prefix As String = "") As String
 
-        If #12/31/2099# = d OrElse Nothing = d Then
+        If MAX_DATE = d OrElse Nothing = d Then
             Dim w As Integer = s文字関係.ByteLengthFromString(prefix & " 　　   年  月  日")
             Dim l As Double = (w - s文字関係.ByteLengthFromString(const無期限_Msg)) / 2
             Return "".PadLeft(l) & const無期限_Msg & "".PadLeft(l)
@@ -430,7 +430,7 @@ Structure d日付関係_DATA
 
 
     Public Function __和暦YMD_印刷用_年号の後に空白無し_無期限対応(d As Date, Optional ByVal prefix As String = "", Optional NullDate時のパターン As String = "　　  年  月  日") As String
-        If #12/31/2099# = d OrElse Nothing = d Then
+        If MAX_DATE = d OrElse Nothing = d Then
             Dim w As Integer = s文字関係.ByteLengthFromString(NullDate時のパターン)
             Dim l As Double = (w - s文字関係.ByteLengthFromString(const無期限_Msg)) / 2
             Return "".PadLeft(l) & const無期限_Msg & "".PadLeft(l)
@@ -462,7 +462,7 @@ Structure d日付関係_DATA
 
 
     Public Function __和暦YM_MyDate内部用_無期限対応(d As Date) As String
-        If #12/31/2099# = d OrElse Nothing = d Then
+        If MAX_DATE = d OrElse Nothing = d Then
             Dim w As Integer = s文字関係.ByteLengthFromString("　　   年  月")
             Dim l As Double = (w - s文字関係.ByteLengthFromString(const無期限_Msg)) / 2
             Return "".PadLeft(l) & const無期限_Msg & "".PadLeft(l)
@@ -554,7 +554,7 @@ Structure d日付関係_DATA
 
 
     Public Function __和暦HYYdotMMdotDD_内部用_無期限対応(d As Date) As String
-        If #12/31/2099# = d OrElse Nothing = d Then
+        If MAX_DATE = d OrElse Nothing = d Then
             Dim w As Integer = 9
             Dim l As Double = (w - s文字関係.ByteLengthFromString(const無期限_Msg)) / 2
             Return "".PadLeft(l) & const無期限_Msg & "".PadLeft(l)
@@ -675,7 +675,7 @@ Structure d日付関係_DATA
     End Function
 
     Public Function 和暦簡略Dot表示YMD_無期限対応(d As Date) As String
-        If #12/31/2099# = d OrElse Nothing = d Then
+        If MAX_DATE = d OrElse Nothing = d Then
             Return const無期限_Msg
         End If
         Return 和暦簡略Dot表示YMD(d)
@@ -892,12 +892,12 @@ J1:
         End If
         Dim デフォルト As cComboData = Nothing
         If isNullDate(最終日付) Then
-            最終日付 = #4/30/2023#
+            最終日付 = Const制度改正_最終期限日
         End If
         Dim cd As cComboData
         With combo.Items
             .Clear()
-            Dim iTgtDate As DateTime = #4/1/2018#
+            Dim iTgtDate As DateTime = Const制度改正_開始日
             Do Until 西暦YM_Int(iTgtDate) > 西暦YM_Int(最終日付) ' 最終月より比較する日付が後であればループから脱出
                 cd = New cComboData(和暦YM(iTgtDate), 西暦YMD(iTgtDate))
                 If iniComboData IsNot Nothing Then

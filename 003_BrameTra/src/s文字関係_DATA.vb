@@ -420,7 +420,7 @@ Public Structure s文字関係_DATA
         For Each by1 In i入力文字列
             If isData2DBorCsv Then
                 If iBkSlash And by1 = vbLf Then
-                    iio_buf.Append(Chr(11)) 'vbVerticalTab
+                    iio_buf.Append(vbVerticalTab)
                     iBkSlash = False
                 Else
 
@@ -446,7 +446,7 @@ Public Structure s文字関係_DATA
                     End If
                 End If
             Else
-                If by1 = Chr(11) Then 'vbVerticalTab
+                If by1 = vbVerticalTab Then
                     iio_buf.Append(vbCrLf)
                 ElseIf by1 = "_" And iac_flg Then
                     ' The "_" closes the sequence opened by "&", and the gathered letters choose
