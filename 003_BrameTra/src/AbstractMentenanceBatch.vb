@@ -40,7 +40,7 @@ Public MustInherit Class AbstractMentenanceBatch
             Return (Mid(retStr, 1, 1) = "済")
         End With
     End Function
-    Protected Sub SetProgressBarProp(ByVal lblMsg As Label, ByVal pbar As ProgressBar, ByVal count As Integer, ByVal maximum As Integer, ByVal Tytle As String)
+    Protected Sub SetProgressBarProp(ByVal lblMsg As Label, ByVal pbar As ProgressBar, ByVal count As Integer, ByVal maximum As Integer, ByVal title As String)
         If pbar IsNot Nothing Then
             With pbar
                 .Minimum = 0
@@ -54,7 +54,7 @@ Public MustInherit Class AbstractMentenanceBatch
         End If
         If lblMsg IsNot Nothing Then
             With lblMsg
-                .Text = Tytle & "...(" & count & "/" & maximum & ")"
+                .Text = title & "...(" & count & "/" & maximum & ")"
                 .Refresh()
                 _DoEvents()
             End With

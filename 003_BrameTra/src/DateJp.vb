@@ -45,9 +45,9 @@ Public Class DateJp
             ' When JapaneseEraGannenEnabled is set, the Japanese-calendar culture is given the
             ' original string; otherwise it parses the converted text.
             If d日付関係_DATA.JapaneseEraGannenEnabled Then
-                Return DateTime.Parse(s, d日付関係_DATA.JapanseCalendarCultureInfo)
+                Return DateTime.Parse(s, d日付関係_DATA.JapaneseCalendarCultureInfo)
             Else
-                Return DateTime.Parse(convert, d日付関係_DATA.JapanseCalendarCultureInfo)
+                Return DateTime.Parse(convert, d日付関係_DATA.JapaneseCalendarCultureInfo)
             End If
         Else
             ' When TryConvert元To01 returns False, the string is parsed with the current culture
@@ -67,9 +67,9 @@ Public Class DateJp
         Dim convert As String = Nothing
         If TryConvert元To01(s, convert) Then
             If d日付関係_DATA.JapaneseEraGannenEnabled Then
-                Return DateTime.TryParse(s, d日付関係_DATA.JapanseCalendarCultureInfo, Globalization.DateTimeStyles.None, result)
+                Return DateTime.TryParse(s, d日付関係_DATA.JapaneseCalendarCultureInfo, Globalization.DateTimeStyles.None, result)
             Else
-                Return DateTime.TryParse(convert, d日付関係_DATA.JapanseCalendarCultureInfo, Globalization.DateTimeStyles.None, result)
+                Return DateTime.TryParse(convert, d日付関係_DATA.JapaneseCalendarCultureInfo, Globalization.DateTimeStyles.None, result)
             End If
         Else
             ' Passing Nothing as the provider means the current culture is used, the same as in

@@ -3320,7 +3320,7 @@ Public Module PropIni
         End Get
     End Property
 
-    Public ReadOnly Property IsDeug枠内文字列自動調整印刷時の赤枠表示() As Boolean
+    Public ReadOnly Property IsDebug枠内文字列自動調整印刷時の赤枠表示() As Boolean
         Get
             Return "" <> GetString("Debug", "枠内文字列自動調整印刷時の赤枠表示", IniFileName)
         End Get

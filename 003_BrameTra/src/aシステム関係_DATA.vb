@@ -73,12 +73,12 @@ Public Structure aシステム関係_DATA
                 MsgBox(msg, , 実行時のEXE名())
         End Select
     End Sub
-    Public Sub _アウトプット(ByVal msg As String, Optional ByVal style As MsgBoxStyle = MsgBoxStyle.OkOnly, Optional ByVal titile As String = Nothing)
+    Public Sub _アウトプット(ByVal msg As String, Optional ByVal style As MsgBoxStyle = MsgBoxStyle.OkOnly, Optional ByVal title As String = Nothing)
         Select Case _アウトプット_出力形式
             Case _アウトプット_出力形式_enum.evLog
                 RaiseEvent _evLog(msg, Nothing)
             Case _アウトプット_出力形式_enum.evMsg
-                MsgBox(msg, style, If(titile Is Nothing, 実行時のEXE名(), titile))
+                MsgBox(msg, style, If(title Is Nothing, 実行時のEXE名(), title))
         End Select
     End Sub
 

@@ -2,7 +2,7 @@ Imports System.Globalization
 Imports System.Windows.Forms
 
 Structure d日付関係_DATA
-    Public Shared ReadOnly JapanseCalendarCultureInfo As CultureInfo
+    Public Shared ReadOnly JapaneseCalendarCultureInfo As CultureInfo
     Public Shared ReadOnly EnglishCultureInfo As CultureInfo
 
 
@@ -373,7 +373,7 @@ Structure d日付関係_DATA
                 d = ToDate("2000/1/1")
             End If
         End If
-        Return d.ToString(format, JapanseCalendarCultureInfo)
+        Return d.ToString(format, JapaneseCalendarCultureInfo)
     End Function
 
     Public Function __Is和暦日付_MyDate内部用(d As String) As Boolean
@@ -396,7 +396,7 @@ Structure d日付関係_DATA
             Return (prefix & " 　　   年  月  日")
         End If
         Dim dd As DateTime = DateJp.CDate(d)
-        Return (prefix & " " & dd.ToString("gg yy'年'MM'月'dd'日'", JapanseCalendarCultureInfo))
+        Return (prefix & " " & dd.ToString("gg yy'年'MM'月'dd'日'", JapaneseCalendarCultureInfo))
     End Function
 
     Public Function __和暦YMD_MyDate内部用(d As Date, Optional ByVal prefix As String = "") As String
@@ -457,7 +457,7 @@ Structure d日付関係_DATA
 
             Return ("　　  年  月  日   :  ")
         End If
-        Return (prefix & d.ToString("ggyy'年'MM'月'dd'日' HH:mm", JapanseCalendarCultureInfo))
+        Return (prefix & d.ToString("ggyy'年'MM'月'dd'日' HH:mm", JapaneseCalendarCultureInfo))
     End Function
 
 
@@ -479,7 +479,7 @@ Structure d日付関係_DATA
             Return ("　　   年  月")
         End If
         Dim dd As DateTime = DateJp.CDate(d)
-        Return (dd.ToString("gg yy'年'MM'月'", JapanseCalendarCultureInfo))
+        Return (dd.ToString("gg yy'年'MM'月'", JapaneseCalendarCultureInfo))
 
     End Function
 
@@ -493,11 +493,11 @@ Structure d日付関係_DATA
             Return prefix & "  月  日"
         End If
         Dim dd As DateTime = DateJp.CDate(d)
-        Return prefix & dd.ToString("MM'月'dd'日'", JapanseCalendarCultureInfo)
+        Return prefix & dd.ToString("MM'月'dd'日'", JapaneseCalendarCultureInfo)
     End Function
 
     Public Function __和暦YYMM_Int(d As Date) As Integer
-        Return ToInt(DateJp.CDate(d).ToString("yyMM", JapanseCalendarCultureInfo), False)
+        Return ToInt(DateJp.CDate(d).ToString("yyMM", JapaneseCalendarCultureInfo), False)
     End Function
     Public Function __西暦YYYY_MM_DD_HH_MM_SS_内部用(d As Date) As String
 
@@ -568,7 +568,7 @@ Structure d日付関係_DATA
 
             Return ""
         End If
-        Return Get英略元号(d) & d.ToString("yy.MM.dd", JapanseCalendarCultureInfo)
+        Return Get英略元号(d) & d.ToString("yy.MM.dd", JapaneseCalendarCultureInfo)
 
     End Function
 
@@ -577,7 +577,7 @@ Structure d日付関係_DATA
 
             Return ""
         End If
-        Return Get英略元号(d) & d.ToString("yy", JapanseCalendarCultureInfo) & d.ToString("'年'MM'月'dd'日'", JapanseCalendarCultureInfo)
+        Return Get英略元号(d) & d.ToString("yy", JapaneseCalendarCultureInfo) & d.ToString("'年'MM'月'dd'日'", JapaneseCalendarCultureInfo)
     End Function
 
     Public Function __和暦YYYYMM_内部用(d As Date) As String
@@ -585,7 +585,7 @@ Structure d日付関係_DATA
 
             Return ""
         End If
-        Return d.ToString("yyMM", JapanseCalendarCultureInfo)
+        Return d.ToString("yyMM", JapaneseCalendarCultureInfo)
 
 
     End Function
@@ -598,9 +598,9 @@ Structure d日付関係_DATA
     Private Function 和暦YMDHMS(d As Date, formatYearAsNumber As Boolean) As String
 
         If formatYearAsNumber Then
-            Return d.ToString("ggyy", JapanseCalendarCultureInfo) & d.ToString("'年'MM'月'dd'日' HH'時'mm'分'ss'秒'", JapanseCalendarCultureInfo)
+            Return d.ToString("ggyy", JapaneseCalendarCultureInfo) & d.ToString("'年'MM'月'dd'日' HH'時'mm'分'ss'秒'", JapaneseCalendarCultureInfo)
         End If
-        Return d.ToString("ggyy'年'MM'月'dd'日' HH'時'mm'分'ss'秒'", JapanseCalendarCultureInfo)
+        Return d.ToString("ggyy'年'MM'月'dd'日' HH'時'mm'分'ss'秒'", JapaneseCalendarCultureInfo)
     End Function
 
     Public Function 和暦YMDHM(d As Date) As String
@@ -613,9 +613,9 @@ Structure d日付関係_DATA
 
         If yearAsNumber Then
 
-            Return d.ToString("ggyy", JapanseCalendarCultureInfo) & d.ToString("'年'MM'月'dd'日' HH'時'mm'分'", JapanseCalendarCultureInfo)
+            Return d.ToString("ggyy", JapaneseCalendarCultureInfo) & d.ToString("'年'MM'月'dd'日' HH'時'mm'分'", JapaneseCalendarCultureInfo)
         End If
-        Return d.ToString("ggyy'年'MM'月'dd'日' HH'時'mm'分'", JapanseCalendarCultureInfo)
+        Return d.ToString("ggyy'年'MM'月'dd'日' HH'時'mm'分'", JapaneseCalendarCultureInfo)
     End Function
 
 
@@ -630,34 +630,34 @@ Structure d日付関係_DATA
 
         If yearAsNumber Then
 
-            Return d.ToString("ggyy", JapanseCalendarCultureInfo) & d.ToString("'年'MM'月'dd'日' HH:mm", JapanseCalendarCultureInfo)
+            Return d.ToString("ggyy", JapaneseCalendarCultureInfo) & d.ToString("'年'MM'月'dd'日' HH:mm", JapaneseCalendarCultureInfo)
         End If
-        Return d.ToString("ggyy'年'MM'月'dd'日' HH:mm", JapanseCalendarCultureInfo)
+        Return d.ToString("ggyy'年'MM'月'dd'日' HH:mm", JapaneseCalendarCultureInfo)
     End Function
 
     Public Function 和暦MM月DD日空白HH_colon_MM(d As Date) As String
 
-        Return d.ToString("MM'月'dd'日' HH:mm", JapanseCalendarCultureInfo)
+        Return d.ToString("MM'月'dd'日' HH:mm", JapaneseCalendarCultureInfo)
     End Function
 
     Public Function 和暦MM月DD日_曜日空白HH_colon_MM(d As Date) As String
 
-        Return d.ToString("MM'月'dd'日'", JapanseCalendarCultureInfo) & 曜日_カッコつき1文字(d) & d.ToString(" HH:mm", JapanseCalendarCultureInfo)
+        Return d.ToString("MM'月'dd'日'", JapaneseCalendarCultureInfo) & 曜日_カッコつき1文字(d) & d.ToString(" HH:mm", JapaneseCalendarCultureInfo)
     End Function
     Public Function H時M分S秒(d As Date) As String
 
-        Return d.ToString("HH'時'mm'分'ss'秒'", JapanseCalendarCultureInfo)
+        Return d.ToString("HH'時'mm'分'ss'秒'", JapaneseCalendarCultureInfo)
     End Function
     Public Function H時M分(d As Date, Optional ByVal IsNull時空白 As Boolean = False) As String
         If IsNull時空白 And isNullDate(d) Then
             Return ""
         End If
-        Return d.ToString("HH時mm分", JapanseCalendarCultureInfo)
+        Return d.ToString("HH時mm分", JapaneseCalendarCultureInfo)
     End Function
 
     Public Function 和暦YMDHM_オプション専用(d As Date) As String
 
-        Return d.ToString("MM'月'dd'日' HH:mm", JapanseCalendarCultureInfo)
+        Return d.ToString("MM'月'dd'日' HH:mm", JapaneseCalendarCultureInfo)
     End Function
     ''' <summary>
     ''' H20.11.20形式
@@ -671,7 +671,7 @@ Structure d日付関係_DATA
             Return "   .  .  "
         End If
         Dim pre As String = Get英略元号(d)
-        Return pre & d.ToString("yy.MM.dd", JapanseCalendarCultureInfo)
+        Return pre & d.ToString("yy.MM.dd", JapaneseCalendarCultureInfo)
     End Function
 
     Public Function 和暦簡略Dot表示YMD_無期限対応(d As Date) As String
@@ -688,7 +688,7 @@ Structure d日付関係_DATA
             Return "年月日未設定"
         End If
         Dim pre As String = Get英略元号(d)
-        Return pre & d.ToString("yy", JapanseCalendarCultureInfo) & d.ToString("'年'MM'月'dd'日'", JapanseCalendarCultureInfo)
+        Return pre & d.ToString("yy", JapaneseCalendarCultureInfo) & d.ToString("'年'MM'月'dd'日'", JapaneseCalendarCultureInfo)
     End Function
 
     Public Function 和暦年号のみ簡略YM(d As Date) As String
@@ -697,7 +697,7 @@ Structure d日付関係_DATA
             Return "年月未設定"
         End If
         Dim pre As String = Get英略元号(d)
-        Return pre & d.ToString("yy", JapanseCalendarCultureInfo) & d.ToString("'年'MM'月'", JapanseCalendarCultureInfo)
+        Return pre & d.ToString("yy", JapaneseCalendarCultureInfo) & d.ToString("'年'MM'月'", JapaneseCalendarCultureInfo)
     End Function
 
     ''' <summary>
@@ -957,8 +957,8 @@ J1:
         If isNullDate(d) Then
             Return ""
         End If
-        Dim eraIndex As Integer = JapanseCalendarCultureInfo.DateTimeFormat.Calendar.GetEra(d)
-        Return JapanseCalendarCultureInfo.DateTimeFormat.GetEraName(eraIndex)
+        Dim eraIndex As Integer = JapaneseCalendarCultureInfo.DateTimeFormat.Calendar.GetEra(d)
+        Return JapaneseCalendarCultureInfo.DateTimeFormat.GetEraName(eraIndex)
     End Function
     Public Function Get略元号() As String
         Return Get略元号(Date.Today)
@@ -982,9 +982,9 @@ J1:
             d = Date.Today
         End If
 
-        Dim eraIndex As Integer = JapanseCalendarCultureInfo.DateTimeFormat.Calendar.GetEra(d)
+        Dim eraIndex As Integer = JapaneseCalendarCultureInfo.DateTimeFormat.Calendar.GetEra(d)
         For i As Integer = 65 To 90 'A-Z
-            If JapanseCalendarCultureInfo.DateTimeFormat.GetEra(CStr(Chr(i))) = eraIndex Then
+            If JapaneseCalendarCultureInfo.DateTimeFormat.GetEra(CStr(Chr(i))) = eraIndex Then
                 Return Chr(i).ToString()
             End If
         Next
@@ -992,18 +992,18 @@ J1:
         Return Nothing
     End Function
 
-    Public Function GetJapanaseEras() As System.Collections.Generic.SortedDictionary(Of Date, String)
+    Public Function GetJapaneseEras() As System.Collections.Generic.SortedDictionary(Of Date, String)
 
         Dim eramap As New SortedDictionary(Of Date, String)()
-        For Each eraInt As Integer In JapanseCalendarCultureInfo.DateTimeFormat.Calendar.Eras
-            Dim eraName As String = JapanseCalendarCultureInfo.DateTimeFormat.GetEraName(eraInt)
+        For Each eraInt As Integer In JapaneseCalendarCultureInfo.DateTimeFormat.Calendar.Eras
+            Dim eraName As String = JapaneseCalendarCultureInfo.DateTimeFormat.GetEraName(eraInt)
             If eraName = "明治" Then
                 eramap.Add(JapaneseCalendar明治元日, eraName)
             Else
 
                 Dim calendarType As Type = GetType(JapaneseCalendar)
                 Dim helper As System.Reflection.FieldInfo = calendarType.GetField("helper", System.Reflection.BindingFlags.NonPublic Or System.Reflection.BindingFlags.Static Or System.Reflection.BindingFlags.Instance)
-                Dim helperObject As Object = helper.GetValue(JapanseCalendarCultureInfo.DateTimeFormat.Calendar)
+                Dim helperObject As Object = helper.GetValue(JapaneseCalendarCultureInfo.DateTimeFormat.Calendar)
                 Dim helperType As Type = helper.FieldType
                 Dim eraInfo As System.Reflection.FieldInfo = helperType.GetField("m_EraInfo", System.Reflection.BindingFlags.Instance Or System.Reflection.BindingFlags.Static Or System.Reflection.BindingFlags.NonPublic)
                 Dim eras As Array
@@ -1026,7 +1026,7 @@ J1:
     ''' <remarks></remarks>
     Public Function GetJapaneseEraFirstDate(eraName As String) As System.Nullable(Of Date)
 
-        Dim eras As System.Collections.Generic.SortedDictionary(Of Date, String) = GetJapanaseEras()
+        Dim eras As System.Collections.Generic.SortedDictionary(Of Date, String) = GetJapaneseEras()
         If Not eras.ContainsValue(eraName) Then
             Return Nothing
         End If
@@ -1042,7 +1042,7 @@ J1:
     ''' <remarks></remarks>
     Public Function GetJapaneseEraLastDate(eraName As String) As System.Nullable(Of Date)
 
-        Dim eras As System.Collections.Generic.SortedDictionary(Of Date, String) = GetJapanaseEras()
+        Dim eras As System.Collections.Generic.SortedDictionary(Of Date, String) = GetJapaneseEras()
 
         Return eras.SkipWhile(Function(e) e.Value <> eraName).Skip(1).Select(Function(e) CType(e.Key.AddDays(-1), Date?)).FirstOrDefault()
 
@@ -1052,7 +1052,7 @@ J1:
         If isNullDate(d) Then
             Return ""
         End If
-        Return d.ToString("yy'年'", JapanseCalendarCultureInfo).TrimEnd("年"c)
+        Return d.ToString("yy'年'", JapaneseCalendarCultureInfo).TrimEnd("年"c)
 
 
     End Function
@@ -1061,7 +1061,7 @@ J1:
         If isNullDate(d) Then
             Return -1
         End If
-        Return d.ToString("yy", JapanseCalendarCultureInfo)
+        Return d.ToString("yy", JapaneseCalendarCultureInfo)
     End Function
     Friend Function 元To01(input As String) As String
         Dim output As String = Nothing

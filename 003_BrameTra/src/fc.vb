@@ -685,9 +685,9 @@ Public Class SelectUpdate : Inherits __SelectAdoObj
 End Class
 
 Public Class SelectAppend : Inherits __SelectAdoObj
-    Sub New(iテーブル名 As String, i引き継げAdoObj As cAdo)
+    Sub New(iテーブル名 As String, i引継ぎAdoObj As cAdo)
         ' Only this wrapper sets the final flag, and it requires the connection to be passed in.
-        MyBase.New(False, iテーブル名, "", "", i引き継げAdoObj, "", True)
+        MyBase.New(False, iテーブル名, "", "", i引継ぎAdoObj, "", True)
     End Sub
 End Class
 
